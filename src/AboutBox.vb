@@ -80,7 +80,7 @@ Partial Public Class AboutBox
 
         For Each Pick As Func(Of String) In {
             Function() Application.ExecutablePath,
-            Function() Environment.ProcessPath,
+            Function() Process.GetCurrentProcess().MainModule.FileName,
             Function() Reflection.Assembly.GetEntryAssembly()?.Location}
             Try
                 Dim Files As String = Pick.Invoke()

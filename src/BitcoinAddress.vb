@@ -76,7 +76,7 @@ Public NotInheritable Class BitcoinAddress
             If V < 0 Then Return False
             N = N * 58 + V
         Next
-        Dim Raw As Byte() = N.ToByteArray(True, True)
+        Dim Raw As Byte() = N.ToByteArray().Reverse().SkipWhile(Function(B) B = 0).ToArray()
         Dim Lead As Integer = 0
         While Lead < Said.Length AndAlso Said(Lead) = "1"c
             Lead += 1
@@ -88,7 +88,7 @@ Public NotInheritable Class BitcoinAddress
         If All.Length <> 25 Then Return False
         If All(0) <> &H0 AndAlso All(0) <> &H5 Then Return False
 
-        Dim Body As Byte() = SHA256.HashData(SHA256.HashData(All.AsSpan(0, 21)))
+        Dim Body As Byte() = SHA256.Create().ComputeHash(SHA256.Create().ComputeHash(All, 0, 21))
         Return Body(0) = All(21) AndAlso Body(1) = All(22) AndAlso
             Body(2) = All(23) AndAlso Body(3) = All(24)
     End Function

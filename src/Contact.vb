@@ -122,7 +122,7 @@ Public Class Contact
             Dim Halves() As String = FormattedName.Split(","c)
             ' Halves has at least two elements here, because the text holds a comma.
             Family = Halves(0).Trim()
-            Dim Rest() As String = Halves(1).Trim().Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+            Dim Rest() As String = Halves(1).Trim().Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             If Rest.Length > 0 Then Given = Rest(0)
             If Rest.Length > 1 Then Additional = String.Join(" ", Rest.Skip(1))
             ' FormattedName is rebuilt in reading order, so "Smith, Alice Jane" becomes "Alice
@@ -130,7 +130,7 @@ Public Class Contact
             FormattedName = ComposedName
             Return
         End If
-        Dim Words As List(Of String) = FormattedName.Split(" "c, StringSplitOptions.RemoveEmptyEntries).ToList()
+        Dim Words As List(Of String) = FormattedName.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).ToList()
         ' The Count > 1 guard keeps a lone word such as "Dr" as the Given name rather than
         ' emptying the name.
         If Words.Count > 1 AndAlso IsPrefix(Words(0)) Then

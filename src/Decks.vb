@@ -535,11 +535,11 @@ Public Class Decks
         End Property
 
         Public Function Read(Buffer() As Byte, Offset As Integer, Count As Integer) As Integer Implements IWaveProvider.Read
-            Dim Start As Long = Environment.TickCount64
+            Dim Start As Long = Stopwatch.GetTimestamp() * 1000 \ Stopwatch.Frequency
             Try
                 Dim Returned As Integer = Inner.Read(Buffer, Offset, Count)
                 ' Only successful reads are timed.
-                Timed(Environment.TickCount64 - Start)
+                Timed(Stopwatch.GetTimestamp() * 1000 \ Stopwatch.Frequency - Start)
                 Return Returned
             Catch Ex As Exception
                 Logged($"output read failed: {Ex.GetType.Name}: {Ex.Message}{Environment.NewLine}{Ex.StackTrace}")

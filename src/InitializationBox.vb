@@ -42,7 +42,7 @@ Public Class InitializationBox
     Private Shown_ As Integer = 0                 ' what the bar has showed, never goes back
     Private _LogoPath As String = ""
 
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property MinimumDisplay As TimeSpan = TimeSpan.FromSeconds(2)
 
     ''' <summary>Builds the window; it is not shown until the launching thread runs the
@@ -118,7 +118,7 @@ Public Class InitializationBox
 
     ''' <summary>The heading, marshalled onto the form thread. Also keeps the window's
     ''' own caption in step.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property AppName As String
         Get
             Return Title.Text
@@ -135,7 +135,7 @@ Public Class InitializationBox
 
     ''' <summary>The status line, marshalled onto the form thread. This is the property
     ''' the launching code calls from its background thread as it moves along.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Status As String
         Get
             Return Status_.Text
@@ -153,7 +153,7 @@ Public Class InitializationBox
     ''' <summary>The real progress the launching code reports, 0 to 100, marshalled onto
     ''' the form thread. Each real value moves the bar forward to at least that value;
     ''' the creep then carries on from there.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Progress As Integer
         Get
             Return Shown_
@@ -201,7 +201,7 @@ Public Class InitializationBox
 
     ''' <summary>Full path to the logo image to draw at the head of the box. Loaded from
     ''' disk; a missing or unreadable file simply leaves the logo blank.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property LogoPath As String
         Get
             Return _LogoPath
@@ -224,7 +224,7 @@ Public Class InitializationBox
         End Set
     End Property
 
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Overrides Property BackColor As Color
         Get
             Return MyBase.BackColor

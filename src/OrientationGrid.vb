@@ -3,7 +3,7 @@ Option Strict On
 Imports System.ComponentModel
 
 <DesignerCategory("Code")>
-<DefaultEvent(NameOf(OrientationChanged))>
+<DefaultEvent(NameOf(OrientationGrid.OrientationChanged))>
 Public Class OrientationGrid
     Inherits UserControl
 

@@ -111,7 +111,7 @@ Public NotInheritable Class PictureConvert
 
                 M.Write(Part, KD.Format)
 
-                File.Move(Part, Target, True)
+                File.Copy(Part, Target, True) : IO.File.Delete(Part)
             End Using
 
             Return File.Exists(Target)
@@ -154,7 +154,7 @@ Public NotInheritable Class PictureConvert
                 If Frames.Count = 0 Then Return False
 
                 ' A clone, so the edits below stay off the collection's own frame.
-                Using Squared As IMagickImage(Of UShort) = Frames(0).Clone()
+                Using Squared As IMagickImage(Of Byte) = Frames(0).Clone()
 
                     ' Orientation is applied before squaring, so the square is taken of the
                     ' picture as it is shown.
@@ -179,7 +179,7 @@ Public NotInheritable Class PictureConvert
 
                             ' Each size is cloned from the full-size square, so small frames
                             ' aren't scaled down from already reduced ones.
-                            Dim Frame As IMagickImage(Of UShort) = Squared.Clone()
+                            Dim Frame As IMagickImage(Of Byte) = Squared.Clone()
 
                             Frame.FilterType = FilterType.Lanczos
                             ' The canvas is square, so every frame comes out exactly S by S.
@@ -194,7 +194,7 @@ Public NotInheritable Class PictureConvert
                         Dim Part As String = Target & ".part"
 
                         Ico.Write(Part, MagickFormat.Ico)
-                        File.Move(Part, Target, True)
+                        File.Copy(Part, Target, True) : IO.File.Delete(Part)
 
                     Finally
                         ' Ico is disposed even when the write or the move throws.

@@ -154,7 +154,7 @@ Public Class ScamFeeds
             ' the previous copy whole.
             Dim Part = File_ & ".part"
             IO.File.WriteAllText(Part, Got)
-            IO.File.Move(Part, File_, True)
+            IO.File.Copy(Part, File_, True) : IO.File.Delete(Part)
             ' The stamp is written only after the move. If it fails, the new copy stays but is
             ' fetched again next pass.
             IO.File.WriteAllText(Stamp, DateTime.UtcNow.Ticks.ToString())

@@ -12,7 +12,7 @@ Imports System.Windows.Forms
 ''' the bare strip.
 ''' </summary>
 <DesignerCategory("Code")>
-<DefaultEvent(NameOf(SelectionChanged))>
+<DefaultEvent(NameOf(SlideBox.SelectionChanged))>
 Public Class SlideBox : Inherits UserControl
 
 	''' <summary>Which edge of the parent this sits against.</summary>

@@ -41,9 +41,9 @@ Partial Public Class Stage : Inherits Form
     Private Hidden As Boolean = False
     Private LastAt As Point = Point.Empty
     ''' <summary>
-    ''' TickCount64 counts milliseconds and does not wrap the way TickCount does.
+    ''' Milliseconds from the Stopwatch's timestamp, which does not wrap the way TickCount does.
     ''' </summary>
-    Private LastMoved As Long = Environment.TickCount64
+    Private LastMoved As Long = Stopwatch.GetTimestamp() * 1000 \ Stopwatch.Frequency
     Private Floating As Control = Nothing
     Private Const Lingers As Integer = 5000
 
@@ -132,7 +132,7 @@ Partial Public Class Stage : Inherits Form
     Private Const VK_RIGHT As Integer = 39
     Private ReadOnly Watched() As Integer = {VK_ESCAPE, VK_SPACE, VK_LEFT, VK_RIGHT}
     Private ReadOnly WasDown As New HashSet(Of Integer)
-    Private ReadOnly Raised As Long = Environment.TickCount64
+    Private ReadOnly Raised As Long = Stopwatch.GetTimestamp() * 1000 \ Stopwatch.Frequency
 
     ''' <summary>Draws the picture scaled to fit and centred on black.</summary>
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)

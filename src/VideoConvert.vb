@@ -316,7 +316,7 @@ Public NotInheritable Class VideoConvert
         Try
             If Success AndAlso File.Exists(Target) Then
                 ' An existing file at the target is overwritten.
-                File.Move(Target, Options.Target, True)
+                File.Copy(Target, Options.Target, True) : IO.File.Delete(Target)
                 Return True
             End If
         Catch Ex As Exception
@@ -423,7 +423,7 @@ Public NotInheritable Class VideoConvert
         Dim Result As Boolean = Run(Args, 0, Nothing, Nothing)
         Try
             If Result AndAlso File.Exists(Part) Then
-                File.Move(Part, Target, True)
+                File.Copy(Part, Target, True) : IO.File.Delete(Part)
                 Return True
             End If
         Catch Ex As Exception
