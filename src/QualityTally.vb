@@ -251,6 +251,22 @@ Public Class QualityTally
     ''' <returns>Image of the probable cover art jpg or png, or Nothing if not one found</returns>
     Private Shared Function CoverArt(Folder As IO.DirectoryInfo) As Image
         Try
+            Dim CoverFile As IO.FileInfo = CoverFileIn(Folder)
+            If CoverFile Is Nothing Then Return Nothing
+            ' The bytes are read first so the file is not locked. The image is copied into a new
+            ' Bitmap because Image.FromStream needs its stream for the image's lifetime.
+            Using Memory As New IO.MemoryStream(IO.File.ReadAllBytes(CoverFile.FullName))
+                Using Jpg = Image.FromStream(Memory)
+                    Return New Bitmap(Jpg)
+                End Using
+            End Using
+        Catch ex As Exception
+            Return Nothing
+        End Try
+    End Function
+    ''' <returns>The probable cover art file in the folder, or Nothing if not one found</returns>
+    Friend Shared Function CoverFileIn(Folder As IO.DirectoryInfo) As IO.FileInfo
+        Try
             ' Images named folder, albumart or albumartsmall, in any case, are never chosen as the
             ' cover.
             Dim ImageFiles = Folder.EnumerateFiles.Where(Function(F) ImageExtensions.Contains(F.Extension, StringComparer.OrdinalIgnoreCase)),
@@ -265,13 +281,7 @@ Public Class QualityTally
             Next
             ' When no cover name matches, the largest image file by byte size is chosen.
             If CoverFile Is Nothing Then CoverFile = ImageList.OrderByDescending(Function(F) F.Length).First
-            ' The bytes are read first so the file is not locked. The image is copied into a new
-            ' Bitmap because Image.FromStream needs its stream for the image's lifetime.
-            Using Memory As New IO.MemoryStream(IO.File.ReadAllBytes(CoverFile.FullName))
-                Using Jpg = Image.FromStream(Memory)
-                    Return New Bitmap(Jpg)
-                End Using
-            End Using
+            Return CoverFile
         Catch ex As Exception
             Return Nothing
         End Try
