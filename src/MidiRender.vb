@@ -320,27 +320,27 @@ Public NotInheritable Class MidiRender
         Try
             If Not VideoConvert.Ready Then Return False
             Dim Info As New ProcessStartInfo(VideoConvert.Tool) With {.UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
-            Info.ArgumentList.Add("-y")
-            Info.ArgumentList.Add("-hide_banner")
-            Info.ArgumentList.Add("-loglevel")
-            Info.ArgumentList.Add("error")
-            Info.ArgumentList.Add("-i")
-            Info.ArgumentList.Add(Source)
+            Info.Arguments &= " """ & "-y" & """"
+            Info.Arguments &= " """ & "-hide_banner" & """"
+            Info.Arguments &= " """ & "-loglevel" & """"
+            Info.Arguments &= " """ & "error" & """"
+            Info.Arguments &= " """ & "-i" & """"
+            Info.Arguments &= " """ & Source & """"
             Select Case Kind
                 Case "flac"
-                    Info.ArgumentList.Add("-f")
-                    Info.ArgumentList.Add("flac")
+                    Info.Arguments &= " """ & "-f" & """"
+                    Info.Arguments &= " """ & "flac" & """"
                 Case "ogg", "oga"
-                    Info.ArgumentList.Add("-f")
-                    Info.ArgumentList.Add("ogg")
-                    Info.ArgumentList.Add("-c:a")
-                    Info.ArgumentList.Add("libvorbis")
-                    Info.ArgumentList.Add("-q:a")
-                    Info.ArgumentList.Add("6")
+                    Info.Arguments &= " """ & "-f" & """"
+                    Info.Arguments &= " """ & "ogg" & """"
+                    Info.Arguments &= " """ & "-c:a" & """"
+                    Info.Arguments &= " """ & "libvorbis" & """"
+                    Info.Arguments &= " """ & "-q:a" & """"
+                    Info.Arguments &= " """ & "6" & """"
                 Case Else
                     Return False
             End Select
-            Info.ArgumentList.Add(Target)
+            Info.Arguments &= " """ & Target & """"
 
             Using Proc As Process = Process.Start(Info)
                 ' Both redirected pipes are drained so the child cannot block on a full buffer.
@@ -436,16 +436,16 @@ Public NotInheritable Class MidiRender
             Dim Info As New ProcessStartInfo(Synth) With {.UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
             ' -n and -i keep FluidSynth from opening MIDI input or its shell, so it renders and
             ' exits. -r fixes the rate at 44.1 kHz.
-            Info.ArgumentList.Add("-ni")
-            Info.ArgumentList.Add("-q")
-            Info.ArgumentList.Add("-r")
-            Info.ArgumentList.Add("44100")
-            Info.ArgumentList.Add("-T")
-            Info.ArgumentList.Add(Kind)
-            Info.ArgumentList.Add("-F")
-            Info.ArgumentList.Add(Into)
-            Info.ArgumentList.Add(SoundFont)
-            Info.ArgumentList.Add(FullPath)
+            Info.Arguments &= " """ & "-ni" & """"
+            Info.Arguments &= " """ & "-q" & """"
+            Info.Arguments &= " """ & "-r" & """"
+            Info.Arguments &= " """ & "44100" & """"
+            Info.Arguments &= " """ & "-T" & """"
+            Info.Arguments &= " """ & Kind & """"
+            Info.Arguments &= " """ & "-F" & """"
+            Info.Arguments &= " """ & Into & """"
+            Info.Arguments &= " """ & SoundFont & """"
+            Info.Arguments &= " """ & FullPath & """"
 
             Using Proc As Process = Process.Start(Info)
                 Proc.StandardOutput.ReadToEndAsync()
