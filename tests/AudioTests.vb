@@ -159,3 +159,40 @@ Public Class AudioTests
     End Function
 
 End Class
+
+Public Class MusicLibraryTests
+
+    <Fact>
+    Sub MusicLibraryOpensItsSqliteBookWithFts5AndMirrorsALocalFile()
+        Dim Dir = Scratch()
+        Dim Db = MusicLibrary.At(Dir)
+        Using Book As New MusicLibrary(Db, True)
+            Assert.Equal(0L, Book.Count("Tracks"))
+            Assert.Empty(Book.Search("anything"))
+            Assert.Equal("1", Book.Setting("SchemaVersion"))
+        End Using
+        Using Book As New MusicLibrary(Db)
+            Assert.Empty(Book.Artists())
+            Assert.Equal("", Book.Root)
+        End Using
+        Assert.True(MusicLibrary.Exists(Dir))
+        Assert.Equal(Db, MusicLibrary.Mirror(Db))
+        Assert.Equal("", MusicLibrary.Mirror(Path.Combine(Dir, "none.db")))
+    End Sub
+
+    <Fact>
+    Sub MusicLibraryEligibleWhenArtistFoldersHoldAlbums()
+        Dim Root = Scratch()
+        Wav(Path.Combine(Root, "Alpha", "(2001) One", "01 - A.wav"))
+        Wav(Path.Combine(Root, "Beta", "Two", "01 - B.wav"))
+        Directory.CreateDirectory(Path.Combine(Root, "Notes"))
+        Wav(Path.Combine(Root, ".hidden", "X", "x.wav"))
+        Assert.True(MusicLibrary.Eligible(Root))
+        Assert.False(MusicLibrary.Eligible(Path.Combine(Root, "Alpha")))
+        Directory.CreateDirectory(Path.Combine(Root, "Letters"))
+        Directory.CreateDirectory(Path.Combine(Root, "Photos"))
+        Assert.False(MusicLibrary.Eligible(Root))
+        Assert.True(MusicLibrary.Eligible(Root, Needed:=2))
+    End Sub
+
+End Class
