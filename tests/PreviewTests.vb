@@ -1,0 +1,84 @@
+Public Class PreviewTests
+
+    ''' <summary>Pumps the form's events until Done holds (the preview is made on a task), at most Most ms.</summary>
+    Private Shared Function Settled(ByVal Done As Func(Of Boolean), Optional ByVal Most As Integer = 5000) As Boolean
+        Dim Clock = Stopwatch.StartNew()
+        While Not Done() AndAlso Clock.ElapsedMilliseconds < Most
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        Return Done()
+    End Function
+
+    <Fact>
+    Sub PreviewBoxPresentsTextPictureAndAlbumArtThenClears()
+        Dim Dir = Scratch()
+        Dim Notes = Path.Combine(Dir, "notes.txt")
+        File.WriteAllText(Notes, "First line" & vbLf & "second line")
+        Dim Photo = Picture(Path.Combine(Dir, "photo.jpg"), Color.Green, 120, 80)
+        Dim Song = Wav(Path.Combine(Dir, "Album", "01 - Song.wav"))
+        Dim Cover = Picture(Path.Combine(Dir, "Album", "cover.jpg"), Color.Red)
+        Dim Asked As New List(Of String)
+        Dim Box As New PreviewBox With {
+            .AsText = Function(P) P.EndsWith(".txt"),
+            .Pictures = Function(P, Edge)
+                            SyncLock Asked
+                                Asked.Add(P)
+                            End SyncLock
+                            Return New Bitmap(P)
+                        End Function}
+        Using Shown(Box)
+            Box.Present(Notes)
+            Assert.True(Settled(Function() Box.Showing <> ""))
+            Assert.StartsWith("First line", Box.Showing)
+            Assert.Equal("notes.txt", Box.Caption)
+
+            Box.Present(Photo)
+            Assert.Equal("", Box.Showing)
+            Assert.True(Settled(Function() Box.HasPicture))
+            Box.Present(Song)
+            Assert.False(Box.HasPicture)
+            Assert.True(Settled(Function() Box.HasPicture))
+            Assert.False(Box.Refused)
+            Assert.Equal({Photo, Cover}, Asked.ToArray())
+
+            Box.Clear()
+            Assert.Equal("", Box.Source)
+            Assert.False(Box.HasPicture)
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PreviewBoxShowsUnavailableWhenRefusedOrNoPicture()
+        Dim Dir = Scratch()
+        Dim Song = Wav(Path.Combine(Dir, "No Cover", "01 - Song.wav"))
+        Dim Asked As New List(Of String)
+        Dim Box As New PreviewBox With {
+            .Previewable = Function(P) Not P.EndsWith(".secret"),
+            .Pictures = Function(P, Edge)
+                            SyncLock Asked
+                                Asked.Add(P)
+                            End SyncLock
+                            Return Nothing
+                        End Function}
+        Using Shown(Box)
+            ' A music file in a folder with no cover asks for the file itself; no picture comes back.
+            Box.Present(Song)
+            Assert.False(Box.Refused)
+            Assert.True(Settled(Function() Box.Refused))
+            Assert.Equal({Song}, Asked.ToArray())
+
+            Box.Present(Path.Combine(Dir, "plans.secret"))
+            Assert.True(Box.Refused)
+            Settled(Function() False, 300)
+            Assert.Equal(1, Asked.Count)
+
+            ' With no provider the shell's thumbnail is asked for; here there is none.
+            Box.Pictures = Nothing
+            Box.Present(Song)
+            Assert.True(Settled(Function() Box.Refused))
+            Assert.False(Box.HasPicture)
+        End Using
+    End Sub
+
+End Class
