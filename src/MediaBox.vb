@@ -674,6 +674,13 @@ Partial Public Class MediaBox
         End Try
     End Sub
 
+    ''' <summary>Should the polled keys act now: handle made, shown, not on a Stage (its own keys rule there), its form in front.</summary>
+    Private Function Listening() As Boolean
+        If IsDisposed OrElse Not IsHandleCreated OrElse Not Visible OrElse IsFullScreen Then Return False
+        Dim Owner As Form = FindForm()
+        Return Owner IsNot Nothing AndAlso Owner.IsHandleCreated AndAlso GetForegroundWindow() = Owner.Handle
+    End Function
+
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, ByVal keyData As Keys) As Boolean
         ' The polling handles these keys; don't let them act twice.
         Select Case keyData
@@ -783,7 +790,7 @@ Partial Public Class MediaBox
         ' still 12000 some 250 ms later: the result is 12250. A stale report adds at most 600,
         ' giving 12600. If Time has moved on, it is used as is.
         If Player.IsPlaying AndAlso Heard_ IsNot Nothing AndAlso Heard_.Item1 = Now Then  ' Add the time since the player last reported, at most 600 ms.
-            Dim Lived As Long = CLng(Stopwatch.GetElapsedTime(Heard_.Item2).TotalMilliseconds)
+            Dim Lived As Long = (Stopwatch.GetTimestamp() - Heard_.Item2) * 1000 \ Stopwatch.Frequency
             Return Now + Math.Max(0L, Math.Min(Lived, 600L))
         Else
             Return Now

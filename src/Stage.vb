@@ -134,6 +134,49 @@ Partial Public Class Stage : Inherits Form
     Private ReadOnly WasDown As New HashSet(Of Integer)
     Private ReadOnly Raised As Long = Stopwatch.GetTimestamp() * 1000 \ Stopwatch.Frequency
 
+    ''' <summary>Watches the keys while the Stage is in front; a key already down when it was raised counts only once let go.</summary>
+    Private Sub Escaping_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Escaping.Tick
+        Try
+            Dim Early As Boolean = Stopwatch.GetTimestamp() * 1000 \ Stopwatch.Frequency - Raised < 2 * Escaping.Interval
+            Dim Front As Boolean = IsHandleCreated AndAlso GetForegroundWindow() = Handle
+            For Each Key As Integer In Watched
+                If (GetAsyncKeyState(Key) And &H8000) = 0 Then WasDown.Remove(Key) : Continue For
+                ' Add is False for a key still held since an earlier tick.
+                If Not WasDown.Add(Key) OrElse Early OrElse Not Front Then Continue For
+                Select Case Key
+                    Case VK_ESCAPE : Close() : Exit Sub
+                    Case VK_SPACE : RaiseEvent Toggled()
+                    Case VK_LEFT : RaiseEvent Skipped(False)
+                    Case VK_RIGHT : RaiseEvent Skipped(True)
+                End Select
+            Next
+        Catch ex As Exception   ' user32 is missing off Windows (EntryPointNotFoundException).
+        End Try
+    End Sub
+
+    ''' <summary>A mouse move shows the cursor and the floated part; Lingers ms still over the picture hides both.</summary>
+    Private Sub Still_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Still.Tick
+        Try
+            Dim Now_ As Long = Stopwatch.GetTimestamp() * 1000 \ Stopwatch.Frequency
+            Dim At As Point = Cursor.Position
+            If At <> LastAt Then
+                LastAt = At
+                LastMoved = Now_
+                Reveal()
+                Surfaced()
+                Exit Sub
+            End If
+            If Hidden OrElse Now_ - LastMoved < Lingers Then Exit Sub
+            Dim Local As Point = PointToClient(At)
+            If Not ClientRectangle.Contains(Local) OrElse OverAnEdge(Local) Then Exit Sub
+            If Floating IsNot Nothing AndAlso Floating.Visible AndAlso Floating.Bounds.Contains(Local) Then Exit Sub
+            Submerged()
+            Cursor.Hide()
+            Hidden = True
+        Catch ex As Exception
+        End Try
+    End Sub
+
     ''' <summary>Draws the picture scaled to fit and centred on black.</summary>
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         e.Graphics.Clear(Color.Black)
