@@ -265,7 +265,7 @@ Public Class Pop3Service
     End Sub
 
     ''' <summary>Copy one message's whole bytes into a stream; -1 when it is not found.</summary>
-    Public Function Collect(Uid As String, Into As IO.Stream) As Long
+    Public Function Collect(Uid As String, Into As System.IO.Stream) As Long
         ' -1 means not found, while an empty message returns 0.
         If String.IsNullOrWhiteSpace(Uid) OrElse Into Is Nothing Then Return -1
         If Held IsNot Nothing Then
@@ -373,9 +373,9 @@ Public Class Pop3Service
     End Function
 
     ''' <summary>Copies the message at a place into a stream and returns the bytes copied.</summary>
-    Private Shared Function Pulled(Client As Pop3Client, Where As Integer, Into As IO.Stream) As Long
+    Private Shared Function Pulled(Client As Pop3Client, Where As Integer, Into As System.IO.Stream) As Long
         Dim Moved As Long = 0
-        Using Source As IO.Stream = Client.GetStream(Where)
+        Using Source As System.IO.Stream = Client.GetStream(Where)
             ' Move the bytes from one stream to the other.
             Dim Shove(81919) As Byte
             ' Read returns 0 only at the end of the stream, which ends the loop.
@@ -438,7 +438,7 @@ Public Class Pop3Service
     ''' The text of an HTML body with the tags removed and entities decoded.
     ''' </summary>
     Private Shared Function StripHtml(Html As String) As String
-        Dim Result As New Text.StringBuilder
+        Dim Result As New System.Text.StringBuilder
         Dim InTag As Boolean = False
         For Each C As Char In Html
             ' "<p>A &amp; B</p>" gives "A & B". Entities are decoded after stripping, so
