@@ -158,9 +158,10 @@ Public Class FoldSection : Inherits Panel
         End If
 
         Dim Extent As Integer = 0
-        ' Hidden children do not count. The lowest visible bottom edge sets the extent.
+        ' Hidden children do not count. The lowest visible bottom edge sets the extent. Before
+        ' the form shows, every child reads as hidden, so then all of them count.
         For Each c As Control In Inside.Controls
-            If Not c.Visible Then Continue For
+            If Not c.Visible AndAlso Inside.Visible Then Continue For
             Extent = Math.Max(Extent, c.Bottom)
         Next c
 

@@ -7,10 +7,16 @@ Public Class ListBuilder
     Private Const DragFormatText As String = "ListBuilderItem"
 
     ''' <summary>
-    ''' Set just before DoDragDrop and cleared after a drop. RemoveItemByText skips it when it is
+    ''' Set at the press that may start a drag and cleared after a drop. RemoveItemByText skips it when it is
     ''' Nothing.
     ''' </summary>
     Private _dragSourceList As ListBox = Nothing
+
+    ''' <summary>
+    ''' The box of SystemInformation.DragSize around the press; the drag starts once the pointer
+    ''' leaves it, so a double-click still arrives. Empty when no drag is pending.
+    ''' </summary>
+    Private _dragFrom As Rectangle = Rectangle.Empty
 
     ' Populates both lists at once.
     Public Sub SetLists(Available As IEnumerable(Of String), Chosen As IEnumerable(Of String))
@@ -184,14 +190,23 @@ Public Class ListBuilder
         _dragSourceList = Nothing
     End Sub
 
-    ' Validates the mouse-down target and begins a drag operation.
+    ' Validates the mouse-down target and readies a drag operation.
     Private Sub BeginDragFromList(Source As ListBox, E As MouseEventArgs)
+        _dragFrom = Rectangle.Empty
         If E.Button <> MouseButtons.Left Then Return
         Dim ItemIndex As Integer = Source.IndexFromPoint(E.Location)
         If ItemIndex < 0 Then Return
         _dragSourceList = Source
+        _dragFrom = New Rectangle(E.X - SystemInformation.DragSize.Width \ 2, E.Y - SystemInformation.DragSize.Height \ 2, SystemInformation.DragSize.Width, SystemInformation.DragSize.Height)
+    End Sub
+
+    ' Begins the drag of the pressed item once the pointer has moved past the drag box.
+    Private Sub List_MouseMove(Sender As Object, E As MouseEventArgs) Handles lst_Available.MouseMove, lst_Chosen.MouseMove
+        If E.Button <> MouseButtons.Left OrElse _dragFrom.IsEmpty OrElse _dragFrom.Contains(E.Location) Then Return
+        Dim ItemIndex As Integer = _dragSourceList.IndexFromPoint(_dragFrom.X + _dragFrom.Width \ 2, _dragFrom.Y + _dragFrom.Height \ 2)
+        _dragFrom = Rectangle.Empty
         ' DoDragDrop returns only when the drag ends.
-        Source.DoDragDrop(Source.Items(ItemIndex).ToString(), DragDropEffects.Move)
+        If ItemIndex >= 0 Then _dragSourceList.DoDragDrop(_dragSourceList.Items(ItemIndex).ToString(), DragDropEffects.Move)
     End Sub
 
 #End Region
@@ -205,7 +220,7 @@ Public Class ListBuilder
         Dim Idx As Integer = Source.SelectedIndex
         Source.Items.RemoveAt(Idx)
         Target.Items.Add(Text)
-        Target.SelectedIndex = Target.Items.Count - 1
+        Target.SelectedIndex = Target.Items.IndexOf(Text)
         ' Keep the source selection nearby.
         If Source.Items.Count > 0 Then
             ' Example: removing index 4 of 5 leaves 4 entries, so index 3 is selected.

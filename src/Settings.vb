@@ -232,6 +232,7 @@ Public Class Settings : Implements IDisposable
         If Not _file.Exists Then
             ' Create file, then brand it and mark hidden; loading an empty file yields no sections.
             Using _file.Create() : End Using
+            _file.Refresh()
             ' A new file gets Hidden and System, and desktop.ini also gets ReadOnly.
             _file.Attributes = GetPostSaveAttributes(GetDefaultAttributesForNewFile())
             Exit Sub

@@ -13,6 +13,7 @@ Public Class ShadowLabel
     ''' </summary>
     Public Sub New()
         InitializeComponent()
+        TextAlign = ContentAlignment.MiddleCenter
         'Set default ForeColor to white if not already set
         If ForeColor.IsEmpty OrElse ForeColor = SystemColors.ControlText Then
             ForeColor = Color.White

@@ -18,7 +18,7 @@ Public Class Slider
         Public Property Tag As Object
         Public Property Enabled As Boolean = True
 
-        Public Sub New(Value As Integer, Optional Label As String = "",
+        Public Sub New(Value As Integer, Optional Label As String = Nothing,
                        Optional Tag As Object = Nothing, Optional Enabled As Boolean = True)
             Me.Value = Value
             Me.Label = If(Label, Value.ToString())

@@ -45,17 +45,17 @@ Public Module SuperImages
 	End Function
 
 	Public Function Crop(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-		Dim DesiredRect As New Rectangle(0, 0, CInt(DesiredHeight), CInt(DesiredWidth))
+		Dim DesiredRect As New Rectangle(0, 0, CInt(DesiredWidth), CInt(DesiredHeight))
 		Return Crop(anImage, DesiredRect)
 	End Function
 
 	Public Function Crop(ByVal anImage As Image, ByVal FromX As Short, ByVal FromY As Short, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-		Dim DesiredRect As New Rectangle(CInt(FromX), CInt(FromY), CInt(DesiredHeight), CInt(DesiredWidth))
+		Dim DesiredRect As New Rectangle(CInt(FromX), CInt(FromY), CInt(DesiredWidth), CInt(DesiredHeight))
 		Return Crop(anImage, DesiredRect)
 	End Function
 
 	Public Function Stretch(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-		Dim DesiredSize As New Size(DesiredHeight, DesiredWidth)
+		Dim DesiredSize As New Size(DesiredWidth, DesiredHeight)
 		Return Stretch(anImage, DesiredSize)
 	End Function
 
@@ -64,7 +64,7 @@ Public Module SuperImages
 	End Function
 
 	Public Function Cover(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-		Dim DesiredSize As New Size(DesiredHeight, DesiredWidth)
+		Dim DesiredSize As New Size(DesiredWidth, DesiredHeight)
 		Return Cover(anImage, DesiredSize)
 	End Function
 
@@ -79,7 +79,7 @@ Public Module SuperImages
 	End Function
 
 	Public Function Fit(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-		Dim DesiredSize As New Size(DesiredHeight, DesiredWidth)
+		Dim DesiredSize As New Size(DesiredWidth, DesiredHeight)
 		Return Fit(anImage, DesiredSize)
 	End Function
 
@@ -206,7 +206,10 @@ Public Module SuperImages
 	End Function
 
 	Public Sub SaveAsIcon(ByVal anImage As Image, ByVal TargetPathname As String)
-		anImage.Clone.Save(TargetPathname, ImageFormat.Icon)
+		' GDI+ has no icon encoder (it writes PNG bytes), so the icon is written by IconStreamWriter.
+		Using Writer As New IconStreamWriter(TargetPathname), Copy As New Bitmap(anImage)
+			Writer.Add(Copy) : Writer.Write()
+		End Using
 	End Sub
 
 	Public Sub CopyResized(ByVal aFile As IO.FileInfo, ByVal TargetPath As String, ByVal NewHeight As Short, ByVal NewWidth As Short, Optional ByVal RetainProperties As Boolean = True, Optional ByVal Stretch As Boolean = False)

@@ -601,8 +601,9 @@ Public Module VCard
 
         For Each c In Line
             ' Sizes are counted in bytes, not characters, so a multi-byte character is never split
-            ' across a fold.
-            Dim length = Encoding.UTF8.GetByteCount(c.ToString)
+            ' across a fold. A surrogate pair counts 4 bytes on its first half and none on its
+            ' second, so the pair stays together.
+            Dim length = If(Char.IsLowSurrogate(c), 0, If(Char.IsHighSurrogate(c), 4, Encoding.UTF8.GetByteCount(c.ToString)))
             If Size + length > limit Then
                 Result.Append(Current.ToString) : Result.Append(vbCrLf) : Result.Append(" ")
                 Current.Clear()
