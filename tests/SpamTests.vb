@@ -98,4 +98,12 @@ Public Class SpamTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub NewslettersAreBulkMailThatIsNoReceipt()
+        Assert.True(MailKind.Newsletter(New MailSummary With {.Bulk = True, .Subject = "Our spring collection"}))
+        Assert.False(MailKind.Newsletter(New MailSummary With {.Bulk = True, .Subject = "Your order has shipped"}))
+        Assert.False(MailKind.Newsletter(New MailSummary With {.Bulk = True, .Transactional = True, .Subject = "News"}))
+        Assert.False(MailKind.Newsletter(New MailSummary With {.Subject = "Our spring collection"}))
+    End Sub
+
 End Class
