@@ -72,7 +72,7 @@ Public Class SpamTests
     <Fact>
     Public Sub ThrowawayWeighsADomainsAgeFromTheRegistry()
         Dim Fresh = "{""events"":[{""eventAction"":""registration"",""eventDate"":""" &
-            DateTime.UtcNow.AddDays(-10).ToString("yyyy-MM-ddTHH:mm:ssZ") & """},{""eventAction"":""last changed"",""eventDate"":""2001-01-01T00:00:00Z""}]}"
+            DateTime.UtcNow.AddDays(-10).ToString("yyyy-MM-ddTHH:mm:ssZ", Globalization.CultureInfo.InvariantCulture) & """},{""eventAction"":""last changed"",""eventDate"":""2001-01-01T00:00:00Z""}]}"
         Using Server As New LocalServer(Function(P) If(P.Contains("/fresh"), Fresh,
             If(P.Contains("/old"), "{""events"":[{""eventAction"":""registration"",""eventDate"":""2001-05-01T00:00:00Z""}]}", Nothing)))
             Dim Folder = Scratch()
