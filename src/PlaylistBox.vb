@@ -115,6 +115,7 @@ Public Class PlaylistBox
         Told_()
         Spread_()
         AddHandler Sleeve.DoubleClick, Sub() FullScreen()
+        AddHandler Bar.Widened, AddressOf FullScreen
         AddHandler Bar.Pressed, AddressOf Toggle
         AddHandler Bar.Sought, AddressOf SeekTo
         AddHandler Bar.Turned, AddressOf SetLoudness
@@ -459,8 +460,9 @@ Public Class PlaylistBox
         Dim Order As New List(Of Integer)(Enumerable.Range(0, Queue.Count))
         Dim Shuffled As List(Of String)
         ' This is a Fisher-Yates shuffle of row indices. Each order is equally likely.
+        Static Dice As New Random()
         For I = Order.Count - 1 To 1 Step -1
-            Dim J = Random.Shared.Next(I + 1)
+            Dim J = Dice.Next(I + 1)
             Dim T = Order(I)
             Order(I) = Order(J)
             Order(J) = T
@@ -864,7 +866,7 @@ Public Class PlaylistBox
             If Not Unmade(Queue(Next_)) Then Exit Sub
             Dim This = Queue(Next_)
             MidiRender.RenderAsync(This).ContinueWith(Sub(Done)
-                                                          If Done.IsCompletedSuccessfully AndAlso Done.Result = "" Then _
+                                                          If Done.Status = TaskStatus.RanToCompletion AndAlso Done.Result = "" Then _
                                                               Unmakeable.Add(This)
                                                       End Sub)
         Catch ex As Exception
