@@ -2,8 +2,8 @@ Imports NAudio.Wave
 
 ''' <summary>
 ''' Maps a sample provider's channels from one speaker layout to another, speaker by speaker.
-''' A place the target lacks is folded into the nearest places it has, at -3 dB when it moves
-''' from the back or centre to the front (5.1 to stereo: L = FL + 0.71 C + 0.71 BL); the
+''' A place the target lacks is folded into the nearest places it has, at -3 dB when it is split
+''' over a pair or moved to the front (5.1 to stereo: L = FL + 0.71 C + 0.71 BL); the
 ''' low-frequency channel is dropped when the target has none.
 ''' </summary>
 Public Class ChannelMap
@@ -27,7 +27,9 @@ Public Class ChannelMap
             Dim Groups = Nearest(From(I))
             For G As Integer = 0 To Groups.Length - 1
                 If Not Groups(G).All(AddressOf Target.Has) Then Continue For
-                Dim Gain = CSng(If(G = 0, 1.0, Math.Sqrt(0.5)) / Math.Sqrt(Groups(G).Length))
+                ' A place split over a pair, or moved to the front, goes at -3 dB.
+                Dim Front = G > 0 AndAlso {Speaker.FrontLeft, Speaker.FrontRight, Speaker.FrontCenter}.Contains(Groups(G)(0))
+                Dim Gain = CSng(If(Groups(G).Length > 1 OrElse Front, Math.Sqrt(0.5), 1.0))
                 For Each Place In Groups(G)
                     Gains(I, Target.ChannelOf(Place)) += Gain
                 Next

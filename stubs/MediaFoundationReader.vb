@@ -45,17 +45,29 @@ Namespace Global.NAudio.Wave
 
         ''' <summary>Keeps a WAV reader whose samples are PCM or float; any other coding goes to ffmpeg.</summary>
         Private Sub Take(Reader As WaveFileReader, File As String, Source As Stream)
-            Dim Plain = Reader.WaveFormat
-            If TypeOf Plain Is WaveFormatExtensible Then Plain = DirectCast(Plain, WaveFormatExtensible).ToStandardWaveFormat()
-            If Plain.Encoding = WaveFormatEncoding.Pcm OrElse Plain.Encoding = WaveFormatEncoding.IeeeFloat Then
+            Dim Format = Plain(Reader.WaveFormat)
+            If Format.Encoding = WaveFormatEncoding.Pcm OrElse Format.Encoding = WaveFormatEncoding.IeeeFloat Then
                 Inner = Reader
-                Shape = Plain
+                Shape = Format
                 Return
             End If
             Reader.Dispose()
             If Source IsNot Nothing Then Source.Position = 0
             Decode(File, If(File = "", Source, Nothing))
         End Sub
+
+        ''' <summary>A WAVE_FORMAT_EXTENSIBLE format as the plain PCM or float one its sub-format names.</summary>
+        Private Shared Function Plain(Format As WaveFormat) As WaveFormat
+            If Format.Encoding <> WaveFormatEncoding.Extensible Then Return Format
+            ' The sub-format GUID begins, at byte 6 of the extra data, with the plain format tag.
+            Dim Extra = TryCast(Format, WaveFormatExtraData)?.ExtraData
+            If Extra Is Nothing OrElse Extra.Length < 8 Then Return Format
+            Select Case BitConverter.ToUInt16(Extra, 6)
+                Case 1 : Return New WaveFormat(Format.SampleRate, Format.BitsPerSample, Format.Channels)
+                Case 3 : Return WaveFormat.CreateIeeeFloatWaveFormat(Format.SampleRate, Format.Channels)
+            End Select
+            Return Format
+        End Function
 
         ''' <summary>ffmpeg decodes the file, or the stream fed to its standard input, to a float WAV.</summary>
         Private Sub Decode(File As String, Source As Stream)
@@ -80,7 +92,7 @@ Namespace Global.NAudio.Wave
                 End If
             End Using
             Inner = New WaveFileReader(Made)
-            Shape = Inner.WaveFormat
+            Shape = Plain(Inner.WaveFormat)
         End Sub
 
         Public Overrides ReadOnly Property WaveFormat As WaveFormat

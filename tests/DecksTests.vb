@@ -1,0 +1,115 @@
+Imports NAudio.Wave
+
+''' <summary>Short tones made by sox and ffmpeg, and a wait that keeps the form's messages moving.</summary>
+Friend Module Tones
+
+    Private Made As String = Nothing
+
+    ''' <summary>A tone of the given length, made once: kind is wav, ogg or mp3.</summary>
+    Function Tone(Name As String, Seconds As Double, Optional Channels As Integer = 2) As String
+        If Made Is Nothing Then Made = Scratch()
+        Dim Target = Path.Combine(Made, Name)
+        If File.Exists(Target) Then Return Target
+        Dim Length = Seconds.ToString(Globalization.CultureInfo.InvariantCulture)
+        If Target.EndsWith(".mp3") Then
+            Run("ffmpeg", $"-v error -f lavfi -i sine=f=660:d={Length} -ac {Channels} -y ""{Target}""")
+        Else
+            Run("sox", $"-n -r 44100 -c {Channels} ""{Target}"" synth {Length} sine 440 vol 0.5")
+        End If
+        Return Target
+    End Function
+
+    Private Sub Run(Tool As String, Arguments As String)
+        Using P = Process.Start(New ProcessStartInfo(Tool, Arguments) With {.UseShellExecute = False})
+            P.WaitForExit()
+            If P.ExitCode <> 0 Then Throw New InvalidOperationException(Tool & " failed: " & Arguments)
+        End Using
+    End Sub
+
+    ''' <summary>Pumps messages until the condition holds or the time runs out; gives the condition.</summary>
+    Function Until(Condition As Func(Of Boolean), Optional Seconds As Double = 6) As Boolean
+        Dim Clock = Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            If Condition() Then Return True
+            Threading.Thread.Sleep(15)
+        Loop While Clock.Elapsed.TotalSeconds < Seconds
+        Return Condition()
+    End Function
+
+End Module
+
+Public Class DecksTests
+
+    <Fact>
+    Public Sub LoadsPlaysAndEndsEachKind()
+        For Each Name In {"deck.wav", "deck.ogg", "deck.mp3"}
+            Using Player As New Decks()
+                Dim Ends As Integer = -1
+                AddHandler Player.Ended, Sub(Deck) Ends = Deck
+                Assert.True(Player.Load(1, Tone(Name, 1.0)), Name)
+                Assert.InRange(Player.Length(1), 950L, 1150L)
+                Assert.True(Player.Play(1), Name)
+                Assert.True(Player.IsPlaying(1))
+                Assert.True(Until(Function() Player.Position(1) > 200, 3), Name & " does not advance")
+                Assert.True(Until(Function() Ends = 1, 4), Name & " never ends")
+                Assert.False(Player.IsPlaying(1))
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SeeksWhileOffAndOnTheTable()
+        Using Player As New Decks()
+            Dim Ended As Boolean = False
+            AddHandler Player.Ended, Sub(Deck) Ended = True
+            Assert.True(Player.Load(0, Tone("seek.wav", 3.0)))
+            Player.Seek(0, 0.5F)
+            Assert.InRange(Player.Position(0), 1400L, 1600L)
+            Assert.True(Player.Play(0))
+            Player.Seek(0, 0.9F)
+            ' The seek on the table runs on the next read: from 2.7 s only 0.3 s is left.
+            Assert.True(Until(Function() Ended, 1.5))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RefusesAFileItCannotDecode()
+        Dim Bad = Path.Combine(Scratch(), "bad.mp3")
+        File.WriteAllText(Bad, "not audio at all")
+        Using Player As New Decks()
+            Assert.False(Player.Load(0, Bad))
+            Assert.False(Player.HasFile(0))
+            Dim Good = Tone("keep.wav", 1.0)
+            Assert.True(Player.Load(0, Good))
+            Assert.False(Player.Load(0, Bad))
+            Assert.Equal(Good, Player.FileOn(0))
+            Assert.False(Player.Load(2, Good))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FoldsSurroundToStereo()
+        ' One frame of 5.1 (FL FR FC LFE BL BR) with a level of its own in each channel.
+        Dim Frame As Single() = {0.1F, 0.2F, 0.3F, 0.4F, 0.5F, 0.6F}
+        Dim Bytes(Frame.Length * 4 - 1) As Byte
+        Buffer.BlockCopy(Frame, 0, Bytes, 0, Bytes.Length)
+        Dim Source = New RawSourceWaveStream(New MemoryStream(Bytes), WaveFormat.CreateIeeeFloatWaveFormat(48000, 6)).ToSampleProvider()
+        Dim Map As New ChannelMap(Source, Layout.Surround51, Layout.Stereo)
+        Assert.Equal(2, Map.WaveFormat.Channels)
+        Dim Out(3) As Single
+        Assert.Equal(2, Map.Read(Out, 0, 4))
+        ' Centre and back at -3 dB into their side, the low-frequency channel left out.
+        Dim Half = Math.Sqrt(0.5)
+        Assert.Equal(0.1 + 0.3 * Half + 0.5 * Half, Out(0), 4)
+        Assert.Equal(0.2 + 0.3 * Half + 0.6 * Half, Out(1), 4)
+        ' Stereo into 5.1 goes to the front pair alone; the device asks for the 5.1 mask.
+        Dim Back As New ChannelMap(New RawSourceWaveStream(New MemoryStream(Bytes, 0, 8),
+                                   WaveFormat.CreateIeeeFloatWaveFormat(48000, 2)).ToSampleProvider(), Layout.Stereo, Layout.Surround51)
+        Dim Wide(5) As Single
+        Assert.Equal(6, Back.Read(Wide, 0, 6))
+        Assert.Equal({0.1F, 0.2F, 0F, 0F, 0F, 0F}, Wide)
+        Assert.Equal(&H3F, Layout.MaskOf(ChannelMap.Format(48000, Layout.Surround51)))
+    End Sub
+
+End Class
