@@ -35,6 +35,12 @@ Public Class PlaylistTests
                 Assert.True(Box.IsPlaying)
                 Assert.True(Until(Function() Box.Elapsed > 300, 3), Box.Tracks(Row) & " does not play")
             Next
+            ' A row that cannot be decoded is passed over.
+            Dim Bad = Path.Combine(Album, "broken.mp3")
+            File.WriteAllText(Bad, "not audio")
+            Box.PlayNow({Bad, Mp3})
+            Assert.Equal(1, Box.Playing)
+            Assert.True(Box.IsPlaying)
         End Using
     End Sub
 
