@@ -1,12 +1,12 @@
 Imports NAudio.Wave
 
 ''' <summary>Short tones made by sox and ffmpeg, and a wait that keeps the form's messages moving.</summary>
-Friend Module Tones
+Friend Module Sounds
 
     Private Made As String = Nothing
 
     ''' <summary>A tone of the given length, made once: kind is wav, ogg or mp3.</summary>
-    Function Tone(Name As String, Seconds As Double, Optional Channels As Integer = 2) As String
+    Function Sounded(Name As String, Seconds As Double, Optional Channels As Integer = 2) As String
         If Made Is Nothing Then Made = Scratch()
         Dim Target = Path.Combine(Made, Name)
         If File.Exists(Target) Then Return Target
@@ -27,7 +27,7 @@ Friend Module Tones
     End Sub
 
     ''' <summary>Pumps messages until the condition holds or the time runs out; gives the condition.</summary>
-    Function Until(Condition As Func(Of Boolean), Optional Seconds As Double = 6) As Boolean
+    Function Waited(Condition As Func(Of Boolean), Optional Seconds As Double = 6) As Boolean
         Dim Clock = Stopwatch.StartNew()
         Do
             Application.DoEvents()
@@ -47,12 +47,12 @@ Public Class DecksTests
             Using Player As New Decks()
                 Dim Ends As Integer = -1
                 AddHandler Player.Ended, Sub(Deck) Ends = Deck
-                Assert.True(Player.Load(1, Tone(Name, 1.0)), Name)
+                Assert.True(Player.Load(1, Sounded(Name, 1.0)), Name)
                 Assert.InRange(Player.Length(1), 950L, 1150L)
                 Assert.True(Player.Play(1), Name)
                 Assert.True(Player.IsPlaying(1))
-                Assert.True(Until(Function() Player.Position(1) > 200, 3), Name & " does not advance")
-                Assert.True(Until(Function() Ends = 1, 4), Name & " never ends")
+                Assert.True(Waited(Function() Player.Position(1) > 200, 3), Name & " does not advance")
+                Assert.True(Waited(Function() Ends = 1, 4), Name & " never ends")
                 Assert.False(Player.IsPlaying(1))
             End Using
         Next
@@ -63,13 +63,13 @@ Public Class DecksTests
         Using Player As New Decks()
             Dim Ended As Boolean = False
             AddHandler Player.Ended, Sub(Deck) Ended = True
-            Assert.True(Player.Load(0, Tone("seek.wav", 3.0)))
+            Assert.True(Player.Load(0, Sounded("seek.wav", 3.0)))
             Player.Seek(0, 0.5F)
             Assert.InRange(Player.Position(0), 1400L, 1600L)
             Assert.True(Player.Play(0))
             Player.Seek(0, 0.9F)
             ' The seek on the table runs on the next read: from 2.7 s only 0.3 s is left.
-            Assert.True(Until(Function() Ended, 1.5))
+            Assert.True(Waited(Function() Ended, 1.5))
         End Using
     End Sub
 
@@ -80,7 +80,7 @@ Public Class DecksTests
         Using Player As New Decks()
             Assert.False(Player.Load(0, Bad))
             Assert.False(Player.HasFile(0))
-            Dim Good = Tone("keep.wav", 1.0)
+            Dim Good = Sounded("keep.wav", 1.0)
             Assert.True(Player.Load(0, Good))
             Assert.False(Player.Load(0, Bad))
             Assert.Equal(Good, Player.FileOn(0))

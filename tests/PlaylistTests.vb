@@ -14,7 +14,7 @@ Public Class PlaylistTests
     Public Sub QueuesEachWayAndPlaysEachKind()
         Dim Box As New PlaylistBox()
         Using Shown(Box, 500, 600)
-            Dim Wav = Tone("q.wav", 2), Ogg = Tone("q.ogg", 2), Mp3 = Tone("q.mp3", 2)
+            Dim Wav = Sounded("q.wav", 2), Ogg = Sounded("q.ogg", 2), Mp3 = Sounded("q.mp3", 2)
             Box.PlayNow({Wav})
             Assert.Equal(0, Box.Playing)
             Assert.True(Box.IsPlaying)
@@ -26,14 +26,14 @@ Public Class PlaylistTests
             ' A folder is scanned in the background and lands at its row.
             Dim Album = Path.GetDirectoryName(Copies(Wav, "01 Opening.wav", "02 Closing.mp3")(0))
             Box.Gather({Album}, 2)
-            Assert.True(Until(Function() Box.Tracks.Count = 6))
+            Assert.True(Waited(Function() Box.Tracks.Count = 6))
             Assert.Equal(Path.Combine(Album, "01 Opening.wav"), Box.Tracks(2))
             Assert.Equal("Opening", Box.Titles(2))
             For Each Row In {0, 4, 1}
                 Box.GoTo_(Row)
                 Assert.Equal(Row, Box.Playing)
                 Assert.True(Box.IsPlaying)
-                Assert.True(Until(Function() Box.Elapsed > 300, 3), Box.Tracks(Row) & " does not play")
+                Assert.True(Waited(Function() Box.Elapsed > 300, 3), Box.Tracks(Row) & " does not play")
             Next
             ' A row that cannot be decoded is passed over.
             Dim Bad = Path.Combine(Album, "broken.mp3")
@@ -48,7 +48,7 @@ Public Class PlaylistTests
     Public Sub TransportPlaysPausesSkipsAndNudges()
         Dim Box As New PlaylistBox()
         Using Shown(Box, 500, 600)
-            Dim Rows = Copies(Tone("t.wav", 3), "one.wav", "two.wav")
+            Dim Rows = Copies(Sounded("t.wav", 3), "one.wav", "two.wav")
             Box.PlayLast(Rows)
             Assert.False(Box.IsPlaying)
             Box.Play()
@@ -56,23 +56,23 @@ Public Class PlaylistTests
             Assert.True(Box.IsPlaying)
             Box.Pause()
             ' The pause fades out first, then the deck stops.
-            Assert.True(Until(Function() Not Box.IsPlaying, 2))
+            Assert.True(Waited(Function() Not Box.IsPlaying, 2))
             Dim Held = Box.Elapsed
             Threading.Thread.Sleep(300)
             Assert.InRange(Box.Elapsed, Held - 50, Held + 50)
             Box.Toggle()
             Assert.True(Box.IsPlaying)
             Box.Nudge(1500)
-            Assert.True(Until(Function() Box.Elapsed >= 1500, 1))
+            Assert.True(Waited(Function() Box.Elapsed >= 1500, 1))
             ' Back past the first 3 s of the first row goes to its start.
             Box.Back()
-            Assert.True(Until(Function() Box.Elapsed < 600, 1))
+            Assert.True(Waited(Function() Box.Elapsed < 600, 1))
             Box.Ahead()
             Assert.Equal(1, Box.Playing)
             Box.Back()
             Assert.Equal(0, Box.Playing)
             Box.Toggle()
-            Assert.True(Until(Function() Not Box.IsPlaying, 2))
+            Assert.True(Waited(Function() Not Box.IsPlaying, 2))
             Box.Ahead()
             Box.Ahead()
             Assert.Equal(-1, Box.Playing)
@@ -84,9 +84,9 @@ Public Class PlaylistTests
         Dim Box As New PlaylistBox()
         Using Shown(Box, 500, 600)
             Box.Join = -0.5
-            Box.PlayNow(Copies(Tone("g.wav", 1), "a.wav", "b.wav"))
+            Box.PlayNow(Copies(Sounded("g.wav", 1), "a.wav", "b.wav"))
             Dim Rested = False
-            Assert.True(Until(Function()
+            Assert.True(Waited(Function()
                                   If Box.Playing = 0 AndAlso Not Box.IsPlaying Then Rested = True
                                   Return Box.Playing = 1 AndAlso Box.IsPlaying
                               End Function, 5))
@@ -96,12 +96,12 @@ Public Class PlaylistTests
             Box.Join = 1
             Box.Fades = PlaylistBox.Crossings.Always
             Dim Clock = Stopwatch.StartNew()
-            Box.PlayNow(Copies(Tone("x.wav", 2.5), "c.wav", "d.wav"))
+            Box.PlayNow(Copies(Sounded("x.wav", 2.5), "c.wav", "d.wav"))
             Assert.True(Box.NextCued)
-            Assert.True(Until(Function() Box.Playing = 1, 4))
+            Assert.True(Waited(Function() Box.Playing = 1, 4))
             Assert.InRange(Clock.ElapsedMilliseconds, 1000L, 2300L)
             Assert.True(Box.IsPlaying)
-            Assert.True(Until(Function() Box.Playing = -1, 5))
+            Assert.True(Waited(Function() Box.Playing = -1, 5))
         End Using
     End Sub
 
@@ -109,7 +109,7 @@ Public Class PlaylistTests
     Public Sub AutoFadesAllButPartsOfOneWork()
         Dim Box As New PlaylistBox() With {.Join = 1, .Fades = PlaylistBox.Crossings.Auto}
         Using Shown(Box, 500, 600)
-            Box.PlayLast(Copies(Tone("w.wav", 1), "Suite I.wav", "Suite II.wav", "Other.wav"))
+            Box.PlayLast(Copies(Sounded("w.wav", 1), "Suite I.wav", "Suite II.wav", "Other.wav"))
             Box.CueAt(0, 0)
             Assert.Equal(0.0, Box.OverlapTo(1))
             Assert.Equal(1.0, Box.OverlapTo(2))
@@ -125,21 +125,21 @@ Public Class PlaylistTests
     Public Sub TheLastTrackStopsOrRepeats()
         Dim Box As New PlaylistBox()
         Using Shown(Box, 500, 600)
-            Dim Rows = Copies(Tone("r.wav", 1), "r1.wav", "r2.wav")
+            Dim Rows = Copies(Sounded("r.wav", 1), "r1.wav", "r2.wav")
             Box.PlayNow({Rows(0)})
-            Assert.True(Until(Function() Box.Playing = -1, 4))
+            Assert.True(Waited(Function() Box.Playing = -1, 4))
             Assert.False(Box.IsPlaying)
 
             Box.Repeat = PlaylistBox.Repeats.One
             Box.PlayNow({Rows(0)})
-            Assert.True(Until(Function() Box.Elapsed > 600, 3))
-            Assert.True(Until(Function() Box.IsPlaying AndAlso Box.Elapsed < 400, 3), "one track does not start again")
+            Assert.True(Waited(Function() Box.Elapsed > 600, 3))
+            Assert.True(Waited(Function() Box.IsPlaying AndAlso Box.Elapsed < 400, 3), "one track does not start again")
             Assert.Equal(0, Box.Playing)
 
             Box.Repeat = PlaylistBox.Repeats.All
             Box.PlayNow(Rows)
-            Assert.True(Until(Function() Box.Playing = 1, 4))
-            Assert.True(Until(Function() Box.Playing = 0, 4), "the queue does not wrap")
+            Assert.True(Waited(Function() Box.Playing = 1, 4))
+            Assert.True(Waited(Function() Box.Playing = 0, 4), "the queue does not wrap")
             Assert.True(Box.IsPlaying)
         End Using
     End Sub
@@ -148,7 +148,7 @@ Public Class PlaylistTests
     Public Sub ShufflesUndoesRemovesAndRearranges()
         Dim Box As New PlaylistBox()
         Using Shown(Box, 500, 600)
-            Dim Rows = Copies(Tone("s.wav", 2), "s1.wav", "s2.wav", "s3.wav", "s4.wav", "s5.wav", "s6.wav")
+            Dim Rows = Copies(Sounded("s.wav", 2), "s1.wav", "s2.wav", "s3.wav", "s4.wav", "s5.wav", "s6.wav")
             Box.PlayLast(Rows)
             Box.PlayAt(2)
             Box.Shuffle()
@@ -181,10 +181,10 @@ Public Class PlaylistTests
     Public Sub FollowsFilesMovedOrDeletedThroughFileChanges()
         Dim Box As New PlaylistBox()
         Using Shown(Box, 500, 600)
-            Dim Rows = Copies(Tone("f.wav", 4), "f1.wav", "f2.wav")
+            Dim Rows = Copies(Sounded("f.wav", 4), "f1.wav", "f2.wav")
             Dim Folder = Path.GetDirectoryName(Rows(0))
             Box.PlayNow(Rows)
-            Assert.True(Until(Function() Box.Elapsed > 1300, 3))
+            Assert.True(Waited(Function() Box.Elapsed > 1300, 3))
             ' The playing file is let go, moved, and picked up again where it was.
             Dim Renamed = Path.Combine(Folder, "moved.wav")
             Assert.True(FileChanges.Move(Rows(0), Renamed))
