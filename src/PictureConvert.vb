@@ -18,7 +18,7 @@ Public NotInheritable Class PictureConvert
     Public NotInheritable Class Kind
 
         Public ReadOnly Extension As String
-        Public ReadOnly Caption As String
+        Public ReadOnly Property Caption As String
         Public ReadOnly Format As MagickFormat
         Public ReadOnly Lossy As Boolean
         Public ReadOnly Aliases As String()
