@@ -140,10 +140,11 @@ Public Class FilmTests
         Dim Leave = All.OfType(Of Button)().First(Function(B) B.Text = "Cancel" OrElse B.Text = "Stop")
         Dim Encode = All.OfType(Of RadioButton)().First(Function(R) R.Text = "Re-encode as")
         Select Case Step_
-            Case 0 ' Choices: MP4, pictures re-encoded (slow enough to stop).
+            Case 0 ' Choices: MP4, pictures re-encoded as H.265 (slow enough to stop).
                 All.OfType(Of ComboBox)().First(Function(C) C.Items.Count = VideoConvert.Containers.Count).SelectedItem = VideoConvert.ContainerOf(Target)
                 If Not All.OfType(Of TextBox)().Any(Function(X) X.Text = Target) OrElse All.OfType(Of ListBox)().First().Items.Count <> 3 Then Return
                 Encode.Checked = True
+                All.OfType(Of ComboBox)().First(Function(C) C.Items.Contains("H.265")).SelectedItem = "H.265"
                 Go.PerformClick() : Step_ = 1
             Case 1 ' Running: the bar moves, then Stop.
                 If Leave.Text = "Stop" AndAlso All.OfType(Of ProgressBar)().Single().Value > 0 Then Leave.PerformClick() : Step_ = 2
