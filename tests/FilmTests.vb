@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports System.Threading
 
 ''' <summary>VideoConvert and VideoConvertDialog with Debian's ffmpeg, found through the links
 ''' ffmpeg.exe and ffprobe.exe in LocalApplicationData/Zenratro/ffmpeg (.ci/run makes them).</summary>
