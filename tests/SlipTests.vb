@@ -24,9 +24,12 @@ Public Class SlipTests
     <Fact>
     Sub FoldSectionFilledBeforeTheFormShowsFitsItsContent()
         Dim Box As New FoldBox With {.Dock = DockStyle.Fill}
-        Dim One As FoldSection = Box.AddSection("One")
-        One.Body.Controls.Add(New Button With {.Location = New Point(10, 6), .Size = New Size(80, 40)})
-        Using F As Form = Shown(Box)
+        Using F As New Form()
+            F.Controls.Add(Box)
+            Dim One As FoldSection = Box.AddSection("One")
+            One.Body.Controls.Add(New Button With {.Location = New Point(10, 6), .Size = New Size(80, 40)})
+            F.Show()
+            Application.DoEvents()
             Assert.Equal(24 + 46 + 8, One.Height)
         End Using
     End Sub

@@ -75,17 +75,16 @@ Public Class ToolTests
     End Sub
 
     <Fact>
-    Sub SystemToolsNamesTheUserAndFailsQuietlyWithoutWindows()
+    Sub SystemToolsNamesTheUserAndFailsAsTheCodeLetsThem()
         Assert.Equal(Environment.UserName, SystemTools.UserDisplayName())
         If Environment.OSVersion.Platform <> PlatformID.Unix Then Return
-        ' No user32 ExitWindowsEx/LockWorkStation here: the calls fail. Restart and shutdown get
-        ' past the shutdown privilege (advapi32 is absent too) to the same failure.
-        For Each Call_ As Func(Of Boolean) In {Function() SystemTools.LockWorkstation(), Function() SystemTools.SignOutUser(),
-                                               Function() SystemTools.RestartComputer(), Function() SystemTools.ShutDownComputer(True)}
-            Dim Failed As Exception = Record.Exception(Sub() Assert.False(Call_()))
-            If Failed IsNot Nothing Then Assert.True(TypeOf Failed Is EntryPointNotFoundException OrElse TypeOf Failed Is DllNotFoundException, Failed.ToString())
-            If Failed IsNot Nothing Then Assert.DoesNotContain("advapi32", Failed.Message)
+        ' Mono's user32 lacks LockWorkStation and ExitWindowsEx: the calls throw as the code lets
+        ' them. Restart and shutdown get past the shutdown privilege (no advapi32) to that point.
+        Assert.StartsWith("LockWorkStation", Assert.Throws(Of EntryPointNotFoundException)(Sub() SystemTools.LockWorkstation()).Message)
+        For Each Call_ As Action In {Sub() SystemTools.SignOutUser(), Sub() SystemTools.RestartComputer(), Sub() SystemTools.ShutDownComputer(True)}
+            Assert.StartsWith("ExitWindowsEx", Assert.Throws(Of EntryPointNotFoundException)(Call_).Message)
         Next
+        Assert.False(SystemTools.StartExplorerShell())
     End Sub
 
     <Fact>
