@@ -7,8 +7,8 @@ Public Class ListBuilder
     Private Const DragFormatText As String = "ListBuilderItem"
 
     ''' <summary>
-    ''' Set at the press that may start a drag and cleared after a drop. RemoveItemByText skips it when it is
-    ''' Nothing.
+    ''' Set at the press that may start a drag and cleared after a drop. RemoveItemByText skips
+    ''' it when it is Nothing.
     ''' </summary>
     Private _dragSourceList As ListBox = Nothing
 
