@@ -33,10 +33,10 @@ Public Class FontListbox
         MyFonts = fonts
         lst_Fonts.Items.Clear()
         For Each Font As FontFileInfo In fonts
-            ' Each available style adds its own entry holding the same font object, so a font with
-            ' no styles is not listed.
+            ' Each available style adds its own entry for that style, so a font with no styles is
+            ' not listed.
             For Each style In Font.AvailableStyles
-                lst_Fonts.Items(lst_Fonts.Items.Add(Font)).tag = style
+                lst_Fonts.Items(lst_Fonts.Items.Add(New FontFileInfo(Font.FullPath, style))).tag = style
             Next
         Next
 

@@ -25,13 +25,15 @@ Public NotInheritable Class PrivateFonts
             If Not File.Exists(FullPath) Then Return Nothing
 
             Dim Before As Integer = Loaded.Families.Length
+            Dim Names As String() = Loaded.Families.Select(Function(F) F.Name).ToArray()
             Loaded.AddFontFile(FullPath)
 
             ' If the family count did not grow, no new family can be picked out. Otherwise the
-            ' added family is taken to be the last entry.
+            ' added family is the one with a new name (the order differs between GDI+ builds),
+            ' else a same-named one.
             If Loaded.Families.Length <= Before Then Return Nothing
 
-            Dim Fam As FontFamily = Loaded.Families(Loaded.Families.Length - 1)
+            Dim Fam As FontFamily = If(Loaded.Families.FirstOrDefault(Function(F) Not Names.Contains(F.Name)), Loaded.Families(Loaded.Families.Length - 1))
             Known(FullPath) = Fam
             Return Fam
         Catch Ex As Exception

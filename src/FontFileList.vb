@@ -1,0 +1,6 @@
+''' <summary>
+''' The font files FontListbox.LoadFonts lists.
+''' </summary>
+Public Class FontFileList
+    Inherits List(Of FontFileInfo)
+End Class
