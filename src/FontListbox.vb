@@ -48,7 +48,16 @@ Public Class FontListbox
         End Get
     End Property
 
+    Private DragFrom As Rectangle
+
     Private Sub lst_Fonts_MouseDown(sender As Object, e As MouseEventArgs) Handles lst_Fonts.MouseDown
+        ' The drag starts only once the pointer leaves this box with the button held, so a plain
+        ' click still selects (a drag begun here swallows the click and its selection).
+        DragFrom = New Rectangle(e.Location - New Size(SystemInformation.DragSize.Width \ 2, SystemInformation.DragSize.Height \ 2), SystemInformation.DragSize)
+    End Sub
+
+    Private Sub lst_Fonts_MouseMove(sender As Object, e As MouseEventArgs) Handles lst_Fonts.MouseMove
+        If e.Button <> MouseButtons.Left OrElse DragFrom.Contains(e.Location) Then Exit Sub
         ' 1. Identify what was clicked
         Dim index As Integer = lst_Fonts.SelectedIndex
 

@@ -20,9 +20,15 @@ Public Class FontFolderTests
             Dim List = CType(Box.Controls(0), ListBox)
             Assert.Equal(Fonts.Sum(Function(I) I.AvailableStyles.Count), List.Items.Count)
             Dim BoldAt = Fonts(0).AvailableStyles.IndexOf(FontStyle.Bold)
-            List.SelectedIndex = BoldAt
-            List.SelectedIndex = 0
-            Application.DoEvents()
+            ' Real clicks through X: a drag begun on the press would swallow the selection.
+            For Each Index In {BoldAt, 0}
+                Dim At = List.PointToScreen(List.GetItemRectangle(Index).Location + New Size(20, 20))
+                Process.Start("xdotool", $"mousemove {At.X} {At.Y} click 1").WaitForExit()
+                Dim Seen = Picked.Count, Clock = Stopwatch.StartNew()
+                While Picked.Count = Seen AndAlso Clock.ElapsedMilliseconds < 3000
+                    Application.DoEvents()
+                End While
+            Next
             Assert.Equal({Tuple.Create("DejaVu Sans", FontStyle.Bold), Tuple.Create("DejaVu Sans", Fonts(0).AvailableStyles(0))}, Picked.ToArray())
             Dim Row As FontFileInfo = List.Items(BoldAt)
             Using Preview = Row.GetPreviewFont(14, Row.FontStyle)
