@@ -33,10 +33,10 @@ Public Class FontListbox
         MyFonts = fonts
         lst_Fonts.Items.Clear()
         For Each Font As FontFileInfo In fonts
-            ' Each available style adds its own entry holding the same font object, so a font with
-            ' no styles is not listed.
+            ' Each available style adds its own entry for that style, so a font with no styles is
+            ' not listed.
             For Each style In Font.AvailableStyles
-                lst_Fonts.Items(lst_Fonts.Items.Add(Font)).tag = style
+                lst_Fonts.Items(lst_Fonts.Items.Add(New FontFileInfo(Font.FullPath, style))).tag = style
             Next
         Next
 
@@ -48,7 +48,16 @@ Public Class FontListbox
         End Get
     End Property
 
+    Private DragFrom As Rectangle
+
     Private Sub lst_Fonts_MouseDown(sender As Object, e As MouseEventArgs) Handles lst_Fonts.MouseDown
+        ' The drag starts only once the pointer leaves this box with the button held, so a plain
+        ' click still selects (a drag begun here swallows the click and its selection).
+        DragFrom = New Rectangle(e.Location - New Size(SystemInformation.DragSize.Width \ 2, SystemInformation.DragSize.Height \ 2), SystemInformation.DragSize)
+    End Sub
+
+    Private Sub lst_Fonts_MouseMove(sender As Object, e As MouseEventArgs) Handles lst_Fonts.MouseMove
+        If e.Button <> MouseButtons.Left OrElse DragFrom.Contains(e.Location) Then Exit Sub
         ' 1. Identify what was clicked
         Dim index As Integer = lst_Fonts.SelectedIndex
 
