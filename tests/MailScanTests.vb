@@ -2,12 +2,12 @@ Imports System.Threading
 
 Public Class MailScanTests
 
-    Private Shared ReadOnly Plain As String = Message("Ann Stranger <ann@strangers.example>", "Lunch next week")
-    Private Shared ReadOnly Letter As String = Message("Weekly News <news@weekly.example>", "This week in gardening",
+    Private Shared ReadOnly Plain As String = Pop3Server.Mail("Ann Stranger <ann@strangers.example>", "Lunch next week")
+    Private Shared ReadOnly Letter As String = Pop3Server.Mail("Weekly News <news@weekly.example>", "This week in gardening",
         "List-Unsubscribe: <mailto:leave@weekly.example>" & vbLf & "Precedence: bulk" & vbLf)
-    Private Shared ReadOnly Lookalike As String = Message("PayPal Service <service@paypa1.com>", "Your account is on hold")
+    Private Shared ReadOnly Lookalike As String = Pop3Server.Mail("PayPal Service <service@paypa1.com>", "Your account is on hold").Replace("Hello,", "Pay the fee to 1BvBMSEYstWetqTFn5Au4m4GFg7xJaNVN2 today.")
     Private Shared ReadOnly OldLetter As String = Letter.Replace("14 Dec 2026", "7 Dec 2026").Replace("@test.example>", "@old.example>")
-    Private Shared ReadOnly Friendly As String = Message("Bob Known <bob@friends.example>", "Photos from Saturday")
+    Private Shared ReadOnly Friendly As String = Pop3Server.Mail("Bob Known <bob@friends.example>", "Photos from Saturday")
 
     ''' <summary>A mailbox on the test server with MyContacts.vcf (Bob) beside it.</summary>
     Private Shared Function Opened(Optional Secret As String = Pop3Server.Password) As Mailbox
@@ -35,7 +35,8 @@ Public Class MailScanTests
             Dim Said As New List(Of String)
             Dim Report As ScanReport = Scanner(Box).Check(AddressOf Said.Add)
             Assert.True(Report.Ok, Report.Trouble)
-            Assert.Equal({4, 4, 1, 1, 1}, {Report.Found, Report.Stored, Report.Strangers, Report.Newsletters, Report.Scams})
+            ' The lookalike sender scores below SpamAt on its headers; its body, read when it is judged again, sends it to Spam.
+            Assert.Equal({4, 4, 2, 1, 0, 1}, {Report.Found, Report.Stored, Report.Strangers, Report.Newsletters, Report.Scams, Report.Sorted.Spammed})
             Assert.Contains("Lunch next week", Stored(Box, MailBasket.Unknown).Single())
             Assert.Contains("gardening", Stored(Box, MailBasket.Newsletters).Single())
             Assert.Contains("paypa1.com", Stored(Box, MailBasket.Spam).Single())
@@ -43,6 +44,7 @@ Public Class MailScanTests
             Assert.StartsWith("4 new messages collected", Said.Last())
             Dim Row As MailRow = Box.Index.Rows(MailBasket.Spam, "").Single()
             Assert.True(Row.Present AndAlso Row.SpamScore > 0 AndAlso Row.ServerUid <> "")
+            Assert.Contains("paypal.com", Row.SpamReason)
             Dim Again As ScanReport = Scanner(Box).Check()
             Assert.True(Again.Ok, Again.Trouble)
             Assert.Equal({0, 0}, {Again.Found, Again.Stored})

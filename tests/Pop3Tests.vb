@@ -1,14 +1,14 @@
 Imports System.Net.Sockets
 
 ''' <summary>The tests' POP3 server (dovecot, tests/dovecot): started when not running, its one maildir filled by the tests.</summary>
-Friend Module Pop3Server
+Friend NotInheritable Class Pop3Server
 
     Friend Const Port As Integer = 11110
     Friend Const User As String = "fenrevel"
     Friend Const Password As String = "letmein"
     Private Const Maildir As String = "/tmp/fenrevel-pop3/mail/fenrevel"
 
-    Private Function Listening() As Boolean
+    Private Shared Function Listening() As Boolean
         Try
             Using Probe As New TcpClient("127.0.0.1", Port)
                 Return True
@@ -19,7 +19,7 @@ Friend Module Pop3Server
     End Function
 
     ''' <summary>Starts dovecot by tests/dovecot/start.sh unless it listens already.</summary>
-    Friend Sub Ensure()
+    Friend Shared Sub Ensure()
         If Listening() Then Return
         Dim Dir As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
         While Dir IsNot Nothing AndAlso Not File.Exists(Path.Combine(Dir.FullName, "dovecot", "start.sh"))
@@ -32,7 +32,7 @@ Friend Module Pop3Server
     End Sub
 
     ''' <summary>Empties the server's mailbox and puts these messages in it, in order; gives their file names.</summary>
-    Friend Function Fill(ParamArray Messages As String()) As List(Of String)
+    Friend Shared Function Fill(ParamArray Messages As String()) As List(Of String)
         Ensure()
         For Each Old As String In Directory.GetFiles(Path.Combine(Maildir, "new")).Concat(Directory.GetFiles(Path.Combine(Maildir, "cur")))
             File.Delete(Old)
@@ -48,20 +48,20 @@ Friend Module Pop3Server
     End Function
 
     ''' <summary>Takes a message away from the server behind its back.</summary>
-    Friend Sub Vanish(Name As String)
+    Friend Shared Sub Vanish(Name As String)
         For Each Found As String In Directory.GetFiles(Maildir, Name & "*", SearchOption.AllDirectories)
             File.Delete(Found)
         Next
     End Sub
 
-    Friend Function Message(From As String, Subject As String, Optional Extra As String = "") As String
+    Friend Shared Function Mail(From As String, Subject As String, Optional Extra As String = "") As String
         Return "From: " & From & vbLf & "To: Me <fenrevel@mail.example>" & vbLf & "Subject: " & Subject & vbLf &
             "Date: Mon, 14 Dec 2026 09:00:00 +0000" & vbLf & "Message-ID: <" & Guid.NewGuid().ToString("N") & "@test.example>" & vbLf &
             Extra & "Content-Type: text/plain; charset=utf-8" & vbLf & vbLf & "Hello, this is " & Subject & "." & vbLf
     End Function
 
     ''' <summary>A saved mailbox in a new folder, pointed at the test server, with its password kept.</summary>
-    Friend Function Account(Optional Secret As String = Password) As MailAccount
+    Friend Shared Function Account(Optional Secret As String = Password) As MailAccount
         Dim Made As New MailAccount(Path.Combine(Scratch(), "Mail")) With {
             .Host = "127.0.0.1", .Port = Port, .Ssl = False, .Username = User, .Address = "fenrevel@mail.example",
             .SpamAge = False, .SpamFeeds = False}
@@ -70,13 +70,13 @@ Friend Module Pop3Server
         Return MailAccount.Read(Made.Root)
     End Function
 
-End Module
+End Class
 
 Public Class Pop3Tests
 
     <Fact>
     Public Sub TransportListsSummarizesCollectsAndRemoves()
-        Pop3Server.Fill(Message("Ann <ann@one.example>", "First"), Message("Bob <bob@two.example>", "Second"))
+        Pop3Server.Fill(Pop3Server.Mail("Ann <ann@one.example>", "First"), Pop3Server.Mail("Bob <bob@two.example>", "Second"))
         Dim Port As IMailPort = Pop3Server.Account().Opened()
         Dim Uids As HashSet(Of String) = Port.Uids()
         Assert.Equal(2, Uids.Count)
@@ -100,7 +100,7 @@ Public Class Pop3Tests
 
     <Fact>
     Public Sub MarksTakeEffectOnlyWhenTheSessionEndsCleanly()
-        Pop3Server.Fill(Message("Ann <ann@one.example>", "First"), Message("Bob <bob@two.example>", "Second"))
+        Pop3Server.Fill(Pop3Server.Mail("Ann <ann@one.example>", "First"), Pop3Server.Mail("Bob <bob@two.example>", "Second"))
         Dim Port As IMailPort = Pop3Server.Account().Opened()
         Dim First As String = Port.Summaries(Nothing)(0).Uid
         ' Outside a session nothing can be marked.
