@@ -109,9 +109,9 @@ Public Class MailIndex
         Return New HashSet(Of String)((From R In Read("WHERE ServerUid <> '' AND ServerState IN (@0, @1)", HostState.Asked, HostState.Gone) Select R.ServerUid), StringComparer.Ordinal)
     End Function
 
-    ''' <summary>The uids of messages collected here, stored or since cleared away.</summary>
+    ''' <summary>The uids of messages once stored here, whether their copy is still here or not.</summary>
     Friend Function Collected() As HashSet(Of String)
-        Return New HashSet(Of String)((From R In Read("WHERE ServerUid <> '' AND (Present <> 0 OR (Flags & @0) <> 0)", MailMark.Cleared) Select R.ServerUid), StringComparer.Ordinal)
+        Return New HashSet(Of String)((From R In Read("WHERE ServerUid <> '' AND Sha <> ''") Select R.ServerUid), StringComparer.Ordinal)
     End Function
 
     Public Function Setting(Key As String) As String

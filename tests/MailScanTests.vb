@@ -89,14 +89,16 @@ Public Class MailScanTests
             Assert.Contains("3 messages already collected would be taken off the host.", MailScan.Summed(Preview))
             Dim Port As IMailPort = Box.Account.Opened()
             Assert.Equal(3, Port.Uids().Count)
-            ' A stored copy that changed since it was collected keeps its message on the host.
+            ' A stored copy changed or gone since it was collected keeps its message on the host, and is not fetched again.
             File.AppendAllText(Path.Combine(Box.Root, Box.Index.Rows(MailBasket.Inbox, "").Single().Path), "edited")
+            File.Delete(Path.Combine(Box.Root, Box.Index.Rows(MailBasket.Unknown, "").Single().Path))
             Scan.Sweeping = SweepMode.Live
             Dim Live As ScanReport = Scan.Check()
-            Assert.Equal({2, 1}, {Live.Sweep.Asked, Live.Sweep.KeptFor("changed")})
-            Assert.Equal(1, Port.Uids().Count)
+            Assert.Equal({0, 1, 1, 1}, {Live.Found, Live.Sweep.Asked, Live.Sweep.KeptFor("changed"), Live.Sweep.KeptFor("missing")})
+            Assert.Contains("2 were left on the host: it is not safely the same here.", MailScan.Summed(Live))
+            Assert.Equal(2, Port.Uids().Count)
             Dim After As ScanReport = Scan.Check()
-            Assert.Equal({0, 2, 0}, {After.Found, After.Sweep.Confirmed, After.Sweep.Asked})
+            Assert.Equal({0, 1, 0}, {After.Found, After.Sweep.Confirmed, After.Sweep.Asked})
         End Using
     End Sub
 
