@@ -120,20 +120,31 @@ Public Class FilmTests
         Dim T As New System.Windows.Forms.Timer With {.Interval = 100}
         AddHandler T.Tick, AddressOf Answer
         T.Start()
+        ' As in a program's Application.Run, the dialog's awaits come back on its own thread.
+        Dim Was = Threading.SynchronizationContext.Current
+        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
         Dim Written = VideoConvertDialog.Ask(Nothing, Source)
+        Threading.SynchronizationContext.SetSynchronizationContext(Was)
         T.Stop()
+        Assert.Equal("", Said)
         Assert.True(Stopped)
         Assert.Equal(3, Step_)
         Assert.True(Written)
         Assert.Equal("h264", VideoConvert.Describe(Target).Video.Single().Codec)
     End Sub
 
-    Private Stopped As Boolean, Step_ As Integer, Began As DateTime, Target As String
+    Private Stopped As Boolean, Step_ As Integer, Began As DateTime, Target As String, Said As String = ""
 
     ''' <summary>Answers the dialog: choices, Convert, Stop, then Convert again.</summary>
     Private Sub Answer(ByVal sender As Object, ByVal e As EventArgs)
         Dim D = Application.OpenForms.OfType(Of VideoConvertDialog)().FirstOrDefault()
         If D Is Nothing Then Return
+        ' A message over the dialog is noted and answered, and the test ends in time, not hangs.
+        For Each F In Application.OpenForms.Cast(Of Form)().Where(Function(X) X IsNot D AndAlso X.Modal).ToList()
+            Said &= F.Text & ": " & String.Join(" ", Every(F).Select(Function(C) C.Text)) & vbLf
+            Every(F).OfType(Of Button)().First().PerformClick()
+        Next
+        If (DateTime.Now - Began).TotalSeconds > 150 Then D.Close() : Return
         Dim All = Every(D)
         Dim Go = All.OfType(Of Button)().First(Function(B) B.Text = "Convert")
         Dim Leave = All.OfType(Of Button)().First(Function(B) B.Text = "Cancel" OrElse B.Text = "Stop")
@@ -153,7 +164,6 @@ Public Class FilmTests
                 All.OfType(Of RadioButton)().First(Function(R) R.Text = "Copy").Checked = True
                 Go.PerformClick() : Step_ = 3
         End Select
-        If (DateTime.Now - Began).TotalSeconds > 120 Then D.Close()
     End Sub
 
     Private Shared Function Every(ByVal Root As Control) As List(Of Control)
