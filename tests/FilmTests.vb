@@ -120,9 +120,10 @@ Public Class FilmTests
         Dim T As New System.Windows.Forms.Timer With {.Interval = 100}
         AddHandler T.Tick, AddressOf Answer
         T.Start()
-        ' As in a program's Application.Run, the dialog's awaits come back on its own thread.
+        ' As in a program's Application.Run, the dialog's awaits come back on its own thread
+        ' (Mono's WindowsFormsSynchronizationContext posts to the first thread that made one).
         Dim Was = Threading.SynchronizationContext.Current
-        Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        Threading.SynchronizationContext.SetSynchronizationContext(New OnThisThread())
         Dim Written = VideoConvertDialog.Ask(Nothing, Source)
         Threading.SynchronizationContext.SetSynchronizationContext(Was)
         T.Stop()
@@ -132,6 +133,16 @@ Public Class FilmTests
         Assert.True(Written)
         Assert.Equal("h264", VideoConvert.Describe(Target).Video.Single().Codec)
     End Sub
+
+    Private Class OnThisThread : Inherits Threading.SynchronizationContext
+        Private ReadOnly Pump As New Control()
+        Sub New()
+            Pump.CreateControl()
+        End Sub
+        Public Overrides Sub Post(ByVal Work As Threading.SendOrPostCallback, ByVal State As Object)
+            Pump.BeginInvoke(Work, State)
+        End Sub
+    End Class
 
     Private Stopped As Boolean, Step_ As Integer, Began As DateTime, Target As String, Said As String = ""
 
