@@ -120,12 +120,15 @@ Public Class FilmTests
         Dim T As New System.Windows.Forms.Timer With {.Interval = 100}
         AddHandler T.Tick, AddressOf Answer
         T.Start()
-        ' As in a program's Application.Run, the dialog's awaits come back on its own thread
-        ' (Mono's WindowsFormsSynchronizationContext posts to the first thread that made one).
+        ' As in a program's Application.Run, the dialog's awaits come back on its own thread.
+        ' Mono's WindowsFormsSynchronizationContext, which each new control installs, posts to
+        ' the first thread that made one, and tests run on several threads: so one that posts here.
         Dim Was = Threading.SynchronizationContext.Current
+        WindowsFormsSynchronizationContext.AutoInstall = False
         Threading.SynchronizationContext.SetSynchronizationContext(New OnThisThread())
         Dim Written = VideoConvertDialog.Ask(Nothing, Source)
         Threading.SynchronizationContext.SetSynchronizationContext(Was)
+        WindowsFormsSynchronizationContext.AutoInstall = True
         T.Stop()
         Assert.Equal("", Said)
         Assert.True(Stopped)
