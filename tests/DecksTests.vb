@@ -1,6 +1,6 @@
 Imports NAudio.Wave
 
-''' <summary>Short tones made by sox and ffmpeg, and a wait that keeps the form's messages moving.</summary>
+''' <summary>Short tones made by sox and ffmpeg.</summary>
 Friend Module Sounds
 
     Private Made As String = Nothing
@@ -26,16 +26,6 @@ Friend Module Sounds
         End Using
     End Sub
 
-    ''' <summary>Pumps messages until the condition holds or the time runs out; gives the condition.</summary>
-    Function Waited(Condition As Func(Of Boolean), Optional Seconds As Double = 6) As Boolean
-        Dim Clock = Stopwatch.StartNew()
-        Do
-            Application.DoEvents()
-            If Condition() Then Return True
-            Threading.Thread.Sleep(15)
-        Loop While Clock.Elapsed.TotalSeconds < Seconds
-        Return Condition()
-    End Function
 
 End Module
 
@@ -51,8 +41,8 @@ Public Class DecksTests
                 Assert.InRange(Player.Length(1), 950L, 1150L)
                 Assert.True(Player.Play(1), Name)
                 Assert.True(Player.IsPlaying(1))
-                Assert.True(Waited(Function() Player.Position(1) > 200, 3), Name & " does not advance")
-                Assert.True(Waited(Function() Ends = 1, 4), Name & " never ends")
+                Assert.True(Until(Function() Player.Position(1) > 200, 3000), Name & " does not advance")
+                Assert.True(Until(Function() Ends = 1, 4000), Name & " never ends")
                 Assert.False(Player.IsPlaying(1))
             End Using
         Next
@@ -69,7 +59,7 @@ Public Class DecksTests
             Assert.True(Player.Play(0))
             Player.Seek(0, 0.9F)
             ' The seek on the table runs on the next read: from 2.7 s only 0.3 s is left.
-            Assert.True(Waited(Function() Ended, 1.5))
+            Assert.True(Until(Function() Ended, 1500))
         End Using
     End Sub
 

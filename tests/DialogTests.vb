@@ -28,14 +28,6 @@ Public Class DialogTests
         Return T
     End Function
 
-    Private Shared Function Every(ByVal Root As Control) As List(Of Control)
-        Dim Found As New List(Of Control)
-        For Each C As Control In Root.Controls
-            Found.Add(C) : Found.AddRange(Every(C))
-        Next
-        Return Found
-    End Function
-
     <Fact>
     Sub MessagesTakeTheUsersAnswer()
         Using Answer("Yes")

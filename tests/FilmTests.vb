@@ -179,13 +179,4 @@ Public Class FilmTests
                 Go.PerformClick() : Step_ = 3
         End Select
     End Sub
-
-    Private Shared Function Every(ByVal Root As Control) As List(Of Control)
-        Dim Found As New List(Of Control)
-        For Each C As Control In Root.Controls
-            Found.Add(C) : Found.AddRange(Every(C))
-        Next
-        Return Found
-    End Function
-
 End Class

@@ -1,16 +1,5 @@
 Public Class MediaTests
 
-    ''' <summary>Pumps the form's events until the test holds or Ms pass.</summary>
-    Friend Shared Function Until(ByVal Test As Func(Of Boolean), Optional ByVal Ms As Integer = 8000) As Boolean
-        Dim Watch As Stopwatch = Stopwatch.StartNew()
-        Do
-            Application.DoEvents()
-            If Test() Then Return True
-            Threading.Thread.Sleep(20)
-        Loop While Watch.ElapsedMilliseconds < Ms
-        Return False
-    End Function
-
     ''' <summary>A 20 s test film with a tone and a subtitle file beside it, made by ffmpeg.</summary>
     Private Shared Function Film(ByVal Folder As String) As String
         Dim Clip As String = Path.Combine(Folder, "clip.mp4")

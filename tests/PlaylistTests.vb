@@ -26,14 +26,14 @@ Public Class PlaylistTests
             ' A folder is scanned in the background and lands at its row.
             Dim Album = Path.GetDirectoryName(Copies(Wav, "01 Opening.wav", "02 Closing.mp3")(0))
             Box.Gather({Album}, 2)
-            Assert.True(Waited(Function() Box.Tracks.Count = 6))
+            Assert.True(Until(Function() Box.Tracks.Count = 6, 6000))
             Assert.Equal(Path.Combine(Album, "01 Opening.wav"), Box.Tracks(2))
             Assert.Equal("Opening", Box.Titles(2))
             For Each Row In {0, 4, 1}
                 Box.GoTo_(Row)
                 Assert.Equal(Row, Box.Playing)
                 Assert.True(Box.IsPlaying)
-                Assert.True(Waited(Function() Box.Elapsed > 300, 3), Box.Tracks(Row) & " does not play")
+                Assert.True(Until(Function() Box.Elapsed > 300, 3000), Box.Tracks(Row) & " does not play")
             Next
             ' A row that cannot be decoded is passed over.
             Dim Bad = Path.Combine(Album, "broken.mp3")
@@ -56,23 +56,23 @@ Public Class PlaylistTests
             Assert.True(Box.IsPlaying)
             Box.Pause()
             ' The pause fades out first, then the deck stops.
-            Assert.True(Waited(Function() Not Box.IsPlaying, 2))
+            Assert.True(Until(Function() Not Box.IsPlaying, 2000))
             Dim Held = Box.Elapsed
             Threading.Thread.Sleep(300)
             Assert.InRange(Box.Elapsed, Held - 50, Held + 50)
             Box.Toggle()
             Assert.True(Box.IsPlaying)
             Box.Nudge(1500)
-            Assert.True(Waited(Function() Box.Elapsed >= 1500, 1))
+            Assert.True(Until(Function() Box.Elapsed >= 1500, 1000))
             ' Back past the first 3 s of the first row goes to its start.
             Box.Back()
-            Assert.True(Waited(Function() Box.Elapsed < 600, 1))
+            Assert.True(Until(Function() Box.Elapsed < 600, 1000))
             Box.Ahead()
             Assert.Equal(1, Box.Playing)
             Box.Back()
             Assert.Equal(0, Box.Playing)
             Box.Toggle()
-            Assert.True(Waited(Function() Not Box.IsPlaying, 2))
+            Assert.True(Until(Function() Not Box.IsPlaying, 2000))
             Box.Ahead()
             Box.Ahead()
             Assert.Equal(-1, Box.Playing)
@@ -86,10 +86,10 @@ Public Class PlaylistTests
             Box.Join = -0.5
             Box.PlayNow(Copies(Sounded("g.wav", 1), "a.wav", "b.wav"))
             Dim Rested = False
-            Assert.True(Waited(Function()
+            Assert.True(Until(Function()
                                   If Box.Playing = 0 AndAlso Not Box.IsPlaying Then Rested = True
                                   Return Box.Playing = 1 AndAlso Box.IsPlaying
-                              End Function, 5))
+                              End Function, 5000))
             Assert.True(Rested, "no gap between the tracks")
 
             ' A 1 s cross-fade starts the second 2.5 s track a second before the first ends.
@@ -98,10 +98,10 @@ Public Class PlaylistTests
             Dim Clock = Stopwatch.StartNew()
             Box.PlayNow(Copies(Sounded("x.wav", 2.5), "c.wav", "d.wav"))
             Assert.True(Box.NextCued)
-            Assert.True(Waited(Function() Box.Playing = 1, 4))
+            Assert.True(Until(Function() Box.Playing = 1, 4000))
             Assert.InRange(Clock.ElapsedMilliseconds, 1000L, 2300L)
             Assert.True(Box.IsPlaying)
-            Assert.True(Waited(Function() Box.Playing = -1, 5))
+            Assert.True(Until(Function() Box.Playing = -1, 5000))
         End Using
     End Sub
 
@@ -127,19 +127,19 @@ Public Class PlaylistTests
         Using Shown(Box, 500, 600)
             Dim Rows = Copies(Sounded("r.wav", 1), "r1.wav", "r2.wav")
             Box.PlayNow({Rows(0)})
-            Assert.True(Waited(Function() Box.Playing = -1, 4))
+            Assert.True(Until(Function() Box.Playing = -1, 4000))
             Assert.False(Box.IsPlaying)
 
             Box.Repeat = PlaylistBox.Repeats.One
             Box.PlayNow({Rows(0)})
-            Assert.True(Waited(Function() Box.Elapsed > 600, 3))
-            Assert.True(Waited(Function() Box.IsPlaying AndAlso Box.Elapsed < 400, 3), "one track does not start again")
+            Assert.True(Until(Function() Box.Elapsed > 600, 3000))
+            Assert.True(Until(Function() Box.IsPlaying AndAlso Box.Elapsed < 400, 3000), "one track does not start again")
             Assert.Equal(0, Box.Playing)
 
             Box.Repeat = PlaylistBox.Repeats.All
             Box.PlayNow(Rows)
-            Assert.True(Waited(Function() Box.Playing = 1, 4))
-            Assert.True(Waited(Function() Box.Playing = 0, 4), "the queue does not wrap")
+            Assert.True(Until(Function() Box.Playing = 1, 4000))
+            Assert.True(Until(Function() Box.Playing = 0, 4000), "the queue does not wrap")
             Assert.True(Box.IsPlaying)
         End Using
     End Sub
@@ -184,7 +184,7 @@ Public Class PlaylistTests
             Dim Rows = Copies(Sounded("f.wav", 4), "f1.wav", "f2.wav")
             Dim Folder = Path.GetDirectoryName(Rows(0))
             Box.PlayNow(Rows)
-            Assert.True(Waited(Function() Box.Elapsed > 1300, 3))
+            Assert.True(Until(Function() Box.Elapsed > 1300, 3000))
             ' The playing file is let go, moved, and picked up again where it was.
             Dim Renamed = Path.Combine(Folder, "moved.wav")
             Assert.True(FileChanges.Move(Rows(0), Renamed))

@@ -1,15 +1,5 @@
 Public Class PreviewTests
 
-    ''' <summary>Pumps the form's events until Done holds (the preview is made on a task), at most Most ms.</summary>
-    Private Shared Function Settled(ByVal Done As Func(Of Boolean), Optional ByVal Most As Integer = 5000) As Boolean
-        Dim Clock = Stopwatch.StartNew()
-        While Not Done() AndAlso Clock.ElapsedMilliseconds < Most
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        End While
-        Return Done()
-    End Function
-
     <Fact>
     Sub PreviewBoxPresentsTextPictureAndAlbumArtThenClears()
         Dim Dir = Scratch()
@@ -29,16 +19,16 @@ Public Class PreviewTests
                         End Function}
         Using Shown(Box)
             Box.Present(Notes)
-            Assert.True(Settled(Function() Box.Showing <> ""))
+            Assert.True(Until(Function() Box.Showing <> "", 5000))
             Assert.StartsWith("First line", Box.Showing)
             Assert.Equal("notes.txt", Box.Caption)
 
             Box.Present(Photo)
             Assert.Equal("", Box.Showing)
-            Assert.True(Settled(Function() Box.HasPicture))
+            Assert.True(Until(Function() Box.HasPicture, 5000))
             Box.Present(Song)
             Assert.False(Box.HasPicture)
-            Assert.True(Settled(Function() Box.HasPicture))
+            Assert.True(Until(Function() Box.HasPicture, 5000))
             Assert.False(Box.Refused)
             Assert.Equal({Photo, Cover}, Asked.ToArray())
 
@@ -65,18 +55,18 @@ Public Class PreviewTests
             ' A music file in a folder with no cover asks for the file itself; no picture comes back.
             Box.Present(Song)
             Assert.False(Box.Refused)
-            Assert.True(Settled(Function() Box.Refused))
+            Assert.True(Until(Function() Box.Refused, 5000))
             Assert.Equal({Song}, Asked.ToArray())
 
             Box.Present(Path.Combine(Dir, "plans.secret"))
             Assert.True(Box.Refused)
-            Settled(Function() False, 300)
+            Until(Function() False, 300)
             Assert.Equal(1, Asked.Count)
 
             ' With no provider the shell's thumbnail is asked for; here there is none.
             Box.Pictures = Nothing
             Box.Present(Song)
-            Assert.True(Settled(Function() Box.Refused))
+            Assert.True(Until(Function() Box.Refused, 5000))
             Assert.False(Box.HasPicture)
         End Using
     End Sub

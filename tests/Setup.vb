@@ -18,4 +18,24 @@ Module Setup
         Return F
     End Function
 
+    ''' <summary>Pumps the form's events until the test holds or Ms pass.</summary>
+    Function Until(ByVal Test As Func(Of Boolean), Optional ByVal Ms As Integer = 8000) As Boolean
+        Dim Watch As Stopwatch = Stopwatch.StartNew()
+        Do
+            Application.DoEvents()
+            If Test() Then Return True
+            Threading.Thread.Sleep(20)
+        Loop While Watch.ElapsedMilliseconds < Ms
+        Return Test()
+    End Function
+
+    ''' <summary>The control and all its children, depth first.</summary>
+    Function Every(ByVal Root As Control) As List(Of Control)
+        Dim Found As New List(Of Control)
+        For Each C As Control In Root.Controls
+            Found.Add(C) : Found.AddRange(Every(C))
+        Next
+        Return Found
+    End Function
+
 End Module

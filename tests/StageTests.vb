@@ -44,10 +44,10 @@ Public Class StageTests
             Assert.False(S.Pressed(Keys.A))
             Assert.True(S.Visible)
             S.Pressed(Keys.F11)
-            Assert.True(MediaTests.Until(Function() S.IsDisposed, 2000))
+            Assert.True(Until(Function() S.IsDisposed, 2000))
             S = Staged(Over, Bar)
             S.DoubleClicked()
-            Assert.True(MediaTests.Until(Function() S.IsDisposed, 2000))
+            Assert.True(Until(Function() S.IsDisposed, 2000))
         End Using
     End Sub
 
@@ -61,10 +61,10 @@ Public Class StageTests
                 Dim Bar As Panel = Nothing
                 Dim S As Clicked = Staged(Over, Bar)
                 Cursor.Position = New Point(S.Width \ 2, S.Height \ 3)   ' Over the picture.
-                Assert.False(MediaTests.Until(Function() Not Bar.Visible, 4000))
-                Assert.True(MediaTests.Until(Function() Not Bar.Visible, 3000))
+                Assert.False(Until(Function() Not Bar.Visible, 4000))
+                Assert.True(Until(Function() Not Bar.Visible, 3000))
                 Cursor.Position = New Point(S.Width \ 3, S.Height \ 3)
-                Assert.True(MediaTests.Until(Function() Bar.Visible, 1000))
+                Assert.True(Until(Function() Bar.Visible, 1000))
                 S.Close()
             End Using
             Assert.Empty(Thrown)   ' user32's missing keys stay inside Escaping's Tick.
