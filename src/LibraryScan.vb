@@ -107,7 +107,6 @@ Public Class LibraryScan
             ' One transaction per artist keeps the many small inserts fast and each artist whole.
             Using Batch As SqliteTransaction = Book.Connection.BeginTransaction
                 Dim Maker = Artist(Book, ArtistName, Folder)
-                Seen.Add(Folder)
                 For Each Album In Release.OrderBy(Function(F) F, StringComparer.CurrentCultureIgnoreCase)
                     Seen.Add(Album)
                     ReadAlbum(Book, Maker, Album, Told)

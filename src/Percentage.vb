@@ -7,7 +7,7 @@ Public Class Percentage
 	Private MyMaxValue As Single
 
 	Public Sub New(ByVal aValue As Single, ByVal aMaxValue As Single)
-		MyMaxValue = aMaxValue
+		MyMaxValue = Math.Max(0, aMaxValue)
 		MyValue = Math.Min(Math.Max(0, aValue), MyMaxValue)
 	End Sub
 

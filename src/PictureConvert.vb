@@ -103,6 +103,9 @@ Public NotInheritable Class PictureConvert
                 If Strip Then M.Strip()
                 ' Clamped to 1-100: 150 becomes 100, and 0 or a negative becomes 1.
                 If KD.Lossy Then M.Quality = CUInt(Math.Max(1, Math.Min(100, Quality)))
+                ' An icon entry holds each side in one byte (1 to 256), so a larger picture is fitted
+                ' within 256 by 256, its shape kept.
+                If KD.Format = MagickFormat.Ico AndAlso (M.Width > 256 OrElse M.Height > 256) Then M.Resize(New MagickGeometry(256UI, 256UI))
 
                 ' Writing to a side file and then moving it over Target means an existing
                 ' Target is replaced only after a complete encode. A failed write leaves it as

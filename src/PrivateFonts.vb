@@ -7,7 +7,7 @@ Imports System.Drawing.Text
 Imports System.IO
 
 Public NotInheritable Class PrivateFonts
-    Private Shared ReadOnly Loaded As New PrivateFontCollection
+    Private Shared ReadOnly Loaded As New List(Of PrivateFontCollection)
     Private Shared ReadOnly Known As New Dictionary(Of String, FontFamily)(StringComparer.OrdinalIgnoreCase)
 
     Private Sub New()
@@ -24,16 +24,16 @@ Public NotInheritable Class PrivateFonts
         Try
             If Not File.Exists(FullPath) Then Return Nothing
 
-            Dim Before As Integer = Loaded.Families.Length
-            Dim Names As String() = Loaded.Families.Select(Function(F) F.Name).ToArray()
-            Loaded.AddFontFile(FullPath)
+            ' Each file gets a collection of its own, kept alive with its family, so the family
+            ' is the file's own whatever order GDI+ lists a shared collection in.
+            Dim Own As New PrivateFontCollection
+            Own.AddFontFile(FullPath)
 
-            ' If the family count did not grow, no new family can be picked out. Otherwise the
-            ' added family is the one with a new name (the order differs between GDI+ builds),
-            ' else a same-named one.
-            If Loaded.Families.Length <= Before Then Return Nothing
+            ' If the file gave no family, none can be picked out.
+            If Own.Families.Length = 0 Then Return Nothing
 
-            Dim Fam As FontFamily = If(Loaded.Families.FirstOrDefault(Function(F) Not Names.Contains(F.Name)), Loaded.Families(Loaded.Families.Length - 1))
+            Loaded.Add(Own)
+            Dim Fam As FontFamily = Own.Families(0)
             Known(FullPath) = Fam
             Return Fam
         Catch Ex As Exception

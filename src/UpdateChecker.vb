@@ -15,7 +15,7 @@ Public Module UpdateChecker
 
 			If UpdateAvailable Then
 				Dim Message As String = $"A new version of {AppName} is available (v{LatestVersion})." & vbCrLf & vbCrLf & $"Release notes: {LatestReleaseNotes}" & vbCrLf & vbCrLf & "Download and install now?"
-				Dim Result As DialogResult = MessageBox.Show(Message, $"{AppName} Update", MessageBoxButtons.YesNo, MessageBoxIcon.Information)
+				Dim Result As DialogResult = MessageBox.Show(Owner, Message, $"{AppName} Update", MessageBoxButtons.YesNo, MessageBoxIcon.Information)
 
 				If Result = DialogResult.Yes Then
 					Dim SetupUri As New Uri(LatestSetupUrl)

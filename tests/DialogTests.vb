@@ -159,6 +159,16 @@ Public Class DialogTests
             Assert.False(Await UpdateChecker.CheckSilently("Pixie", "1.0"))
             Assert.Equal(4, Asked.Count)
             Assert.All(Asked, Sub(A) Assert.Equal("/Updates/Pixie.json", A))
+            ' The prompt to install sits over the form handed in; No leaves things be.
+            Served = "{""Version"": ""2.1.0"", ""SetupUrl"": ""https://updates.example/Pixie.exe"", ""ReleaseNotes"": ""Faster""}"
+            Dim Was = Threading.SynchronizationContext.Current, Prompt As Form = Nothing
+            Using Owner = Shown(New Label), Asking = Answer("No", Seen:=Sub(F) Prompt = F)
+                Threading.SynchronizationContext.SetSynchronizationContext(New OnThisThread())
+                UpdateChecker.CheckAndInstall("Pixie", "2.0.9", Owner)
+                Assert.True(Until(Function() Prompt IsNot Nothing, 20000))
+                Threading.SynchronizationContext.SetSynchronizationContext(Was)
+                Assert.Same(Owner, Prompt.Owner)
+            End Using
         Finally
             Environment.SetEnvironmentVariable("https_proxy", Before)
             File.Delete(Trusted)

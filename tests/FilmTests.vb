@@ -137,16 +137,6 @@ Public Class FilmTests
         Assert.Equal("h264", VideoConvert.Describe(Target).Video.Single().Codec)
     End Sub
 
-    Private Class OnThisThread : Inherits Threading.SynchronizationContext
-        Private ReadOnly Pump As New Control()
-        Sub New()
-            Pump.CreateControl()
-        End Sub
-        Public Overrides Sub Post(ByVal Work As Threading.SendOrPostCallback, ByVal State As Object)
-            Pump.BeginInvoke(Work, State)
-        End Sub
-    End Class
-
     Private Stopped As Boolean, Step_ As Integer, Began As DateTime, Target As String, Said As String = ""
 
     ''' <summary>Answers the dialog: choices, Convert, Stop, then Convert again.</summary>

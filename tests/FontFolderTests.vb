@@ -10,6 +10,10 @@ Public Class FontFolderTests
         ' Each file names its own family, whatever order the collection keeps; a missing file offers no style.
         Assert.Equal({"DejaVu Sans", "DejaVu Serif", "DejaVu Sans Mono", "none"}, Fonts.Select(Function(F) F.DisplayName).ToArray())
         Assert.Empty(Fonts(3).AvailableStyles)
+        ' So too over the whole folder, where many files share a family name.
+        For Each Face In Directory.GetFiles(DejaVu, "DejaVuS*.ttf")
+            Assert.Equal(Path.GetFileNameWithoutExtension(Face).Split("-"c)(0).Replace("Condensed", ""), New FontFileInfo(Face).DisplayName.Replace(" ", ""))
+        Next
         Assert.Contains(FontStyle.Bold, Fonts(0).AvailableStyles)
 
         Dim Box As New FontListbox With {.Dock = DockStyle.Fill}

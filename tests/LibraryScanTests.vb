@@ -82,11 +82,16 @@ Public Class LibraryScanTests
         Dim Again = LibraryScan.Run(Root)
         Assert.Equal({0, 4, 0}, {Again.AlbumsRead, Again.AlbumsSkipped, Again.Removed})
 
+        ' A loose track gone takes its "(Loose Tracks)" album with it, though the artist's folder stays.
+        File.Delete(Path.Combine(Root, "Beta", "Loose.mp3"))
+        Dim Unloosed = LibraryScan.Run(Root)
+        Assert.Equal({1, 3, 4}, {Unloosed.Removed, Unloosed.Albums, Unloosed.Tracks})
+
         Directory.Delete(Path.Combine(Root, "Beta"), True)
         Directory.Delete(Path.Combine(Root, "Alpha Band", "(2005) Second"), True)
         Dim Swept = LibraryScan.Run(Root)
         Assert.True(Swept.Published, Swept.ToString())
-        Assert.Equal({4, 1, 1, 2}, {Swept.Removed, Swept.Artists, Swept.Albums, Swept.Tracks})
+        Assert.Equal({3, 1, 1, 2}, {Swept.Removed, Swept.Artists, Swept.Albums, Swept.Tracks})
         Using Book As New MusicLibrary(MusicLibrary.At(Root))
             Assert.Empty(Book.Search("dusk"))
             Assert.Equal({"Ambient=2"}, Book.Genres().Select(Function(G) G.Key & "=" & G.Value).ToArray())

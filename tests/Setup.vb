@@ -38,4 +38,16 @@ Module Setup
         Return Found
     End Function
 
+    ''' <summary>Posts to the thread that made it, as a program's one UI thread does: Mono's
+    ''' WindowsFormsSynchronizationContext posts to the first thread that made a control.</summary>
+    Class OnThisThread : Inherits Threading.SynchronizationContext
+        Private ReadOnly Pump As New Control()
+        Sub New()
+            Pump.CreateControl()
+        End Sub
+        Public Overrides Sub Post(ByVal Work As Threading.SendOrPostCallback, ByVal State As Object)
+            Pump.BeginInvoke(Work, State)
+        End Sub
+    End Class
+
 End Module

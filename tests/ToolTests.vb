@@ -108,6 +108,9 @@ Public Class ToolTests
         P.Value = -5
         Assert.Equal(0.0F, P.Value)
         Assert.Equal(30.0F, Percentage.CalcValue(15, 200))
+        ' A negative maximum is clamped at 0 from the start, as the setter clamps it.
+        Dim Below As New Percentage(5, -10)
+        Assert.Equal({0.0F, 0.0F}, {Below.MaxValue, Below.Value})
     End Sub
 
     <Fact>

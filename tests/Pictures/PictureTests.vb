@@ -60,6 +60,16 @@ Public Class PictureTests
     End Sub
 
     <Fact>
+    Public Sub ConvertFitsALargePictureIntoAnIconsEntry()
+        Dim Dir = Scratch(), Icon = Path.Combine(Dir, "out.ico")
+        Assert.True(PictureConvert.Convert(Picture(Dir), Icon))
+        ' The entry's width and height bytes (0 for 256) match the 300x200 picture fitted within 256.
+        Dim Entry = File.ReadAllBytes(Icon)
+        Assert.Equal({0, 171}, {CInt(Entry(6)), CInt(Entry(7))})
+        Assert.Equal({256UI, 171UI}, {New MagickImageInfo(Icon).Width, New MagickImageInfo(Icon).Height})
+    End Sub
+
+    <Fact>
     Public Sub DecodedGivesABitmapOfAWebP()
         Dim Dir = Scratch(), Web = Path.Combine(Dir, "shot.webp")
         Assert.True(PictureConvert.Convert(Picture(Dir), Web))
