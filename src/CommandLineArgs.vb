@@ -160,9 +160,9 @@ Public Class CommandLineArgs
             SB.Append("[" & F & "]")
         Next
         For Each Item As KeyValuePair(Of String, String) In _Args
-            ' Skipped because the files are already listed in brackets; "a.txt -Seed=x" gives
-            ' "[a.txt], Seed=x".
-            If Item.Key = "InputFile" Then Continue For
+            ' Skipped when files were passed, because they are already listed in brackets;
+            ' "a.txt -Seed=x" gives "[a.txt], Seed=x".
+            If Item.Key = "InputFile" AndAlso _InputFiles.Count > 0 Then Continue For
             If SB.Length > 0 Then SB.Append(", ")
             SB.Append(Item.Key & "=" & Item.Value)
         Next

@@ -521,9 +521,12 @@ Public Class Settings : Implements IDisposable
                 End If
 
                 ' An equal value (ordinal, case-sensitive) leaves the key unflagged. A
-                ' different value goes through the Value setter, which flags the key.
+                ' different value goes through the Value setter, which flags the key; with
+                ' markChanged False the key keeps the flag it had before.
                 If String.Equals(Existing.Value, value, StringComparison.Ordinal) Then Return Existing
+                Dim WasChanged As Boolean = Existing.Changed
                 Existing.Value = value
+                Existing.Changed = WasChanged OrElse markChanged
                 Return Existing
             End Function
 

@@ -214,23 +214,23 @@ Public Module SuperImages
 
 	Public Sub CopyResized(ByVal aFile As IO.FileInfo, ByVal TargetPath As String, ByVal NewHeight As Short, ByVal NewWidth As Short, Optional ByVal RetainProperties As Boolean = True, Optional ByVal Stretch As Boolean = False)
 		Dim FullPath = aFile.FullName
-		' Image.FromFile keeps the source file locked until the Dispose below, so TargetPath must
+		' Image.FromFile keeps the source file locked until the End Using below, so TargetPath must
 		' differ from the source.
-		Dim ThumbImage = Image.FromFile(FullPath)
-		Dim ScaledImage As Image = ScaleImage(ThumbImage, NewHeight, NewWidth, Stretch)
-		If RetainProperties Then
-			Dim SourceProperties As New ImageProperties(ThumbImage)
-			Dim TargetProperties As New ImageProperties(ScaledImage)
-			SourceProperties.CloneTo(TargetProperties)
-		End If
-		' The output is always encoded as JPEG. Every ".jpeg" in the path, not only the extension,
-		' becomes ".jpg".
-		ScaledImage.Save(TargetPath.Replace(".jpeg", ".jpg"), ImageFormat.Jpeg)
-		ThumbImage.Dispose()
-		ScaledImage.Dispose()
+		Using ThumbImage = Image.FromFile(FullPath), ScaledImage As Image = ScaleImage(ThumbImage, NewHeight, NewWidth, Stretch)
+			If RetainProperties Then
+				Dim SourceProperties As New ImageProperties(ThumbImage)
+				Dim TargetProperties As New ImageProperties(ScaledImage)
+				SourceProperties.CloneTo(TargetProperties)
+			End If
+			' The output is always encoded as JPEG. Every ".jpeg" in the path, not only the extension,
+			' becomes ".jpg".
+			ScaledImage.Save(TargetPath.Replace(".jpeg", ".jpg"), ImageFormat.Jpeg)
+		End Using
 	End Sub
 
 	Public Function ScaleImage(ByVal OldImage As Image, ByVal TargetHeight As Integer, ByVal TargetWidth As Integer, Optional ByVal Stretch As Boolean = False) As Image
+		' Stretch takes the target size as it is; otherwise the ratio is kept.
+		If Stretch Then Return New Bitmap(OldImage, TargetWidth, TargetHeight)
 		Dim NewHeight As Integer = TargetHeight
 		' The image is fitted to the height first, then to the width if it is too wide. For
 		' example, 400x200 into 100 by 150 gives 200 wide, then 150x75.

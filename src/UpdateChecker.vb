@@ -46,11 +46,12 @@ Public Module UpdateChecker
 		Dim LatestJsonUrl As String = $"https://updates.example/Updates/{AppName}.json"
 		Dim UpdateJson As String = Await Client.GetStringAsync(LatestJsonUrl)
 
-		Dim JsonDoc As JsonDocument = JsonDocument.Parse(UpdateJson)
-		Dim Root As JsonElement = JsonDoc.RootElement
-		LatestVersion = Root.GetProperty("Version").GetString()
-		LatestSetupUrl = Root.GetProperty("SetupUrl").GetString()
-		LatestReleaseNotes = Root.GetProperty("ReleaseNotes").GetString() ' Fetch release notes
+		Using JsonDoc As JsonDocument = JsonDocument.Parse(UpdateJson)
+			Dim Root As JsonElement = JsonDoc.RootElement
+			LatestVersion = Root.GetProperty("Version").GetString()
+			LatestSetupUrl = Root.GetProperty("SetupUrl").GetString()
+			LatestReleaseNotes = Root.GetProperty("ReleaseNotes").GetString() ' Fetch release notes
+		End Using
 
 		Dim LatestVer As New Version(LatestVersion)
 		Dim CurrentVer As New Version(CurrentVersion)

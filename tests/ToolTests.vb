@@ -181,6 +181,11 @@ Public Class ToolTests
             Assert.Equal(New Size(150, 75), Small.Size)
             Assert.Equal(ImageFormat.Jpeg.Guid, Small.RawFormat.Guid)
         End Using
+        ' With Stretch the ratio gives way: 100 high by 150 wide.
+        SuperImages.CopyResized(New FileInfo(Source), Path.Combine(Dir, "stretched.jpg"), 100S, 150S, Stretch:=True)
+        Using Stretched As Image = Image.FromFile(Path.Combine(Dir, "stretched.jpg"))
+            Assert.Equal(New Size(150, 100), Stretched.Size)
+        End Using
     End Sub
 
     <Fact>
