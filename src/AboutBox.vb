@@ -169,7 +169,11 @@ Partial Public Class AboutBox
         Try
             ' A missing or unreadable logo leaves the picture box empty.
             If Not _LogoPath.Length = 0 AndAlso IO.File.Exists(_LogoPath) Then
-                pic_Logo.Image = Image.FromFile(_LogoPath)
+                ' Copying into a new Bitmap lets the loaded image be disposed, so the file on disk
+                ' is not kept locked.
+                Using Picture As Image = Image.FromFile(_LogoPath)
+                    pic_Logo.Image = New Bitmap(Picture)
+                End Using
             End If
         Catch ex As Exception
         End Try

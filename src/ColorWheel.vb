@@ -211,6 +211,7 @@ Public Class ColorWheel
         Dim wheelSize = Math.Min(Width, Height)
         ' Integer division: a 301-pixel side gives radius 150.
         wheelRadius = wheelSize \ 2
+        If wheelBitmap IsNot Nothing Then wheelBitmap.Dispose()
         wheelBitmap = New Bitmap(wheelSize, wheelSize)
 
         Dim cx = wheelRadius

@@ -96,7 +96,11 @@ Public Class FolderTreeView
             _items.Add(SuperFiles.RelativePath(subDir, StartFolderPath), New FolderTreeItem(subDir))
             subDirNode = New TreeNode(subDir.Name) With {.Tag = subDir}
             parentNode.Nodes.Add(subDirNode)
-            LoadSubDirectoriesAndFiles(subDirNode, subDir)
+            Try
+                LoadSubDirectoriesAndFiles(subDirNode, subDir)
+            Catch ex As UnauthorizedAccessException
+                ' A subfolder the user may not read is listed with no contents.
+            End Try
         Next
 
         For Each aFile In parentDir.GetFiles()

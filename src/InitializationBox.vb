@@ -164,7 +164,7 @@ Public Class InitializationBox
                            ' A real value below the current creep position does not pull the bar
                            ' back.
                            If Along < Floor Then Along = Floor
-                           Show_(CInt(Along))
+                           Show_(CInt(Math.Floor(Along)))
                        End Sub)
         End Set
     End Property
@@ -251,6 +251,7 @@ Public Class InitializationBox
                                  Optional Background As Color = Nothing) As InitializationBox
         Dim Splash As InitializationBox = Nothing
         Dim Ready As New ManualResetEventSlim(False)
+        Dim Taken As Integer = 0 ' 1 once the box thread runs its box, 2 once Begin falls back
         Dim Runner As New Thread(Sub()
                                      Try
                                          ' Building the form here makes the runner thread own its
@@ -268,8 +269,9 @@ Public Class InitializationBox
                                          Ready.Set()
                                      End Try
                                      ' Application.Run blocks this thread and pumps its messages
-                                     ' until the form closes.
-                                     If Splash IsNot Nothing Then Application.Run(Splash)
+                                     ' until the form closes. A box built after Begin fell back is
+                                     ' not run, as Done would never close it.
+                                     If Splash IsNot Nothing AndAlso Interlocked.CompareExchange(Taken, 1, 0) = 0 Then Application.Run(Splash)
                                  End Sub)
         ' Windows Forms needs a single-threaded apartment on the thread that owns a window.
         Runner.SetApartmentState(ApartmentState.STA)
@@ -278,8 +280,7 @@ Public Class InitializationBox
         Runner.Name = "InitializationBox"
         Runner.Start()
         ' Waits at most five seconds; a box not built by then is handled as a failure.
-        Ready.Wait(5000)
-        If Splash Is Nothing Then Return Fallback(Name, FirstStatus, Logo, MinimumSeconds, Background)
+        If (Not Ready.Wait(5000) AndAlso Interlocked.CompareExchange(Taken, 2, 0) = 0) OrElse Splash Is Nothing Then Return Fallback(Name, FirstStatus, Logo, MinimumSeconds, Background)
         ' Runner is set only on this path; Done uses it to decide whether to close through Invoke.
         Splash.Runner = Runner
         Splash.Up.Wait(5000)       ' let the form come on screen before any status arrives

@@ -7,8 +7,8 @@ Public Class ListBuilder
     Private Const DragFormatText As String = "ListBuilderItem"
 
     ''' <summary>
-    ''' Set at the press that may start a drag and cleared after a drop. RemoveItemByText skips
-    ''' it when it is Nothing.
+    ''' Set at the press that may start a drag and cleared once the drag ends. RemoveItemByText
+    ''' skips it when it is Nothing.
     ''' </summary>
     Private _dragSourceList As ListBox = Nothing
 
@@ -207,6 +207,8 @@ Public Class ListBuilder
         _dragFrom = Rectangle.Empty
         ' DoDragDrop returns only when the drag ends.
         If ItemIndex >= 0 Then _dragSourceList.DoDragDrop(_dragSourceList.Items(ItemIndex).ToString(), DragDropEffects.Move)
+        ' Dropped or cancelled, the drag is over, so a later drop from outside has no source here.
+        _dragSourceList = Nothing
     End Sub
 
 #End Region

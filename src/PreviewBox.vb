@@ -123,6 +123,7 @@ Public Class PreviewBox : Inherits Control
         Words = "" ' drop the old text before asking for the new file
         _Refused = False
         If _Path = "" Then
+            Asked += 1 ' answers still coming for the old file are ignored
             Invalidate() ' nothing to ask about - just plain slip
         ElseIf Not Wanted_(_Path) Then
             Asked += 1 ' answers still coming for the old file are ignored
@@ -357,8 +358,8 @@ Public Class PreviewBox : Inherits Control
         Dim Inset As New RectangleF(Room.Left + 7, Room.Top + 6, Room.Width - 14, Room.Height - 12)
         ' LineLimit draws only whole lines. Text longer than the room is cut at the last line that
         ' fits, with no ellipsis.
-        Dim Format As New StringFormat(StringFormatFlags.LineLimit) With {.Trimming = StringTrimming.None}
-        Using Ink As New SolidBrush(Color.FromArgb(210, 20, 20, 20))
+        Using Format As New StringFormat(StringFormatFlags.LineLimit) With {.Trimming = StringTrimming.None},
+              Ink As New SolidBrush(Color.FromArgb(210, 20, 20, 20))
             Surface.DrawString(Words, ReadingFont, Ink, Inset, Format)
         End Using
     End Sub
@@ -367,23 +368,21 @@ Public Class PreviewBox : Inherits Control
         ' The caption sits in the bottom CaptionRoom band on a single line, and a long name ends
         ' in an ellipsis.
         Dim Plate As New RectangleF(8, Height - CaptionRoom + 2, Width - 16, 30)
-        Dim Format As New StringFormat With {
+        Using Format As New StringFormat With {
             .Alignment = StringAlignment.Center,
             .LineAlignment = StringAlignment.Center,
             .Trimming = StringTrimming.EllipsisCharacter,
             .FormatFlags = StringFormatFlags.NoWrap
-        }
-        Using Ink As New SolidBrush(ForeColor)
+        }, Ink As New SolidBrush(ForeColor)
             Surface.DrawString(_Caption, Font, Ink, Plate, Format)
         End Using
     End Sub
 
     Private Sub Middle(Surface As Graphics, Says As String)
-        Dim Format As New StringFormat With {
+        Using Format As New StringFormat With {
             .Alignment = StringAlignment.Center,
             .LineAlignment = StringAlignment.Center
-        }
-        Using Ink As New SolidBrush(Color.FromArgb(140, ForeColor))
+        }, Ink As New SolidBrush(Color.FromArgb(140, ForeColor))
             Surface.DrawString(Says, Font, Ink, New RectangleF(0, 0, Width, Height), Format)
         End Using
     End Sub

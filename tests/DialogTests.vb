@@ -83,6 +83,24 @@ Public Class DialogTests
     End Sub
 
     <Fact>
+    Sub SplashBuiltTooLateIsNotLeftOnScreen()
+        ' A logo that arrives slowly, as from a far share, holds the box's thread past Begin's wait.
+        Dim Logo = Path.Combine(Scratch(), "logo.png")
+        Process.Start("mkfifo", Logo).WaitForExit()
+        Dim Slow = Task.Run(Sub()
+                                Thread.Sleep(6000)
+                                Using Png As New MemoryStream(), Pic As New Bitmap(8, 8)
+                                    Pic.Save(Png, Imaging.ImageFormat.Png)
+                                    File.WriteAllBytes(Logo, Png.ToArray())
+                                End Using
+                            End Sub)
+        Dim Splash = InitializationBox.Begin("Late", Logo:=Logo, MinimumSeconds:=0)
+        Slow.Wait()
+        Splash.Done()
+        Assert.False(Until(Function() Application.OpenForms.OfType(Of InitializationBox)().Any(), 2000))
+    End Sub
+
+    <Fact>
     Sub LibraryVersionIsTheAssemblysDate()
         Assert.Equal(File.GetLastWriteTime(GetType(LibVersion).Assembly.Location).ToString("yyyy.MM.dd"), LibVersion.GetLibraryVersion())
     End Sub

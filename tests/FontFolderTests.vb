@@ -98,7 +98,23 @@ Public Class FontFolderTests
 
             Answering("Yes", Sub() TB.Items.ReplaceOlderFrom(TA.Items))
             Assert.Equal(B, File.ReadAllText(Path.Combine(A, "a.txt")))
+
+            ' A subfolder the user may not read is listed empty and the rest still loads. The tests
+            ' run as root, whom no folder refuses, so this thread reads the disk as nobody.
+            Dim Shut = Path.Combine(A, "shut")
+            Directory.CreateDirectory(Shut)
+            Process.Start("chmod", "000 " & Shut).WaitForExit()
+            setfsuid(65534)
+            Try
+                TA.StartFolderPath = A
+            Finally
+                setfsuid(0)
+            End Try
+            Assert.Equal({"A.txt", "a.txt", "shut", "sub", "sub/x.txt"}, TA.Items.Keys.OrderBy(Function(K) K, StringComparer.Ordinal).ToArray())
         End Using
     End Sub
+
+    ''' <summary>Sets the user this thread reads and writes files as (Linux).</summary>
+    Private Declare Function setfsuid Lib "libc" (ByVal Uid As Integer) As Integer
 
 End Class

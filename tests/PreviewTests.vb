@@ -35,6 +35,12 @@ Public Class PreviewTests
             Box.Clear()
             Assert.Equal("", Box.Source)
             Assert.False(Box.HasPicture)
+
+            ' The text still coming for a file cleared meanwhile is dropped.
+            Box.Present(Notes)
+            Box.Clear()
+            Until(Function() Box.Showing <> "", 500)
+            Assert.Equal("", Box.Showing)
         End Using
     End Sub
 
