@@ -375,16 +375,16 @@ Public Class ContactList
     ''' against ours; matched cards fold in whatever we never had, and
     ''' nothing of ours is ever taken away.</summary>
     Public Function MergeFile(ByVal OtherPath As String) As MergeReport
-        Return Merge(IO.File.ReadAllText(OtherPath, Encoding.UTF8))
+        Return Merge(IO.File.ReadAllText(OtherPath, Encoding.UTF8), OtherPath)
     End Function
 
-    Public Function Merge(ByVal Text As String) As MergeReport
+    Public Function Merge(ByVal Text As String, Optional ByVal FromPath As String = "") As MergeReport
         SyncLock Writing
-            Return Merged(Text)
+            Return Merged(Text, FromPath)
         End SyncLock
     End Function
 
-    Private Function Merged(ByVal Text As String) As MergeReport
+    Private Function Merged(ByVal Text As String, ByVal FromPath As String) As MergeReport
         Dim Report As New MergeReport
         Dim Incoming As List(Of Contact)
         Try
@@ -398,6 +398,8 @@ Public Class ContactList
                 Report.Skipped += 1
                 Continue For
             End If
+            ' A picture path relative to the other file resolves against that file's folder.
+            If FromPath <> "" AndAlso Card.Photo <> "" AndAlso Not PhotoIsWeb(Card) Then Card.Photo = New ContactList(FromPath).PhotoPath(Card)
             Dim Home As Contact = Match(Card)
             If Home Is Nothing Then
                 Add(Card)

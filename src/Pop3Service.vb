@@ -413,8 +413,13 @@ Public Class Pop3Service
         Dim Client As Pop3Client = If(Transcript Is Nothing, New Pop3Client(), New Pop3Client(New MailKit.ProtocolLogger(Transcript, True) With {.RedactSecrets = True}))
         ' With UseSsl False the connection stays plain if the server offers no STLS.
         Dim Security As SecureSocketOptions = If(UseSsl, SecureSocketOptions.SslOnConnect, SecureSocketOptions.StartTlsWhenAvailable)
-        Client.Connect(Host, Port, Security)
-        Client.Authenticate(Username, Password)
+        Try
+            Client.Connect(Host, Port, Security)
+            Client.Authenticate(Username, Password)
+        Catch
+            Client.Dispose()
+            Throw
+        End Try
         Return Client
     End Function
 

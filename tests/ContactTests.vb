@@ -65,6 +65,14 @@ Public Class ContactTests
         Assert.Equal("Countess", Ada.Title)
         Assert.Equal("+44 20 7946 0000", Ada.MainPhone)
         Assert.Single(Ada.Emails)
+        ' A picture kept beside another list's file is still found once its card is merged here.
+        Dim Other As New ContactList(Path.Combine(Scratch(), ContactList.FileName))
+        Dim Grace As New Contact With {.FormattedName = "Grace Hopper"}
+        Other.Add(Grace)
+        Other.SetPhoto(Grace, Png())
+        Other.Save()
+        Assert.Equal("1 added", Book.MergeFile(Other.FullPath).Summary)
+        Assert.Equal(Png(), Book.PhotoBytesOf(Book.Find(Grace.Uid)))
     End Sub
 
     <Fact>
