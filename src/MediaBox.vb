@@ -287,6 +287,7 @@ Partial Public Class MediaBox
         Trouble.Visible = False
         Waiting(False)
         Parked = -1
+        Sleeve.ContextMenuStrip = Nothing
         Bar.Caption = ""
         ResumeAt = -1
         StartingAt = -1
@@ -320,13 +321,14 @@ Partial Public Class MediaBox
         Moves_ += 1
         RaiseEvent MovedOn()
         Dim Stilled As Long = StillAt
+        Dim Snapped As Boolean = False
         StillAt = -1
         ' If the parked picture's time differs from where play was paused, play resumes from the
         ' picture's time. ResumeAt repeats the seek once playing, in case a seek before play does
         ' not take.
         If Parked >= 0 Then   ' Leaving a parked picture: go to its time if it differs from where we stood still.
             Dim Parking As Long = Parked
-            Dim Snapped As Boolean = (Parking <> Stilled)
+            Snapped = (Parking <> Stilled)
             Unpark()
             If Snapped Then
                 ResumeAt = Parking
@@ -357,9 +359,9 @@ Partial Public Class MediaBox
                 Bar.Reset()
             ElseIf Loaded IsNot Nothing AndAlso Player.Media Is Nothing Then
                 Player.Media = Loaded
-            ElseIf Kept Then
+            ElseIf Kept AndAlso Not Snapped Then
                 ' Resuming from a plain pause continues where it is, so a leftover jump is
-                ' dropped.
+                ' dropped. A jump just set for a parked picture's time stays.
                 ResumeAt = -1
             End If
             Player.Play()
@@ -869,8 +871,9 @@ Partial Public Class MediaBox
     ''' <summary>Show a message on the bar for a moment while parked.</summary>
     Public Sub Tell(ByVal Message As String)
         If Parked < 0 Then Return
+        ' While a message is still showing, the caption from before it is kept.
+        If Not TellTimer.Enabled Then TellBack = Bar.Caption
         TellTimer.Stop()
-        TellBack = Bar.Caption
         Bar.Caption = If(Message, "")
         TellTimer.Start()
     End Sub
@@ -1121,6 +1124,8 @@ Partial Public Class MediaBox
         End Try
         ' The menu always has at least one item, even when the player lists no tracks.
         If Menu.Items.Count = 0 Then Menu.Items.Add(New ToolStripMenuItem("No subtitles in this film") With {.Enabled = False})
+        ' The menu is disposed once it has closed and its click has run.
+        AddHandler Menu.Closed, Sub() BeginInvoke(New Action(AddressOf Menu.Dispose))
         Menu.Show(Bar, New Point(Bar.WordsAt, 0))
     End Sub
 

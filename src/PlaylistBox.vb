@@ -514,10 +514,13 @@ Public Class PlaylistBox
             Dim NewTrack = FileChanges.Rebased(Track, OldPath, NewPath)
             Queue(I) = NewTrack
             Dim Given As String = Nothing
-            If Named.TryGetValue(Track, Given) Then
-                Named.Remove(Track)
-                Named(NewTrack) = Given
-            End If
+            ' Ask writes Named from a worker thread, so this takes its lock too.
+            SyncLock Named
+                If Named.TryGetValue(Track, Given) Then
+                    Named.Remove(Track)
+                    Named(NewTrack) = Given
+                End If
+            End SyncLock
             Changed = True
         Next
         If Changed Then Redraw()
@@ -865,9 +868,11 @@ Public Class PlaylistBox
             If Next_ < 0 OrElse Next_ = At Then Exit Sub
             If Not Unmade(Queue(Next_)) Then Exit Sub
             Dim This = Queue(Next_)
+            ' A render that fails or throws is remembered on the UI thread, which also reads
+            ' Unmakeable.
             MidiRender.RenderAsync(This).ContinueWith(Sub(Done)
-                                                          If Done.Status = TaskStatus.RanToCompletion AndAlso Done.Result = "" Then _
-                                                              Unmakeable.Add(This)
+                                                          If Done.Status <> TaskStatus.RanToCompletion OrElse Done.Result = "" Then _
+                                                              BeginInvoke(New Action(Sub() Unmakeable.Add(This)))
                                                       End Sub)
         Catch ex As Exception
         End Try
@@ -948,6 +953,8 @@ Public Class PlaylistBox
         If Hush.Enabled Then
             Hush.Stop()
             Engine.Slide(Side, 1, Dip)
+            ' Pause stopped the cue, so the next track's cue is set again.
+            If Not Crossing_ Then Schedule()
         ElseIf Engine.IsPlaying(Side) Then
             Pause()
         Else
@@ -1460,8 +1467,11 @@ Public Class PlaylistBox
                 Exit Sub
             End If
 
+            ' A copy is shown, since Image.FromStream needs its stream for the image's lifetime.
             Using Stream As New MemoryStream(File.ReadAllBytes(Cover_))
-                Sleeve.Image = Image.FromStream(Stream)
+                Using Art = Image.FromStream(Stream)
+                    Sleeve.Image = New Bitmap(Art)
+                End Using
             End Using
         Catch ex As Exception
             Sleeve.Image = NoCover
@@ -1515,7 +1525,8 @@ Public Class PlaylistBox
         Ink = If(Picked, SystemColors.HighlightText, Songs.ForeColor)
         If Not Picked AndAlso Voiceless(e.Index) Then Ink = SystemColors.GrayText
 
-        If Current AndAlso (BoldSong Is Nothing OrElse Not BoldSong.Equals(Songs.Font)) Then
+        If Current AndAlso (BoldSong Is Nothing OrElse BoldSong.Name <> Songs.Font.Name OrElse BoldSong.Size <> Songs.Font.Size) Then
+            If BoldSong IsNot Nothing Then BoldSong.Dispose()
             BoldSong = New Font(Songs.Font, FontStyle.Bold)
         End If
 
