@@ -30,7 +30,12 @@ Public Class BetterTextbox
     End Function
 
     Private Sub PasteFromClipboard()
+        ' A read-only box takes no paste, as with the default paste.
+        If Me.ReadOnly Then Return
         Dim pasteText = Clipboard.GetText(TextDataFormat.Text)
+        ' Kept to MaxLength, as the default paste keeps it: only what fits is inserted.
+        Dim room = Math.Max(0, Me.MaxLength - (Me.TextLength - Me.SelectionLength))
+        If pasteText.Length > room Then pasteText = pasteText.Substring(0, room)
         Dim selectionIndex = MyBase.SelectionStart
         Me.Text = Me.Text.Remove(selectionIndex, Me.SelectionLength).Insert(selectionIndex, pasteText)
         MyBase.SelectionStart = selectionIndex + pasteText.Length

@@ -98,6 +98,7 @@ Friend Class FoldHeader
                                                                                     Height), sf)
             End Using
         End Using
+        sf.Dispose()
 
         DrawChevron(e.Graphics)
 

@@ -152,6 +152,7 @@ DesignerSerializationVisibility(DesignerSerializationVisibility.Visible)>
         Using textBrush As New SolidBrush(ForeColor)
             e.Graphics.DrawString(Text, Font, textBrush, mainRect, sf)
         End Using
+        sf.Dispose()
     End Sub
 
     ''' <summary>

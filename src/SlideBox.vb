@@ -267,6 +267,9 @@ Public Class SlideBox : Inherits UserControl
 		If Not Panel.OnStrip AndAlso MyOpen.Contains(Index) Then
 
 			MyOpen.Remove(Index)
+			' With collapse forbidden, the first panel still on the strip opens in its place.
+			Dim Kept = MyPanels.FindIndex(Function(P) P.OnStrip)
+			If MyOpen.Count = 0 AndAlso Not _AllowCollapse AndAlso Kept >= 0 Then MyOpen.Add(Kept)
 			ApplyOpenState()
 			RaiseEvent SelectionChanged(Me, EventArgs.Empty)
 
@@ -644,7 +647,7 @@ Public Class SlideBox : Inherits UserControl
 		Dragging = True
 		' The drag measures from the width at grab time, so every move sets an absolute width
 		' instead of adding up steps.
-		WasWide = _PanelExtent
+		WasWide = If(MyOpen.Count > 1, _MultiPanelExtent, _PanelExtent)
 		' Screen X, not e.X. Each width change moves the grip, and on the right edge the whole
 		' control, under the pointer, so an X relative to the control would drift.
 		GrabbedAt = Cursor.Position.X
@@ -664,20 +667,26 @@ Public Class SlideBox : Inherits UserControl
 
 		If _Edge = Edges.Right Then Delta = -Delta
 
+		' Several open panels share the move evenly, so the grip stays under the pointer.
+		If MyOpen.Count > 1 Then Delta \= MyOpen.Count
+
 		' On the left edge, grabbed at 280, a pointer 50 px to the right gives 330; on the right
 		' edge the same move gives 230. It is clamped to LeastExtent..MostExtent, 120..900 by
-		' default, and the PanelExtent setter still applies its own floor of 60.
+		' default, and the PanelExtent setter still applies its own floor of 60. With several
+		' panels open the width set is MultiPanelExtent, which they wear side by side.
 		Dim NewExtent As Integer = Math.Max(LeastExtent, Math.Min(MostExtent, WasWide + Delta))
 
 		' Skipping an unchanged width spares a full relayout on every pointer move.
-		If NewExtent = _PanelExtent Then Exit Sub
+		If NewExtent = If(MyOpen.Count > 1, _MultiPanelExtent, _PanelExtent) Then Exit Sub
 
-		Me.PanelExtent = NewExtent
+		If MyOpen.Count > 1 Then Me.MultiPanelExtent = NewExtent Else Me.PanelExtent = NewExtent
 
 
 	End Sub
 
 	Private Sub Grip_MouseUp(sender As Object, e As MouseEventArgs) Handles Grip.MouseUp
+		' Only the end of a drag that began on the grip counts as a resize.
+		If Not Dragging Then Exit Sub
 		Dragging = False
 		Grip.Capture = False
 

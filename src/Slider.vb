@@ -61,7 +61,7 @@ Public Class Slider
         End Get
         Set
             _Minimum = Value
-            If _Value < _Minimum Then _Value = _Minimum
+            If _Value < _Minimum Then Me.Value = _Minimum
             Invalidate()
         End Set
     End Property
@@ -74,7 +74,7 @@ Public Class Slider
         End Get
         Set
             _Maximum = Value
-            If _Value > _Maximum Then _Value = _Maximum
+            If _Value > _Maximum Then Me.Value = _Maximum
             Invalidate()
         End Set
     End Property
@@ -519,6 +519,8 @@ Public Class Slider
         End If
 
         DrawTicksAndLabels(G, TkFnt, TC)
+        ' The stand-in font made by TickFont for this paint is released; an assigned one is kept.
+        If _TickFont Is Nothing Then TkFnt.Dispose()
         ' The thumb is drawn last so it covers the track and the ticks.
         DrawThumb(G, ThumbPos, TC, ThumbColor)
     End Sub
@@ -561,7 +563,9 @@ Public Class Slider
                 ' are hidden while ticks are still drawn.
                 While SzTest.Height > MaxLabelH AndAlso CurSz > 6
                     CurSz -= 0.5F
-                    FittedFont = New Font(FittedFont.FontFamily, CurSz, FittedFont.Style)
+                    ' Each smaller step releases the one before it, though never TkFnt itself.
+                    If FittedFont IsNot TkFnt Then FittedFont.Dispose()
+                    FittedFont = New Font(TkFnt.FontFamily, CurSz, TkFnt.Style)
                     SzTest = G.MeasureString("Xg", FittedFont)
                 End While
                 If CurSz <= 6 AndAlso SzTest.Height > MaxLabelH Then CanShowLabels = False
@@ -577,7 +581,8 @@ Public Class Slider
                 ' Vertical labels sit beside the track, so the widest label decides the font size.
                 While MaxMeasW > MaxLabelW AndAlso CurSz > 6
                     CurSz -= 0.5F
-                    FittedFont = New Font(FittedFont.FontFamily, CurSz, FittedFont.Style)
+                    If FittedFont IsNot TkFnt Then FittedFont.Dispose()
+                    FittedFont = New Font(TkFnt.FontFamily, CurSz, TkFnt.Style)
                     MaxMeasW = 0
                     For Each LI As KeyValuePair(Of Integer, String) In LabelItems
                         Dim Sz As SizeF = G.MeasureString(LI.Value, FittedFont)
@@ -630,6 +635,7 @@ Public Class Slider
                 End If
             End If
         Next
+        If FittedFont IsNot TkFnt Then FittedFont.Dispose()
     End Sub
 
     Private Sub DrawThumb(ByVal G As Graphics, ByVal ThumbPos As Integer, ByVal TC As Integer,

@@ -51,6 +51,15 @@ Public Class PanelTests
             Box.Collapse()
             Assert.Equal(2, Box.SelectedIndex)
             Assert.Equal(5, Changes)
+
+            ' With two panels open, the grip drag widens the box by the pointer's move.
+            Box.ToggleOpen(0)
+            Cursor.Position = New Point(300, 200)
+            Send(Grip, "OnMouseDown", Mouse(1, 1))
+            Cursor.Position = New Point(350, 200)
+            Send(Grip, "OnMouseMove", Mouse(51, 1))
+            Send(Grip, "OnMouseUp", Mouse(51, 1))
+            Assert.Equal(520, Box.Width)
         End Using
     End Sub
 
@@ -137,6 +146,14 @@ Public Class PanelTests
             Assert.True(CBool(Send(T, "ProcessCmdKey", New Message(), Keys.Control Or Keys.V)))
             Assert.Equal("Hello There", T.Text)
             Assert.Equal(11, T.SelectionStart)
+            ' A paste keeps to MaxLength, and a read-only box takes none.
+            T.MaxLength = 13
+            Send(T, "ProcessCmdKey", New Message(), Keys.Control Or Keys.V)
+            Assert.Equal("Hello ThereTh", T.Text)
+            T.ReadOnly = True
+            T.SelectAll()
+            Send(T, "ProcessCmdKey", New Message(), Keys.Control Or Keys.V)
+            Assert.Equal("Hello ThereTh", T.Text)
         End Using
     End Sub
 
