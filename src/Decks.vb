@@ -101,10 +101,11 @@ Public Class Decks
             Tries.Add((WaveFormat.CreateIeeeFloatWaveFormat(Shape.SampleRate, 2), Layout.Stereo))
             Tries.Add((WaveFormat.CreateIeeeFloatWaveFormat(44100, 2), Layout.Stereo))
             For Each Try_ In Tries
+                Dim Launch As WaveOutEvent = Nothing
                 Try
                     Dim Track = Wire(Try_.Format, Try_.Target)
-                    Dim Launch As New WaveOutEvent() With {.DesiredLatency = 120,
-                                                           .NumberOfBuffers = 3}
+                    Launch = New WaveOutEvent() With {.DesiredLatency = 120,
+                                                      .NumberOfBuffers = 3}
                     Launch.Init(Track)
                     Launch.Play()
                     ' The handler is added only once Init and Play have succeeded.
@@ -114,7 +115,9 @@ Public Class Decks
                     Opened = Try_.Format
                     Return True
                 Catch Ex As Exception
-                    ' This combination fails at the moment; try the next one.
+                    ' This combination fails at the moment; its output is released and the next
+                    ' one tried.
+                    If Launch IsNot Nothing Then Launch.Dispose()
                 End Try
             Next
             Speaker = Nothing
@@ -666,9 +669,12 @@ Public Class Decks
         ''' Matches the decoded audio to the wanted format and layout, and primes the decoder.
         ''' </summary>
         Public Sub Reshape(Wanted As WaveFormat, Target As Layout)
+            ' The place heard so far, taken while the old stock still counts.
+            Dim Heard As Long = Position
             Dim Audio As ISampleProvider = Decoded
             ' The new chain is built outside the lock and swapped in under it. The old stock is
-            ' discarded because it was decoded in the previous format.
+            ' discarded because it was decoded in the previous format, and the reader goes back
+            ' to the place heard, so that what it held is decoded again rather than skipped.
             If Not Came.SameAs(Target) Then Audio = New ChannelMap(Audio, Came, Target)
             If Audio.WaveFormat.SampleRate <> Wanted.SampleRate Then Audio = New WdlResamplingSampleProvider(Audio, Wanted.SampleRate)
 
@@ -678,7 +684,7 @@ Public Class Decks
                 Primed = Array.Empty(Of Single)()
                 PrimedAt = 0
             End SyncLock
-            Prime()
+            Moved(Heard)
         End Sub
 
         ''' <summary>

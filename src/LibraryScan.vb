@@ -46,10 +46,9 @@ Public Class LibraryScan
             ' go. Only an IOException is retried; anything else goes to the outer Catch.
             For Attempt = 1 To 5
                 Try
-                    ' File.Move without overwrite throws if the target exists, hence the delete
-                    ' first.
-                    If File.Exists(The) Then File.Delete(The)
-                    File.Move(Fresh, The)
+                    ' File.Move without overwrite throws if the target exists, hence Replace,
+                    ' which swaps the standing library out only as the fresh one takes its place.
+                    If File.Exists(The) Then File.Replace(Fresh, The, Nothing) Else File.Move(Fresh, The)
                     Told.Published = True
                     Exit For
                 Catch Shut As IOException
@@ -99,6 +98,8 @@ Public Class LibraryScan
                     If Not MusicLibrary.Overlooked(Under) AndAlso AlbumArt.HoldsMusic(Under) Then Release.Add(Under)
                 Next
             Catch Trouble As Exception
+                ' An artist folder that can't be listed keeps its stored albums rather than losing them to the sweep.
+                Seen.UnionWith(Book.Albums().Select(Function(B) B.Folder).Where(Function(F) F = Folder OrElse F.StartsWith(Folder & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)))
             End Try
             Dim Loose = AlbumArt.HoldsMusic(Folder)
             ' An artist folder with no music is not marked seen, so its old rows are swept.
@@ -170,6 +171,8 @@ Public Class LibraryScan
     'Reads one album's tracks under the artist's id, unless the stamp says they're already here.
     Private Shared Sub ReadAlbum(Book As MusicLibrary, ArtistId As Long, Folder As String, Told As Report, Optional TitleOverride As String = "")
         Dim Files = Music(Folder)
+        ' A folder that can't be listed keeps the tracks already stored for it.
+        If Files Is Nothing Then Return
         Dim Stamp = Stamped(Folder, Files)
         Dim Done = Book.Scalar("SELECT Stamp FROM Albums WHERE Folder = @0", New Object() {Folder})
         If Done IsNot Nothing AndAlso Done IsNot DBNull.Value AndAlso CStr(Done) = Stamp Then
@@ -204,13 +207,13 @@ Public Class LibraryScan
         Told.AlbumsRead += 1
     End Sub
 
-    'The track files a folder holds.
+    'The track files a folder holds, or Nothing when the folder can't be listed.
     Private Shared Function Music(Folder As String) As List(Of FileInfo)
         Try
             Return New DirectoryInfo(Folder).EnumerateFiles _
                 .Where(Function(F) Playback.IsSound(F.FullName)).OrderBy(Function(F) F.Name, StringComparer.CurrentCultureIgnoreCase).ToList
         Catch Trouble As Exception
-            Return New List(Of FileInfo)
+            Return Nothing
         End Try
     End Function
 

@@ -335,10 +335,11 @@ Public NotInheritable Class VideoConvert
         For Each Most_Recent_Check As String In Options.AddedSubtitles
             Lines.Add("-i """ & Most_Recent_Check & """")
         Next
-        Lines.Add("-map 0:v")
+        ' Dropped pictures or sound are left unmapped, so ffmpeg writes none.
+        If Options.Video <> Treatment.Drop Then Lines.Add("-map 0:v")
         ' The "?" lets a file with no sound convert. "0:v" has no "?", so the source needs at
         ' least one picture stream, and cover images are mapped too.
-        Lines.Add("-map 0:a?")
+        If Options.Audio <> Treatment.Drop Then Lines.Add("-map 0:a?")
         If Not Options.DropSubtitles AndAlso Told IsNot Nothing Then
             For Each Direct As Stream_ In Told.Subtitles
                 ' Kept streams are mapped by their file Index, not by Ordinal.
@@ -436,8 +437,9 @@ Public NotInheritable Class VideoConvert
     Public Shared Function SubtitleFileFor(ByVal Source As String, ByVal Stream As Stream_) As String
         Dim Stem As String = Path.Combine(Path.GetDirectoryName(Source), Path.GetFileNameWithoutExtension(Source))
         ' "+" binds tighter than "&", so Ordinal 2 gives ".3". A stream with no language and
-        ' Ordinal 0 gets no suffix, while "film.mkv" with language "eng" gives "film.eng.srt".
-        Dim Suffix As String = If(Stream.Language <> "", "." & Stream.Language, If(Stream.Ordinal > 0, "." & Stream.Ordinal + 1, ""))
+        ' Ordinal 0 gets no suffix, while "film.mkv" with language "eng" gives "film.eng.srt",
+        ' and a later "eng" stream at Ordinal 1 gives "film.eng.2.srt", so the two never share a name.
+        Dim Suffix As String = If(Stream.Language <> "", "." & Stream.Language, "") & If(Stream.Ordinal > 0, "." & Stream.Ordinal + 1, "")
         Return Stem & Suffix & ".srt"
     End Function
 
@@ -512,14 +514,15 @@ Public NotInheritable Class VideoConvert
                 .RedirectStandardOutput = True,
                 .RedirectStandardError = True}
             Using Runoff As Process = Process.Start(Info)
-                Dim Spoken As String = Runoff.StandardOutput.ReadToEnd()
-                Runoff.StandardError.ReadToEnd()
+                ' Both pipes are read in the background, so the limit below holds while they fill.
+                Dim Spoken As Tasks.Task(Of String) = Runoff.StandardOutput.ReadToEndAsync()
+                Runoff.StandardError.ReadToEndAsync()
                 ' A run still going after the limit is killed and gives "".
                 If Not Runoff.WaitForExit(Milliseconds) Then
                     Runoff.Kill()
                     Return ""
                 End If
-                Return Spoken
+                Return Spoken.Result
             End Using
         Catch Ex As Exception
             Return ""

@@ -39,6 +39,8 @@ Public Class DecksTests
                 AddHandler Player.Ended, Sub(Deck) Ends = Deck
                 Assert.True(Player.Load(1, Sounded(Name, 1.0)), Name)
                 Assert.InRange(Player.Length(1), 950L, 1150L)
+                ' Loading primes the deck twice, and still it stands at the file's start.
+                Assert.Equal(0L, Player.Position(1))
                 Assert.True(Player.Play(1), Name)
                 Assert.True(Player.IsPlaying(1))
                 Assert.True(Until(Function() Player.Position(1) > 200, 3000), Name & " does not advance")
@@ -60,6 +62,24 @@ Public Class DecksTests
             Player.Seek(0, 0.9F)
             ' The seek on the table runs on the next read: from 2.7 s only 0.3 s is left.
             Assert.True(Until(Function() Ended, 1500))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ATableRebuiltByPlayKeepsTheOtherDecksStart()
+        Using Player As New Decks()
+            Assert.True(Player.Load(1, Sounded("whole.wav", 1.0)))
+            ' A 48 kHz deck played rebuilds the table at its rate, and deck 1 is reshaped to it.
+            Assert.True(Player.Load(0, Tone(Path.Combine(Scratch(), "wide.wav"), "-r 48000 -b 16 -c 2")))
+            Assert.True(Player.Play(0))
+            ' Deck 1, read off the table, still gives all its second: 48000 stereo frames.
+            Dim Arm = CType(CType(GetType(Decks).GetField("Arms", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(Player), Array).GetValue(1), ISampleProvider)
+            Dim Chunk(4095) As Single, Got As Integer, Samples As Integer = 0
+            Do
+                Got = Arm.Read(Chunk, 0, Chunk.Length)
+                Samples += Got
+            Loop While Got > 0
+            Assert.InRange(Samples, 95900, 96100)
         End Using
     End Sub
 

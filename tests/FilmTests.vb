@@ -46,6 +46,10 @@ Public Class FilmTests
         O.DropSubtitles = True
         Dim Avi = VideoConvert.Arguments("in.mkv", O, Told, VideoConvert.ContainerOf("x.avi"), "out.avi")
         Assert.DoesNotContain("-map 0:4", Avi) : Assert.Contains(" -sn ", Avi) : Assert.DoesNotContain("faststart", Avi)
+        ' Dropped pictures and sound are not mapped at all.
+        O.Video = VideoConvert.Treatment.Drop : O.Audio = VideoConvert.Treatment.Drop
+        Dim Bare = VideoConvert.Arguments("in.mkv", O, Told, VideoConvert.ContainerOf("x.mkv"), "out.mkv")
+        Assert.DoesNotContain("-map 0:v", Bare) : Assert.DoesNotContain("-map 0:a", Bare)
     End Sub
 
     <Fact>
@@ -71,6 +75,9 @@ Public Class FilmTests
         Assert.Equal(Path.Combine(Dir, "film.eng.srt"), Into)
         Assert.True(VideoConvert.ExtractSubtitle(Source, S, Into))
         Assert.Contains("Good bye", File.ReadAllText(Into))
+        ' A second English track takes its number too, so its file doesn't overwrite the first's.
+        Dim Second As New VideoConvert.Stream_ With {.Kind = VideoConvert.StreamKind.Subtitle, .Language = "eng", .Ordinal = 1}
+        Assert.Equal(Path.Combine(Dir, "film.eng.2.srt"), VideoConvert.SubtitleFileFor(Source, Second))
     End Sub
 
     <Fact>

@@ -97,6 +97,14 @@ Public Class LibraryScanTests
             Assert.Equal({"Ambient=2"}, Book.Genres().Select(Function(G) G.Key & "=" & G.Value).ToArray())
         End Using
 
+        ' Loose tracks gathered into a folder of their own leave no "(Loose Tracks)" album behind.
+        Dim Loose = Mp3(Path.Combine(Root, "Alpha Band", "Loose.mp3"), 96)
+        Assert.Equal(2, LibraryScan.Run(Root).Albums)
+        Directory.CreateDirectory(Path.Combine(Root, "Alpha Band", "Gathered"))
+        File.Move(Loose, Path.Combine(Root, "Alpha Band", "Gathered", "Loose.mp3"))
+        Dim Gathered = LibraryScan.Run(Root)
+        Assert.Equal({1, 2, 3}, {Gathered.Removed, Gathered.Albums, Gathered.Tracks})
+
         Dim Missing = LibraryScan.Run(Path.Combine(Root, "gone"))
         Assert.False(Missing.Published)
         Assert.Equal("No such folder.", Missing.Trouble)
