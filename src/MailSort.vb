@@ -59,7 +59,8 @@ Public NotInheritable Class MailSort
                 Next
             End Using
         Catch ex As Exception
-
+            ' A pass cut short is not finished either.
+            R.Busy = True
         End Try
 
         Return R
@@ -113,7 +114,8 @@ Public NotInheritable Class MailSort
                 Next
             End Using
         Catch ex As Exception
-
+            ' A pass cut short is not finished either.
+            R.Busy = True
         End Try
 
         Return R

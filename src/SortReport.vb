@@ -12,9 +12,9 @@ Public Class SortReport
     Public Property Stuck As Integer = 0
 
     ''' <summary>
-    ''' True when another pass over the same mail was already running:
-    ''' nothing was done now, and the caller must not treat the pass as
-    ''' finished.
+    ''' True when another pass over the same mail was already running, so
+    ''' nothing was done now, or when the pass was cut short by an error:
+    ''' the caller must not treat the pass as finished.
     ''' </summary>
     Public Property Busy As Boolean = False
 
