@@ -708,10 +708,6 @@ Public Class Decks
         ''' <summary>
         ''' Decodes ahead a short stock (a quarter of a second's worth of samples).
         ''' </summary>
-        Private Sub Prime()
-            OnMta(AddressOf Priming)
-        End Sub
-
         Private Sub Priming()
             Try
                 ' At 44100 Hz stereo this is 44100 \ 8 = 5512 samples, that is 2756 frames.
