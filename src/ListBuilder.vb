@@ -7,8 +7,8 @@ Public Class ListBuilder
     Private Const DragFormatText As String = "ListBuilderItem"
 
     ''' <summary>
-    ''' Set at the press that may start a drag and cleared once the drag ends. RemoveItemByText
-    ''' skips it when it is Nothing.
+    ''' Set at the press that may start a drag and cleared after a drop. RemoveItemByText skips
+    ''' it when it is Nothing.
     ''' </summary>
     Private _dragSourceList As ListBox = Nothing
 
@@ -143,7 +143,11 @@ Public Class ListBuilder
     Private Sub lst_Available_DragDrop(Sender As Object, E As DragEventArgs) _
         Handles lst_Available.DragDrop
         Dim DroppedText As String = E.Data.GetData(DataFormats.Text).ToString()
-        If _dragSourceList Is lst_Available Then Return
+        If _dragSourceList Is lst_Available Then
+            ' Dropped back where it came from, the drag is over, so a later drop from outside has no source here.
+            _dragSourceList = Nothing
+            Return
+        End If
         RemoveItemByText(_dragSourceList, DroppedText)
         ' Available is sorted, so the entry takes its sorted place.
         lst_Available.Items.Add(DroppedText)
@@ -207,8 +211,6 @@ Public Class ListBuilder
         _dragFrom = Rectangle.Empty
         ' DoDragDrop returns only when the drag ends.
         If ItemIndex >= 0 Then _dragSourceList.DoDragDrop(_dragSourceList.Items(ItemIndex).ToString(), DragDropEffects.Move)
-        ' Dropped or cancelled, the drag is over, so a later drop from outside has no source here.
-        _dragSourceList = Nothing
     End Sub
 
 #End Region
