@@ -734,15 +734,15 @@ Public Class PlaylistBox
     End Function
 
     Private Sub Ask(Wanted As List(Of String))
-        Dim The = Naming
-        If The Is Nothing Then Exit Sub
+        Dim By = Naming
+        If By Is Nothing Then Exit Sub
 
         Dim Have = Wanted.ToList()
 
         Task.Run(Sub()
                      For Each File_ In Have
                          Try
-                             Dim Got = The(File_)
+                             Dim Got = By(File_)
                              If String.IsNullOrWhiteSpace(Got) Then Continue For
                              SyncLock Named
                                  Named(File_) = Got.Trim()
