@@ -1455,7 +1455,7 @@ Public Class PlaylistBox
             Exit Sub
         End If
         Try
-            Dim UnderPic = Kindly(Track)
+            Dim UnderPic = SleeveOf(Track)
             If UnderPic IsNot Nothing Then
                 Sleeve.Image = UnderPic
                 Exit Sub
@@ -1478,7 +1478,7 @@ Public Class PlaylistBox
         End Try
     End Sub
 
-    Private Function Kindly(Track As String) As Image
+    Private Function SleeveOf(Track As String) As Image
         Dim By = Sleeves
         If By Is Nothing Then Return Nothing
         Try
