@@ -1232,19 +1232,19 @@ Public Class PlaylistBox
         If Engine Is Nothing OrElse At < 0 Then Exit Sub
         If Not Engine.IsPlaying(Side) Then Exit Sub
 
-        Dim Gap = Overlap()
-        If Gap <= 0 Then Exit Sub
+        Dim Fade = Overlap()
+        If Fade <= 0 Then Exit Sub
 
         Dim L = Engine.Length(Side)
         If L <= 0 Then Exit Sub
         ' A track must be at least twice the overlap before it fades out. With a 2 s overlap, a
         ' track shorter than 4000 ms just plays to its end.
-        If L < Gap * 2000 Then Exit Sub
+        If L < Fade * 2000 Then Exit Sub
 
         ' The cue fires one overlap before the end. For a 180000 ms track at position 10000 with a
         ' 1.5 s overlap, it waits 168500 ms. A value below 1 is raised to 1, because a Timer
         ' interval must be positive.
-        Dim Left = L - Engine.Position(Side) - CLng(Gap * 1000)
+        Dim Left = L - Engine.Position(Side) - CLng(Fade * 1000)
         If Left < 1 Then Left = 1
         ' Timer.Interval is an Integer, so very long remaining times are clamped to
         ' Int32.MaxValue.
@@ -1264,19 +1264,19 @@ Public Class PlaylistBox
             Exit Sub
         End If
 
-        Dim Tolerance = Overlap()
+        Dim Fade = Overlap()
 
         Try
             If Engine IsNot Nothing Then
                 Dim Left = (Engine.Length(Side) - Engine.Position(Side)) / 1000.0
                 ' The fade is cut to the time actually left, so it never outlasts the outgoing
                 ' track. A 3 s overlap with 1.2 s remaining becomes a 1.2 s fade.
-                If Left > 0 Then Tolerance = Math.Min(Tolerance, Left)
+                If Left > 0 Then Fade = Math.Min(Fade, Left)
             End If
         Catch ex As Exception
         End Try
 
-        Begin_(Next_, Tolerance, 0)
+        Begin_(Next_, Fade, 0)
     End Sub
 
     Private Sub Begin_(Which As Integer, Seconds As Double, Optional From As Single = 0)
@@ -1377,10 +1377,10 @@ Public Class PlaylistBox
 
             ' While a track is playing and a self-crossfade applies, a seek becomes a crossfade
             ' into the same track on the other deck at the new position, not a jump.
-            Dim Gap = Rejoin()
-            If Gap > 0 AndAlso Not Crossing_ AndAlso Engine.IsPlaying(Side) Then
+            Dim Fade = Rejoin()
+            If Fade > 0 AndAlso Not Crossing_ AndAlso Engine.IsPlaying(Side) Then
                 Cue.Stop()
-                Begin_(At, Gap, Where)
+                Begin_(At, Fade, Where)
                 Exit Sub
             End If
 
