@@ -1248,7 +1248,7 @@ Public Class PlaylistBox
         If Left < 1 Then Left = 1
         ' Timer.Interval is an Integer, so very long remaining times are clamped to
         ' Int32.MaxValue.
-        Cue.Interval = CInt(Math.Min(Left, 2147483647L))
+        Cue.Interval = CInt(Math.Min(Left, Integer.MaxValue))
         Cue.Start()
     End Sub
 
