@@ -553,16 +553,16 @@ Public Class PlaylistBox
 
     Public Sub Releasing(FullPath As String)
         If Engine Is Nothing OrElse String.IsNullOrWhiteSpace(FullPath) Then Exit Sub
-        Dim Clouding As Boolean = False
+        Dim Holding As Boolean = False
         For I = 0 To 1
             Try
                 ' A deck counts if its file is the given path or lies under it, so releasing a
                 ' folder stops a track inside it.
-                If FileChanges.Within(Engine.FileOn(I), FullPath) Then Clouding = True
+                If FileChanges.Within(Engine.FileOn(I), FullPath) Then Holding = True
             Catch ex As Exception
             End Try
         Next
-        If Not Clouding Then Exit Sub
+        If Not Holding Then Exit Sub
 
         LetGo = FullPath
         If At >= 0 AndAlso At < Queue.Count Then
