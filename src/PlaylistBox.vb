@@ -709,10 +709,10 @@ Public Class PlaylistBox
     End Sub
 
     Private Function Calls(FullPath As String) As String
-        Dim Way As String = Nothing
+        Dim Given As String = Nothing
         ' Ask writes Named from a worker thread, so reads lock too.
         SyncLock Named
-            If Named.TryGetValue(FullPath, Way) AndAlso Way <> "" Then Return Way
+            If Named.TryGetValue(FullPath, Given) AndAlso Given <> "" Then Return Given
         End SyncLock
 
         Return Tidied(FullPath)
