@@ -103,10 +103,10 @@ Public Class Decks
             For Each Try_ In Tries
                 Dim Launch As WaveOutEvent = Nothing
                 Try
-                    Dim Track = Wire(Try_.Format, Try_.Target)
+                    Dim Wired = Wire(Try_.Format, Try_.Target)
                     Launch = New WaveOutEvent() With {.DesiredLatency = 120,
                                                       .NumberOfBuffers = 3}
-                    Launch.Init(Track)
+                    Launch.Init(Wired)
                     Launch.Play()
                     ' The handler is added only once Init and Play have succeeded.
                     AddHandler Launch.PlaybackStopped, AddressOf Speaker_Stopped
