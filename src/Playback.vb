@@ -21,9 +21,7 @@ Public NotInheritable Class Playback
     ''' </summary>
     Public Shared Function IsSound(ByVal FullPath As String) As Boolean
 
-        Dim EX As String = Extension(FullPath)
-
-        Select Case EX
+        Select Case Extension(FullPath)
             ' Matched exactly against the lowercased, dotted extension, so entries here must
             ' be lowercase with the dot.
             Case ".mp3", ".wav", ".flac", ".ogg", ".oga", ".m4a", ".aac", ".wma", ".aif", ".aiff", ".ape", ".opus", ".mid", ".midi", ".rmi"
@@ -38,9 +36,7 @@ Public NotInheritable Class Playback
     ''' </summary>
     Public Shared Function IsFilm(ByVal FullPath As String) As Boolean
 
-        Dim EX As String = Extension(FullPath)
-
-        Select Case EX
+        Select Case Extension(FullPath)
             Case ".mp4", ".mkv", ".avi", ".mov", ".wmv", ".m4v", ".mpg", ".mpeg", ".webm", ".ogv", ".flv", ".ts", ".m2ts", ".divx", ".vob"
                 Return True
             Case Else
