@@ -132,9 +132,9 @@ Partial Public Class MediaBox
                                                                    ' engine was warming would be lost. It is held here
                                                                    ' and put back afterwards. StartTimer keeps running
                                                                    ' through this, so it still sees the restored value.
-                                                                   Dim Hunger As Long = StartingAt   ' Present clears the start position, so keep it
+                                                                   Dim HeldStart As Long = StartingAt   ' Present clears the start position, so keep it
                                                                    Present(Pending)
-                                                                   If Hunger >= 0 Then StartingAt = Hunger  ' and restore it after.
+                                                                   If HeldStart >= 0 Then StartingAt = HeldStart  ' and restore it after.
                                                                End Sub))
                                     Catch Ex As Exception
                                     End Try
@@ -152,9 +152,9 @@ Partial Public Class MediaBox
             Trouble.Visible = False
             Freed = Loaded
             Loaded = New Media(Engine, New Uri(Wanted))
-            For Each Sidecared As String In Sidecars(Wanted)
+            For Each Sidecar As String In Sidecars(Wanted)
                 Try
-                    Loaded.AddSlave(MediaSlaveType.Subtitle, 4, New Uri(Sidecared).AbsoluteUri)  ' Subtitle files beside the clip, at high priority.
+                    Loaded.AddSlave(MediaSlaveType.Subtitle, 4, New Uri(Sidecar).AbsoluteUri)  ' Subtitle files beside the clip, at high priority.
                 Catch Ex As Exception   ' A subtitle file that won't load is skipped.
                 End Try
             Next
@@ -269,10 +269,10 @@ Partial Public Class MediaBox
             ' not touched.
             If Player IsNot Nothing AndAlso (Player.IsPlaying OrElse Player.State = VLCState.Paused OrElse Player.Media IsNot Nothing) Then
                 ' Stop it muted, so stopping makes no sound, then put the mute back as it was.
-                Dim Wasted As Boolean = Player.Mute
+                Dim WasMuted As Boolean = Player.Mute
                 Try : Player.Mute = True : Catch ex As Exception : End Try
                 Player.Stop()
-                Try : Player.Mute = Wasted : Catch ex As Exception : End Try
+                Try : Player.Mute = WasMuted : Catch ex As Exception : End Try
             End If
         Catch Ex As Exception
         End Try
@@ -320,7 +320,7 @@ Partial Public Class MediaBox
         If Player Is Nothing OrElse Wanted = "" Then Return
         Moves_ += 1
         RaiseEvent MovedOn()
-        Dim Stilled As Long = StillAt
+        Dim WasStillAt As Long = StillAt
         Dim Snapped As Boolean = False
         StillAt = -1
         ' If the parked picture's time differs from where play was paused, play resumes from the
@@ -328,7 +328,7 @@ Partial Public Class MediaBox
         ' not take.
         If Parked >= 0 Then   ' Leaving a parked picture: go to its time if it differs from where we stood still.
             Dim Parking As Long = Parked
-            Snapped = (Parking <> Stilled)
+            Snapped = (Parking <> WasStillAt)
             Unpark()
             If Snapped Then
                 ResumeAt = Parking
@@ -375,9 +375,9 @@ Partial Public Class MediaBox
         LetGo()
         If Wanted = "" OrElse Not Playback.IsSound(Wanted) Then Sleeve.Visible = False : Return   ' No sleeve for films.
         Try
-            Dim Pictured_In As String = AlbumArt.In_(Path.GetDirectoryName(Wanted))
-            If Pictured_In <> "" Then   ' Take a copy, so the file isn't held open.
-                Using Sleeved As Image = Image.FromFile(Pictured_In)
+            Dim CoverFile As String = AlbumArt.In_(Path.GetDirectoryName(Wanted))
+            If CoverFile <> "" Then   ' Take a copy, so the file isn't held open.
+                Using Sleeved As Image = Image.FromFile(CoverFile)
                     Sleeve.Image = New Bitmap(Sleeved)
                 End Using
             End If
@@ -488,11 +488,11 @@ Partial Public Class MediaBox
         Resyncing.Stop()
         Try
             If Player Is Nothing OrElse Not Player.IsPlaying Then Return
-            Dim Default_ As Integer = Player.Spu
+            Dim Track As Integer = Player.Spu
             ' A negative Spu means no subtitle track is showing, so there is nothing to resync.
-            If Default_ < 0 Then Return
+            If Track < 0 Then Return
             Player.SetSpu(-1)
-            Player.SetSpu(Default_)
+            Player.SetSpu(Track)
         Catch Ex As Exception
         End Try
     End Sub
@@ -609,9 +609,9 @@ Partial Public Class MediaBox
             Apply()
             ' A pending seek is applied only once the player is playing, and only once.
             If ResumeAt >= 0 AndAlso Player.IsPlaying Then
-                Dim Even_ As Long = ResumeAt
+                Dim Target As Long = ResumeAt
                 ResumeAt = -1
-                Try : Player.Time = Even_ : Catch Ex As Exception : End Try
+                Try : Player.Time = Target : Catch Ex As Exception : End Try
             End If
             ' Another Play, for example from the player, must not show video over a parked
             ' picture.
@@ -792,8 +792,8 @@ Partial Public Class MediaBox
         ' still 12000 some 250 ms later: the result is 12250. A stale report adds at most 600,
         ' giving 12600. If Time has moved on, it is used as is.
         If Player.IsPlaying AndAlso Heard_ IsNot Nothing AndAlso Heard_.Item1 = Now Then  ' Add the time since the player last reported, at most 600 ms.
-            Dim Lived As Long = (Stopwatch.GetTimestamp() - Heard_.Item2) * 1000 \ Stopwatch.Frequency
-            Return Now + Math.Max(0L, Math.Min(Lived, 600L))
+            Dim Elapsed As Long = (Stopwatch.GetTimestamp() - Heard_.Item2) * 1000 \ Stopwatch.Frequency
+            Return Now + Math.Max(0L, Math.Min(Elapsed, 600L))
         Else
             Return Now
         End If
@@ -1058,14 +1058,14 @@ Partial Public Class MediaBox
             ' Starts from the parked time, or from the stilled time when Steps is on, or otherwise
             ' from the player's time. The result is clamped to the clip: at 3000, a nudge of -5000
             ' lands on 0.
-            Dim Home As Long = If(Parked >= 0, Parked, If(_Steps, StillAt, -1))  ' Start from the parked or stilled time if there is one.
+            Dim Origin As Long = If(Parked >= 0, Parked, If(_Steps, StillAt, -1))  ' Start from the parked or stilled time if there is one.
             ResumeAt = -1
             StillAt = -1
             Unpark()
             ' Without a known length there is no bound for the jump, so nothing moves.
             If Player Is Nothing OrElse Not Player.Length > 0 Then Return
-            If Home < 0 Then Home = Player.Time
-            Player.Time = Math.Max(0L, Math.Min(Player.Length, Home + Milliseconds))
+            If Origin < 0 Then Origin = Player.Time
+            Player.Time = Math.Max(0L, Math.Min(Player.Length, Origin + Milliseconds))
             Resync()
         Catch Ex As Exception
         End Try
@@ -1077,16 +1077,16 @@ Partial Public Class MediaBox
 
     Private Sub Subtitled()   ' Tell the bar about subtitles, and pick the first track once per clip.
         If Player Is Nothing Then Return
-        Dim Worded As Integer = 0
+        Dim TrackCount As Integer = 0
         Try
-            Worded = Player.SpuCount
+            TrackCount = Player.SpuCount
         Catch Ex As Exception
         End Try
-        Bar.HasWords = Worded > 0
+        Bar.HasWords = TrackCount > 0
         ' The first real track is chosen once per clip, and only while playing, once the tracks
         ' are known. Chose is set even if a track is already on, so a track picked later from the
         ' menu is not overridden.
-        If Not Chose AndAlso Worded > 0 AndAlso Player.IsPlaying Then
+        If Not Chose AndAlso TrackCount > 0 AndAlso Player.IsPlaying Then
             Try
                 If Player.Spu < 0 Then
                     ' Cast to a nullable type so FirstOrDefault yields Nothing when no track fits,
@@ -1131,24 +1131,24 @@ Partial Public Class MediaBox
 
     ''' <summary>Subtitle files beside the film with the same name.</summary>
     Private Shared Function Sidecars(ByVal Film As String) As List(Of String)
-        Dim Hear As New List(Of String)()
+        Dim Found As New List(Of String)()
         Try
             Dim Folder As String = Path.GetDirectoryName(Film)
-            Dim Bath As String = Path.GetFileNameWithoutExtension(Film)
+            Dim Stem As String = Path.GetFileNameWithoutExtension(Film)
             ' Errors such as a missing folder leave the list empty, so the clip loads without
             ' subtitles.
-            For Each Candidate As String In Directory.EnumerateFiles(Folder, Bath & "*.*")
+            For Each Candidate As String In Directory.EnumerateFiles(Folder, Stem & "*.*")
                 Select Case Path.GetExtension(Candidate).ToLowerInvariant
                     Case ".srt", ".ass", ".ssa", ".vtt"
                         ' With the film "Movie.mkv", "Movie.en.srt" has the remainder ".en" and is
                         ' kept, while "Movie2.srt" has "2" and is dropped.
-                        Dim Wad As String = Path.GetFileNameWithoutExtension(Candidate).Substring(Bath.Length)
-                        If Wad = "" OrElse Wad.StartsWith(".") Then Hear.Add(Candidate)  ' The same name, or the same name with a suffix such as ".en".
+                        Dim Remainder As String = Path.GetFileNameWithoutExtension(Candidate).Substring(Stem.Length)
+                        If Remainder = "" OrElse Remainder.StartsWith(".") Then Found.Add(Candidate)  ' The same name, or the same name with a suffix such as ".en".
                 End Select
             Next
         Catch Ex As Exception
         End Try
-        Return Hear
+        Return Found
     End Function
 
 #End Region
