@@ -22,12 +22,12 @@ Partial Public Class MediaBox
     Private Wanted As String = ""
 
     ''' <summary>
-    ''' Guarded by SyncLock on Reading_, which covers Spent too. A Media is disposed once: by Retire
+    ''' Guarded by SyncLock on Parsing, which covers Spent too. A Media is disposed once: by Retire
     ''' if no parse is running, otherwise by its parse when it finishes.
     ''' </summary>
-    Private ReadOnly Reading_ As New HashSet(Of Media)()   ' Media still being parsed.
+    Private ReadOnly Parsing As New HashSet(Of Media)()   ' Media still being parsed.
     Private ReadOnly Spent As New HashSet(Of Media)()   ' Media retired while still being parsed.
-    Private Held_ As Busy = Nothing
+    Private Held As Busy = Nothing
 
     ''' <summary>Start playing as soon as a file is presented.</summary>
     <ComponentModel.DefaultValue(False)>
@@ -183,20 +183,20 @@ Partial Public Class MediaBox
     ' Parse a clip in the background, so its length is known before it plays.
     Private Sub Ask(ByVal Item As Media)
         If Item Is Nothing Then Return
-        SyncLock Reading_
-            Reading_.Add(Item)
+        SyncLock Parsing
+            Parsing.Add(Item)
         End SyncLock
         Task.Run(Async Function()
                      Try
                          ' Parse failures and timeouts are swallowed so the Media always leaves
-                         ' Reading_. Otherwise Retire would hand it over and it would never be
+                         ' Parsing. Otherwise Retire would hand it over and it would never be
                          ' disposed.
                          Await Item.Parse(MediaParseOptions.ParseLocal, 10000)
                      Catch Ex As Exception
                      End Try
                      Dim Last As Boolean
-                     SyncLock Reading_
-                         Reading_.Remove(Item)
+                     SyncLock Parsing
+                         Parsing.Remove(Item)
                          ' Remove returns True only if Retire handed this Media over while it was
                          ' parsing. Then nothing else holds it, and it must be disposed here.
                          Last = Spent.Remove(Item)
@@ -213,8 +213,8 @@ Partial Public Class MediaBox
     ' Dispose a clip we're done with, or leave that to its parse if one is still running.
     Private Sub Retire(ByVal Item As Media)
         If Item Is Nothing Then Return
-        SyncLock Reading_
-            If Reading_.Contains(Item) Then
+        SyncLock Parsing
+            If Parsing.Contains(Item) Then
                 Spent.Add(Item)   ' The parse disposes it when it finishes.
                 Return
             End If
@@ -233,11 +233,11 @@ Partial Public Class MediaBox
             End If
             If Yes Then
                 ' Only one Busy is held, so repeated calls do not stack.
-                If Held_ Is Nothing Then Held_ = New Busy()
+                If Held Is Nothing Then Held = New Busy()
             Else
-                If Held_ IsNot Nothing Then
-                    Held_.Dispose()
-                    Held_ = Nothing
+                If Held IsNot Nothing Then
+                    Held.Dispose()
+                    Held = Nothing
                 End If
             End If
         Catch Ex As Exception
