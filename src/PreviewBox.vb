@@ -330,7 +330,7 @@ Public Class PreviewBox : Inherits Control
         ' The picture is shrunk to fit the room but never enlarged. For example, a 400 by 200
         ' picture in the 244 by 210 room of a 260 by 260 control gets scale 0.61. It is drawn 244
         ' by 122 at (8, 52).
-        Dim Scale As Double = Math.Min(Room.Width / CDbl(Picture.Width), Room.Height / CDbl(Picture.Height))
+        Dim Scale As Double = Math.Min(Room.Width / Picture.Width, Room.Height / Picture.Height)
         Scale = Math.Min(1.0, Scale)
         Dim Wide As Integer = Math.Max(1, CInt(Picture.Width * Scale))
         Dim Tall As Integer = Math.Max(1, CInt(Picture.Height * Scale))

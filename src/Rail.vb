@@ -230,7 +230,7 @@ Public Class Rail : Inherits Control
     Private Function At(X As Integer) As Single
         ' For example, on a 100 pixel bar X 25 gives 0.25, and X -30 or 140 during a drag gives 0
         ' or 1. Max(1, Width) avoids dividing by zero when the control has no width.
-        Return CSng(Math.Max(0.0, Math.Min(1.0, CDbl(X) / Math.Max(1, Width))))
+        Return CSng(Math.Max(0.0, Math.Min(1.0, X / Math.Max(1, Width))))
     End Function
 
     ''' <summary>

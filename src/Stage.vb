@@ -188,7 +188,7 @@ Partial Public Class Stage : Inherits Form
             ' Fit is the smaller of the two ratios so the whole picture shows; e.g. an 800x600
             ' picture on a 1920x1080 client gives min(2.4, 1.8) = 1.8, drawn at 1440x1080 with 240
             ' pixels of black on each side.
-            Dim scale As Double = Math.Min(CDbl(ClientSize.Width) / CDbl(img.Width), CDbl(ClientSize.Height) / CDbl(img.Height))
+            Dim scale As Double = Math.Min(ClientSize.Width / img.Width, ClientSize.Height / img.Height)
             ' At least one pixel, so a tiny scale never asks for an empty draw.
             Dim w As Integer = Math.Max(1, CInt(img.Width * scale))
             Dim h As Integer = Math.Max(1, CInt(img.Height * scale))

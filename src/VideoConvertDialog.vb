@@ -195,7 +195,7 @@ Public Class VideoConvertDialog
     End Sub
 
     Private Sub Browsed()
-        Using Save As New SaveFileDialog With {.Title = "Convert to", .InitialDirectory = Path.GetDirectoryName(CStr(Where.Text)), .FileName = Path.GetFileName(CStr(Where.Text)),
+        Using Save As New SaveFileDialog With {.Title = "Convert to", .InitialDirectory = Path.GetDirectoryName(Where.Text), .FileName = Path.GetFileName(Where.Text),
                 .Filter = String.Join("|", VideoConvert.Containers.Select(Function(C) C.Caption & "|*" & C.Extension)), .OverwritePrompt = False}
             ' FilterIndex counts from 1, so the index in Containers is shifted by one.
             If Chosen IsNot Nothing Then Save.FilterIndex = VideoConvert.Containers.IndexOf(Chosen) + 1
@@ -313,7 +313,7 @@ Public Class VideoConvertDialog
     Public Function Asked() As VideoConvert.Options
         ' Index 1 is the second entry of each codec box. Anything else falls back to the first
         ' entry's encoder.
-        Dim Choice As New VideoConvert.Options With {.Target = CStr(Where.Text).Trim(), .Video = If(VideoCopy.Checked, VideoConvert.Treatment.Copy, VideoConvert.Treatment.Encode),
+        Dim Choice As New VideoConvert.Options With {.Target = Where.Text.Trim(), .Video = If(VideoCopy.Checked, VideoConvert.Treatment.Copy, VideoConvert.Treatment.Encode),
             .VideoCodec = If(VideoCodec.SelectedIndex = 1, "libx265", "libx264"), .Quality = CInt(VideoQuality.Value),
             .Audio = If(AudioCopy.Checked, VideoConvert.Treatment.Copy, VideoConvert.Treatment.Encode),
             .AudioCodec = If(AudioCodec.SelectedIndex = 1, "libopus", "aac"), .AudioKbps = CInt(AudioKbps.Value)}
