@@ -209,10 +209,10 @@ Public Class Rail : Inherits Control
         End Using
 
         ' For example, a 100 pixel bar at Fraction 0.3 fills 30 pixels.
-        Dim Filled As Integer = CInt(Line.Width * _Fraction) ' width of the filled part
-        If Filled > 0 AndAlso Not _Faded Then ' nothing is filled at zero or while faded
+        Dim FillWidth As Integer = CInt(Line.Width * _Fraction) ' width of the filled part
+        If FillWidth > 0 AndAlso Not _Faded Then ' nothing is filled at zero or while faded
             Using Lit As New SolidBrush(_Filled)
-                Surface.FillRectangle(Lit, Line.Left, Line.Top, Filled, Line.Height)
+                Surface.FillRectangle(Lit, Line.Left, Line.Top, FillWidth, Line.Height)
             End Using
         End If
 
@@ -222,7 +222,7 @@ Public Class Rail : Inherits Control
                 ' The grip is centered on the end of the fill and is drawn even while Faded hides
                 ' the fill. With Thickness 4 it is 9 pixels wide, so at Fraction 0 about half of
                 ' it falls outside the left edge.
-                Surface.FillEllipse(Ink, Line.Left + Filled - GripSize \ 2, Line.Top + Line.Height \ 2 - GripSize \ 2, GripSize, GripSize)
+                Surface.FillEllipse(Ink, Line.Left + FillWidth - GripSize \ 2, Line.Top + Line.Height \ 2 - GripSize \ 2, GripSize, GripSize)
             End Using
         End If
     End Sub
