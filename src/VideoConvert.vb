@@ -220,49 +220,49 @@ Public NotInheritable Class VideoConvert
             Dim Said As New Description
             Dim PerKind As New Dictionary(Of StreamKind, Integer)
             Using Doc As JsonDocument = JsonDocument.Parse(Reply)
-                Dim Fore As JsonElement
-                If Doc.RootElement.TryGetProperty("format", Fore) Then
-                    Dim Span As JsonElement
-                    If Fore.TryGetProperty("duration", Span) Then
+                Dim Format As JsonElement
+                If Doc.RootElement.TryGetProperty("format", Format) Then
+                    Dim Duration As JsonElement
+                    If Format.TryGetProperty("duration", Duration) Then
                         ' ffprobe gives the duration as a JSON string, and InvariantCulture reads
                         ' "12.345" the same under any locale. On a missing or bad value Seconds
                         ' stays 0, which turns progress off.
-                        Double.TryParse(Span.GetString(), NumberStyles.Float, CultureInfo.InvariantCulture, Said.Seconds)
+                        Double.TryParse(Duration.GetString(), NumberStyles.Float, CultureInfo.InvariantCulture, Said.Seconds)
                     End If
                 End If
-                Dim Gains As JsonElement
-                If Doc.RootElement.TryGetProperty("streams", Gains) Then
-                    For Each Go As JsonElement In Gains.EnumerateArray()
-                        Dim Proper As New Stream_ With {.Index = Number(Go, "index")}
-                        Select Case Text(Go, "codec_type")
+                Dim Streams As JsonElement
+                If Doc.RootElement.TryGetProperty("streams", Streams) Then
+                    For Each Entry As JsonElement In Streams.EnumerateArray()
+                        Dim Stream As New Stream_ With {.Index = Number(Entry, "index")}
+                        Select Case Text(Entry, "codec_type")
                             Case "video"
-                                Proper.Kind = StreamKind.Video
+                                Stream.Kind = StreamKind.Video
                             Case "audio"
-                                Proper.Kind = StreamKind.Audio
+                                Stream.Kind = StreamKind.Audio
                             Case "subtitle"
-                                Proper.Kind = StreamKind.Subtitle
+                                Stream.Kind = StreamKind.Subtitle
                             Case Else
-                                Proper.Kind = StreamKind.Other
+                                Stream.Kind = StreamKind.Other
                         End Select
-                        Proper.Codec = Text(Go, "codec_name")
-                        Proper.Width = Number(Go, "width")
-                        Proper.Height = Number(Go, "height")
-                        Proper.Channels = Number(Go, "channels")
-                        Dim Come As JsonElement
-                        If Go.TryGetProperty("tags", Come) Then
-                            Proper.Language = Text(Come, "language")
-                            Proper.Title = Text(Come, "title")
+                        Stream.Codec = Text(Entry, "codec_name")
+                        Stream.Width = Number(Entry, "width")
+                        Stream.Height = Number(Entry, "height")
+                        Stream.Channels = Number(Entry, "channels")
+                        Dim Tags As JsonElement
+                        If Entry.TryGetProperty("tags", Tags) Then
+                            Stream.Language = Text(Tags, "language")
+                            Stream.Title = Text(Tags, "title")
                         End If
                         ' Ordinal is zero-based per kind and is counted before cover images are
                         ' skipped, so it keeps the stream's place among all streams of its kind in
                         ' the file.
                         Dim Known As Integer = 0
-                        PerKind.TryGetValue(Proper.Kind, Known)
-                        Proper.Ordinal = Known
-                        PerKind(Proper.Kind) = Known + 1
+                        PerKind.TryGetValue(Stream.Kind, Known)
+                        Stream.Ordinal = Known
+                        PerKind(Stream.Kind) = Known + 1
                         'Cover images (jpg and png) are counted but not listed.
-                        If Proper.Kind = StreamKind.Video AndAlso (Proper.Codec = "mjpeg" OrElse Proper.Codec = "png") Then Continue For
-                        Said.Streams.Add(Proper)
+                        If Stream.Kind = StreamKind.Video AndAlso (Stream.Codec = "mjpeg" OrElse Stream.Codec = "png") Then Continue For
+                        Said.Streams.Add(Stream)
                     Next
                 End If
             End Using
@@ -332,8 +332,8 @@ Public NotInheritable Class VideoConvert
         Dim Lines As New List(Of String)
         Lines.Add("-y -hide_banner -nostdin")
         Lines.Add("-i """ & Source & """")
-        For Each Most_Recent_Check As String In Options.AddedSubtitles
-            Lines.Add("-i """ & Most_Recent_Check & """")
+        For Each Added As String In Options.AddedSubtitles
+            Lines.Add("-i """ & Added & """")
         Next
         ' Dropped pictures or sound are left unmapped, so ffmpeg writes none.
         If Options.Video <> Treatment.Drop Then Lines.Add("-map 0:v")
@@ -341,15 +341,15 @@ Public NotInheritable Class VideoConvert
         ' least one picture stream, and cover images are mapped too.
         If Options.Audio <> Treatment.Drop Then Lines.Add("-map 0:a?")
         If Not Options.DropSubtitles AndAlso Told IsNot Nothing Then
-            For Each Direct As Stream_ In Told.Subtitles
+            For Each Subtitle As Stream_ In Told.Subtitles
                 ' Kept streams are mapped by their file Index, not by Ordinal.
-                If Options.KeptSubtitles.Contains(Direct.Index) Then Lines.Add("-map 0:" & Direct.Index)
+                If Options.KeptSubtitles.Contains(Subtitle.Index) Then Lines.Add("-map 0:" & Subtitle.Index)
             Next
         End If
         ' Input 0 is the source, so the added files are inputs 1 to Count. ":s" takes every
         ' subtitle stream of each.
-        For Added_Advance As Integer = 1 To Options.AddedSubtitles.Count
-            Lines.Add("-map " & Added_Advance & ":s")
+        For Input As Integer = 1 To Options.AddedSubtitles.Count
+            Lines.Add("-map " & Input & ":s")
         Next
         Select Case Options.Video
             Case Treatment.Copy
@@ -374,21 +374,21 @@ Public NotInheritable Class VideoConvert
             Lines.Add("-c:s " & Wanted.SubtitleCodec)
         End If
         'The '-metadata' flags follow the order of the subtitle maps: kept ones first, then added ones.
-        Dim Span As Integer = 0
+        Dim Slot As Integer = 0
         If Not Options.DropSubtitles AndAlso Told IsNot Nothing Then
-            For Each Obviously_Unneeded As Stream_ In Told.Subtitles
-                If Not Options.KeptSubtitles.Contains(Obviously_Unneeded.Index) Then Continue For
-                Dim Now_Operand As String = ""
-                If Options.Renamed.TryGetValue(Obviously_Unneeded.Index, Now_Operand) Then Lines.Add(Named(Span, Now_Operand))
-                Span += 1
+            For Each Subtitle As Stream_ In Told.Subtitles
+                If Not Options.KeptSubtitles.Contains(Subtitle.Index) Then Continue For
+                Dim NewName As String = ""
+                If Options.Renamed.TryGetValue(Subtitle.Index, NewName) Then Lines.Add(Named(Slot, NewName))
+                Slot += 1
             Next
         End If
-        For Pointless As Integer = 0 To Options.AddedSubtitles.Count - 1
+        For I As Integer = 0 To Options.AddedSubtitles.Count - 1
             ' Names missing from the end of AddedNames count as empty, so that file gets no tags
             ' but still takes its slot.
-            Dim For_Added As String = If(Pointless < Options.AddedNames.Count, Options.AddedNames(Pointless), "")
-            If For_Added <> "" Then Lines.Add(Named(Span, For_Added))
-            Span += 1
+            Dim Name As String = If(I < Options.AddedNames.Count, Options.AddedNames(I), "")
+            If Name <> "" Then Lines.Add(Named(Slot, Name))
+            Slot += 1
         Next
         ' faststart moves the index of MP4 and QuickTime files to the front, so playback can start
         ' before the whole file is read.
@@ -513,13 +513,13 @@ Public NotInheritable Class VideoConvert
                 .CreateNoWindow = True,
                 .RedirectStandardOutput = True,
                 .RedirectStandardError = True}
-            Using Runoff As Process = Process.Start(Info)
+            Using Running As Process = Process.Start(Info)
                 ' Both pipes are read in the background, so the limit below holds while they fill.
-                Dim Spoken As Tasks.Task(Of String) = Runoff.StandardOutput.ReadToEndAsync()
-                Runoff.StandardError.ReadToEndAsync()
+                Dim Spoken As Tasks.Task(Of String) = Running.StandardOutput.ReadToEndAsync()
+                Running.StandardError.ReadToEndAsync()
                 ' A run still going after the limit is killed and gives "".
-                If Not Runoff.WaitForExit(Milliseconds) Then
-                    Runoff.Kill()
+                If Not Running.WaitForExit(Milliseconds) Then
+                    Running.Kill()
                     Return ""
                 End If
                 Return Spoken.Result
