@@ -253,11 +253,11 @@ Public Class VideoConvertDialog
             ' Cancelling the name box still adds the file, under the guessed name.
             If Name Is Nothing Then Name = Guess
             ' These three lists are parallel by index. Renaming and Asked rely on that.
-            AddedFiles.Add(F) : AddedNames.Add(Name) : Added.Items.Add(Shown(Name, F))
+            AddedFiles.Add(F) : AddedNames.Add(Name) : Added.Items.Add(Listed(Name, F))
         Next
     End Sub
 
-    Private Shared Function Shown(ByVal Name As String, ByVal FileName As String) As String
+    Private Shared Function Listed(ByVal Name As String, ByVal FileName As String) As String
         Return If(Name = "", "(unnamed)", Name) & "  --  " & Path.GetFileName(FileName)
     End Function
 
@@ -268,7 +268,7 @@ Public Class VideoConvertDialog
             Dim I = Added.SelectedIndex : If I < 0 Then Exit Sub
             Dim Name = NameBox.Ask(Me, Path.GetFileName(AddedFiles(I)), AddedNames(I))
             If Name Is Nothing Then Exit Sub
-            AddedNames(I) = Name : Added.Items(I) = Shown(Name, AddedFiles(I))
+            AddedNames(I) = Name : Added.Items(I) = Listed(Name, AddedFiles(I))
         Else
             Dim S = TryCast(Kept.SelectedItem, VideoConvert.Stream_) : If S Is Nothing Then Exit Sub
             Dim Now = If(S.Title <> "", S.Title, Languages.Named(S.Language))
