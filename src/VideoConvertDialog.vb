@@ -290,7 +290,7 @@ Public Class VideoConvertDialog
     Private Sub Extracted()
         Dim Ticked = Kept.CheckedItems.OfType(Of VideoConvert.Stream_)().ToList()
         If Ticked.Count = 0 Then Exit Sub
-        Dim Written As New List(Of String), Failed As New List(Of String)
+        Dim WrittenFiles As New List(Of String), Failed As New List(Of String)
         Using New Busy()
             For Each S In Ticked
                 ' Picture subtitles are listed as failures and never passed to the extractor.
@@ -298,16 +298,16 @@ Public Class VideoConvertDialog
                 Dim Into = VideoConvert.SubtitleFileFor(Source, S)
                 ' The default button is No, so pressing Enter keeps the existing file.
                 If File.Exists(Into) AndAlso MessageBox.Show(Me, Path.GetFileName(Into) & " already exists." & vbCrLf & vbCrLf & "Overwrite it?", "Extract subtitles", MessageBoxButtons.YesNo, MessageBoxIcon.Question, MessageBoxDefaultButton.Button2) <> DialogResult.Yes Then Continue For
-                If VideoConvert.ExtractSubtitle(Source, S, Into) Then Written.Add(Path.GetFileName(Into)) Else Failed.Add(S.ToString())
+                If VideoConvert.ExtractSubtitle(Source, S, Into) Then WrittenFiles.Add(Path.GetFileName(Into)) Else Failed.Add(S.ToString())
             Next
         End Using
         Dim Report = ""
-        If Written.Count > 0 Then Report = "Written:" & vbCrLf & String.Join(vbCrLf, Written)
+        If WrittenFiles.Count > 0 Then Report = "Written:" & vbCrLf & String.Join(vbCrLf, WrittenFiles)
         If Failed.Count > 0 Then Report &= If(Report = "", "", vbCrLf & vbCrLf) & "Could not write:" & vbCrLf & String.Join(vbCrLf, Failed)
         If Report <> "" Then MessageBox.Show(Me, Report, "Extract subtitles", MessageBoxButtons.OK, If(Failed.Count > 0, MessageBoxIcon.Warning, MessageBoxIcon.Information))
         ' Written stays True once any .srt was written, so Ask reports True even when the
         ' conversion is later stopped or fails.
-        _Written = _Written OrElse Written.Count > 0
+        _Written = _Written OrElse WrittenFiles.Count > 0
     End Sub
 
     Public Function Asked() As VideoConvert.Options
@@ -400,7 +400,7 @@ Public Class VideoConvertDialog
             If Sure <> DialogResult.Yes Then Exit Sub
         End If
         Working = New CancellationTokenSource()
-        Dim Letting = Working.Token
+        Dim Token = Working.Token
         Go.Enabled = False : Bar.Value = 0 : Bar.Visible = True : Leave.Text = "Stop"
         Dim Yes As Boolean = False
         Try
@@ -414,9 +414,9 @@ Public Class VideoConvertDialog
                                                                                          If Not IsDisposed Then BeginInvoke(New Action(Sub() Bar.Value = Math.Max(0, Math.Min(100, Percent))))
                                                                                      Catch
                                                                                      End Try
-                                                                                 End Sub, Letting)
+                                                                                 End Sub, Token)
                                  End Function)
-        Catch G As Exception
+        Catch Ex As Exception
             ' Any exception from the work counts as a plain failure.
             Yes = False
         End Try
@@ -424,7 +424,7 @@ Public Class VideoConvertDialog
         If IsDisposed Then Exit Sub
         Working = Nothing : Leave.Text = "Cancel" : Go.Enabled = True : Bar.Visible = False
         ' A stop asked for by the user gets no failure message, and the dialog stays open.
-        If Letting.IsCancellationRequested Then Exit Sub
+        If Token.IsCancellationRequested Then Exit Sub
         If Yes Then
             _Written = True : DialogResult = DialogResult.OK : Close()
         Else
