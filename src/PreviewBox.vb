@@ -125,7 +125,7 @@ Public Class PreviewBox : Inherits Control
         If _Path = "" Then
             Asked += 1 ' answers still coming for the old file are ignored
             Invalidate() ' nothing to ask about - just plain slip
-        ElseIf Not Wanted_(_Path) Then
+        ElseIf Not Allowed(_Path) Then
             Asked += 1 ' answers still coming for the old file are ignored
             _Refused = True ' the file is not previewed - the Unavailable message is shown
             Invalidate()
@@ -135,7 +135,7 @@ Public Class PreviewBox : Inherits Control
         End If
     End Sub
 
-    Private Function Wanted_(FullPath As String) As Boolean
+    Private Function Allowed(FullPath As String) As Boolean
         Dim Gate As Func(Of String, Boolean) = Previewable
         If Gate Is Nothing Then Return True
         Try
@@ -188,43 +188,43 @@ Public Class PreviewBox : Inherits Control
         ' a request already under way.
         Dim Make As Func(Of String, Integer, Image) = Pictures
         Task.Run(Sub()
-                     Dim Edited As Image = Nothing
+                     Dim Made As Image = Nothing
                      If Make IsNot Nothing Then
                          Try
                              Dim Supplied = Make.Invoke(Source, Edge)
                              ' The provider's image is copied into a Bitmap the control owns. The
                              ' control disposes only that copy and leaves the provider's image
                              ' alone.
-                             If Supplied IsNot Nothing Then Edited = New Bitmap(Supplied)
+                             If Supplied IsNot Nothing Then Made = New Bitmap(Supplied)
                          Catch ex As Exception
-                             Edited = Nothing
+                             Made = Nothing
                          End Try
                      Else
-                         Edited = Thumbnails.Of_(Source, Edge, False)
+                         Made = Thumbnails.Of_(Source, Edge, False)
                      End If
                      ' From here on, the image made above is disposed on every path that does not
                      ' end in Hand, so nothing is leaked when the result is dropped.
                      Try
                          If IsDisposed OrElse Not IsHandleCreated Then
-                             If Edited IsNot Nothing Then Edited.Dispose()
+                             If Made IsNot Nothing Then Made.Dispose()
                              Return
                          End If
                          BeginInvoke(Sub()
                                          If AskedFor <> Asked OrElse IsDisposed Then
-                                             If Edited IsNot Nothing Then Edited.Dispose()
+                                             If Made IsNot Nothing Then Made.Dispose()
                                              Return
                                          End If
-                                         If Edited Is Nothing Then
+                                         If Made Is Nothing Then
                                              ' No thumbnail counts as refused, so the Unavailable
                                              ' message replaces the "..." placeholder.
                                              _Refused = True
                                          Else
-                                             Hand(Edited)
+                                             Hand(Made)
                                          End If
                                          Invalidate() ' a new thing to show
                                      End Sub)
                      Catch ex As Exception
-                         If Edited IsNot Nothing Then Edited.Dispose()
+                         If Made IsNot Nothing Then Made.Dispose()
                      End Try
                  End Sub)
     End Sub
