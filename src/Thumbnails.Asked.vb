@@ -18,7 +18,7 @@ Partial Public NotInheritable Class Thumbnails
 			If Describe(Handle, Marshal.SizeOf(GetType(Slab)), Shape) = 0 Then Return Nothing
 			If Shape.Depth <> 32 Then Return Opaque(Handle)
 			' A negative height asks GetDIBits for top-down rows, the order LockBits gives.
-			Dim Head As New DIBHEAD With {.Size = CUInt(Marshal.SizeOf(GetType(DIBHEAD))), .Width = Shape.Width, .Height = -Shape.Height, .Planes = 1, .Depth = 32}
+			Dim Head As New BITMAPINFOHEADER With {.Size = CUInt(Marshal.SizeOf(GetType(BITMAPINFOHEADER))), .Width = Shape.Width, .Height = -Shape.Height, .Planes = 1, .Depth = 32}
 			Dim Made As New Bitmap(Shape.Width, Shape.Height, PixelFormat.Format32bppArgb)
 			Dim Bits As BitmapData = Made.LockBits(New Rectangle(0, 0, Shape.Width, Shape.Height), ImageLockMode.WriteOnly, PixelFormat.Format32bppArgb)
 			Dim Screen_ As IntPtr = GetDC(IntPtr.Zero)

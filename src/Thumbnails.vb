@@ -22,7 +22,7 @@ Partial Public NotInheritable Class Thumbnails
 	End Function
 
 	<DllImport("gdi32.dll", EntryPoint:="GetDIBits")>
-	Private Shared Function GetDIBits(ByVal Screen_ As IntPtr, ByVal Picture As IntPtr, ByVal FirstRow As UInteger, ByVal Rows As UInteger, ByVal Into As IntPtr, ByRef Shape As DIBHEAD, ByVal Colors As UInteger) As Integer
+	Private Shared Function GetDIBits(ByVal Screen_ As IntPtr, ByVal Picture As IntPtr, ByVal FirstRow As UInteger, ByVal Rows As UInteger, ByVal Into As IntPtr, ByRef Shape As BITMAPINFOHEADER, ByVal Colors As UInteger) As Integer
 	End Function
 
 	<DllImport("user32.dll", EntryPoint:="GetDC")>
@@ -71,7 +71,7 @@ Partial Public NotInheritable Class Thumbnails
 	End Function
 
 	<StructLayout(LayoutKind.Sequential)>
-	Private Structure DIBHEAD
+	Private Structure BITMAPINFOHEADER
 		Dim Size As UInteger
 		Dim Width As Integer
 		Dim Height As Integer
