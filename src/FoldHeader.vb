@@ -107,11 +107,10 @@ Friend Class FoldHeader
     End Sub
 
     Private Sub DrawChevron(Surface As Graphics)
-        Const Room As Integer = 34
         ' The chevron arm is capped at 9 px and shrinks on short headers: at 20 px high, Half =
         ' 7.2. MidX centres it in the right 34 px, so a 200 px wide header gives MidX = 183.
         Dim Half As Single = Math.Min(9.0F, Me.Height * 0.36F)
-        Dim MidX As Single = Me.Width - Room \ 2
+        Dim MidX As Single = Me.Width - ChevronRoom \ 2
         Dim MidY As Single = Me.Height / 2.0F
         ' When open, Flex is negative, which puts p2 above the ends so the chevron points up. When
         ' closed, it points down.
