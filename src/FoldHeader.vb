@@ -15,7 +15,7 @@ Friend Class FoldHeader
     Private _Caption As String = ""
     Private _Open As Boolean = True
     Private _BandColor As Color = SystemColors.ControlLight
-    Private Warm As Boolean = False
+    Private Hot As Boolean = False
     Private Const ChevronRoom As Integer = 34
 
     Public Sub New()
@@ -63,9 +63,9 @@ Friend Class FoldHeader
 
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         Dim BandToDraw As Color
-        If Warm Then
+        If Hot Then
             ' The lighter band shows only while the pointer is over the header; OnMouseEnter and
-            ' OnMouseLeave flip Warm.
+            ' OnMouseLeave flip Hot.
             BandToDraw = ControlPaint.Light(_BandColor, 0.4F)
         Else
             BandToDraw = _BandColor
@@ -134,13 +134,13 @@ Friend Class FoldHeader
 
     Protected Overrides Sub OnMouseEnter(e As EventArgs)
         MyBase.OnMouseEnter(e)
-        Warm = True
+        Hot = True
         Invalidate()
     End Sub
 
     Protected Overrides Sub OnMouseLeave(e As EventArgs)
         MyBase.OnMouseLeave(e)
-        Warm = False
+        Hot = False
         Invalidate()
     End Sub
 
