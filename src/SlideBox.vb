@@ -441,14 +441,14 @@ Public Class SlideBox : Inherits UserControl
 	Private Sub Tab_DragEnter(sender As Object, e As DragEventArgs)
 		Waiting(TryCast(sender, SlideTab))
 
-		' Zero is DragDropEffects.None. Tabs accept no drop; the drag only springs them open.
-		e.Effect = CType(Nothing, DragDropEffects)
+		' Tabs accept no drop; the drag only springs them open.
+		e.Effect = DragDropEffects.None
 	End Sub
 
 	Private Sub Tab_DragOver(sender As Object, e As DragEventArgs)
 		Waiting(TryCast(sender, SlideTab))
 
-		e.Effect = CType(Nothing, DragDropEffects)
+		e.Effect = DragDropEffects.None
 	End Sub
 
 	Private Sub Tab_DragLeave(sender As Object, e As EventArgs)
