@@ -370,7 +370,7 @@ Public Class SlideBox : Inherits UserControl
 		Else
 
 			MyOpen.Add(Index)
-			' MyOpen stays sorted because Laying places panels left to right in this order and
+			' MyOpen stays sorted because LayOutPanels places panels left to right in this order and
 			' SelectedIndex reports its first entry.
 			MyOpen.Sort()
 
@@ -721,14 +721,14 @@ Public Class SlideBox : Inherits UserControl
 		Using Ledger.Timing("strip opened or closed")
 			Using If(Initial, New Busy, Nothing)
 
-				Laying()
+				LayOutPanels()
 
 			End Using
 		End Using
 
 	End Sub
 
-	Private Sub Laying()
+	Private Sub LayOutPanels()
 
 		Content.SuspendLayout() 'No layout until the end
 
