@@ -210,12 +210,12 @@ Friend Class SlideTab
 
         ' The caption is written along the tab: reading downwards on a strip at the right
         ' edge and upwards on a strip at the left edge.
-        Dim strip As Boolean = Owner IsNot Nothing AndAlso Owner.Edge = SlideBox.Edges.Right
+        Dim OnRight As Boolean = Owner IsNot Nothing AndAlso Owner.Edge = SlideBox.Edges.Right
         Dim Whole As Drawing2D.SmoothingMode = e.Graphics.SmoothingMode
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' Translating by Width and turning 90 degrees makes the text read downwards. The other
         ' branch translates by Height and turns -90 degrees to read upwards.
-        If strip Then
+        If OnRight Then
             e.Graphics.TranslateTransform(Width, 0)
             e.Graphics.RotateTransform(90)
         Else
