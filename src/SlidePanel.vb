@@ -211,7 +211,7 @@ Friend Class SlideTab
         ' The caption is written along the tab: reading downwards on a strip at the right
         ' edge and upwards on a strip at the left edge.
         Dim OnRight As Boolean = Owner IsNot Nothing AndAlso Owner.Edge = SlideBox.Edges.Right
-        Dim Whole As Drawing2D.SmoothingMode = e.Graphics.SmoothingMode
+        Dim SaveSmooth As Drawing2D.SmoothingMode = e.Graphics.SmoothingMode
         e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         ' Translating by Width and turning 90 degrees makes the text read downwards. The other
         ' branch translates by Height and turns -90 degrees to read upwards.
@@ -229,7 +229,7 @@ Friend Class SlideTab
         ' The transform and smoothing mode are put back so later painting on this Graphics is not
         ' rotated.
         e.Graphics.ResetTransform()
-        e.Graphics.SmoothingMode = Whole
+        e.Graphics.SmoothingMode = SaveSmooth
     End Sub
 
 End Class
