@@ -735,16 +735,15 @@ Public Class Slider
     Protected Overrides Function ProcessCmdKey(ByRef Msg As Message, ByVal KeyData As Keys) As Boolean
         ' A disabled slider passes every key on unchanged.
         If Not Enabled Then Return MyBase.ProcessCmdKey(Msg, KeyData)
-        ' The key in IncKey lowers the value and the key in DecKey raises it. Left or Down lowers
-        ' and Right or Up raises, and right-to-left swaps Left and Right.
-        Dim IncKey As Keys = If(IsHorizontal, Keys.Left, Keys.Down)
-        Dim DecKey As Keys = If(IsHorizontal, Keys.Right, Keys.Up)
+        ' Left or Down lowers and Right or Up raises, and right-to-left swaps Left and Right.
+        Dim LowerKey As Keys = If(IsHorizontal, Keys.Left, Keys.Down)
+        Dim RaiseKey As Keys = If(IsHorizontal, Keys.Right, Keys.Up)
         Dim Tmp As Keys
         If IsReversed Then
-            Tmp = IncKey : IncKey = DecKey : DecKey = Tmp
+            Tmp = LowerKey : LowerKey = RaiseKey : RaiseKey = Tmp
         End If
         Select Case KeyData
-            Case IncKey
+            Case LowerKey
                 If _Items.Count > 0 Then
                     ' Steps follow list order, not value order, so the direction matches the track
                     ' only when Items are sorted by ascending value. If the value is on no item,
@@ -758,7 +757,7 @@ Public Class Slider
                 End If
                 ' Returning True consumes the key, so arrows don't move focus to another control.
                 Return True
-            Case DecKey
+            Case RaiseKey
                 If _Items.Count > 0 Then
                     ' If the value is on no item, CurIdx of -1 makes this key jump to the first
                     ' enabled item.
