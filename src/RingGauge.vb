@@ -251,20 +251,20 @@ Public Class RingGauge
                                   (ClientSize.Height - side) \ 2, side, side)
 
         'The track, then the fill over the top of it.
-        Using thin As New Pen(_TrackColor, _Thickness)
-            Surface.DrawEllipse(thin, Ring)
+        Using TrackPen As New Pen(_TrackColor, _Thickness)
+            Surface.DrawEllipse(TrackPen, Ring)
         End Using
 
         ' Degrees of arc to fill, so a fraction of 0.25 gives 90.
         Dim Sweeping As Single = CSng(Fraction * 360)
         If Sweeping > 0 Then
-            Using thick As New Pen(_RingColor, _Thickness)
+            Using RingPen As New Pen(_RingColor, _Thickness)
                 ' Round caps reach half the pen width past each end, so on short arcs they would
                 ' overstate the reading. They are only used above 12 degrees.
-                If Sweeping > 12 Then thick.StartCap = LineCap.Round : thick.EndCap = LineCap.Round
+                If Sweeping > 12 Then RingPen.StartCap = LineCap.Round : RingPen.EndCap = LineCap.Round
                 ' GDI+ measures angles clockwise, so a negative sweep fills counter-clockwise from
                 ' the same start.
-                Surface.DrawArc(thick, Ring, _StartAngle, If(_Clockwise, Sweeping, -Sweeping))
+                Surface.DrawArc(RingPen, Ring, _StartAngle, If(_Clockwise, Sweeping, -Sweeping))
             End Using
         End If
 
