@@ -275,16 +275,16 @@ Public Class RingGauge
     ''' Draws the Caption (or percentages, if there is none) plus SubCaption in the middle of the Ring.
     ''' </summary>
     Private Sub Middle(Surface As Graphics, Ring As Rectangle)
-        Dim ThisRing As String = If(_Caption <> "", _Caption, Percentage())
-        If ThisRing = "" AndAlso SubCaption = "" Then Return
+        Dim Reading As String = If(_Caption <> "", _Caption, Percentage())
+        If Reading = "" AndAlso SubCaption = "" Then Return
 
         'The Ring is hollow, so never let any text get anywhere near as wide as the hole it fills.
-        Dim Midst As Integer = Ring.Width - _Thickness * 2
-        Dim Repre As Single = Math.Max(7, Midst / 4.2F)
-        Using BigFont As New Font(Font.FontFamily, Repre, FontStyle.Bold),
+        Dim Hole As Integer = Ring.Width - _Thickness * 2
+        Dim CaptionSize As Single = Math.Max(7, Hole / 4.2F)
+        Using BigFont As New Font(Font.FontFamily, CaptionSize, FontStyle.Bold),
               Ink As New SolidBrush(ForeColor)
-            Dim LineSize As SizeF = Surface.MeasureString(ThisRing, BigFont)
-            Dim Sized As SizeF = SizeF.Empty
+            Dim LineSize As SizeF = Surface.MeasureString(Reading, BigFont)
+            Dim SubSize As SizeF = SizeF.Empty
             ' SmallFont only exists when there is a SubCaption, so it is disposed in the Finally
             ' rather than by a Using.
             Dim SmallFont As Font = Nothing
@@ -292,23 +292,23 @@ Public Class RingGauge
             Try
                 If SubCaption <> "" Then
                     ' About 7.5 for a caption size of 18.1, never under 6.5.
-                    SmallFont = New Font(Font.FontFamily, Math.Max(6.5F, Repre / 2.4F))
-                    Sized = Surface.MeasureString(SubCaption, SmallFont)
+                    SmallFont = New Font(Font.FontFamily, Math.Max(6.5F, CaptionSize / 2.4F))
+                    SubSize = Surface.MeasureString(SubCaption, SmallFont)
                 End If
 
                 'Both lines together, centred as a pair.
-                Dim Rock As Single = LineSize.Height + Sized.Height
-                Dim Roll As Single = Ring.Top + (Ring.Height - Rock) / 2
+                Dim PairHeight As Single = LineSize.Height + SubSize.Height
+                Dim TextTop As Single = Ring.Top + (Ring.Height - PairHeight) / 2
 
-                Surface.DrawString(ThisRing, BigFont, Ink,
-                                   Ring.Left + (Ring.Width - LineSize.Width) / 2, Roll)
+                Surface.DrawString(Reading, BigFont, Ink,
+                                   Ring.Left + (Ring.Width - LineSize.Width) / 2, TextTop)
 
                 If SmallFont IsNot Nothing Then
                     ' Moves the SubCaption 45% of the way towards the colour behind it, so it
                     ' reads as secondary.
                     Using Faded As New SolidBrush(Blend(ForeColor, BackColorBehind(), 0.45F))
                         Surface.DrawString(SubCaption, SmallFont, Faded,
-                                           Ring.Left + (Ring.Width - Sized.Width) / 2, Roll + LineSize.Height)
+                                           Ring.Left + (Ring.Width - SubSize.Width) / 2, TextTop + LineSize.Height)
                     End Using
                 End If
             Finally
