@@ -14,9 +14,8 @@ Public Class BetterTextbox
     End Sub
 
     Protected Overrides Function ProcessCmdKey(ByRef Msg As Message, ByVal KeyData As Keys) As Boolean
-        ' Keys.Control Or Keys.V is 131072 + 86; holding Shift or Alt too changes the value, so
-        ' only plain Ctrl+V matches.
-        Const keyCodeV As Keys = 131158
+        ' Holding Shift or Alt too changes the value, so only plain Ctrl+V matches.
+        Const keyCodeV As Keys = Keys.Control Or Keys.V
 
         If CInt(KeyData) = keyCodeV Then
             If Clipboard.ContainsText(TextDataFormat.Text) Then
