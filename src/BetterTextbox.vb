@@ -17,7 +17,7 @@ Public Class BetterTextbox
         ' Holding Shift or Alt too changes the value, so only plain Ctrl+V matches.
         Const keyCodeV As Keys = Keys.Control Or Keys.V
 
-        If CInt(KeyData) = keyCodeV Then
+        If KeyData = keyCodeV Then
             If Clipboard.ContainsText(TextDataFormat.Text) Then
                 PasteFromClipboard()
             End If
