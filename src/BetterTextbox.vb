@@ -15,9 +15,9 @@ Public Class BetterTextbox
 
     Protected Overrides Function ProcessCmdKey(ByRef Msg As Message, ByVal KeyData As Keys) As Boolean
         ' Holding Shift or Alt too changes the value, so only plain Ctrl+V matches.
-        Const keyCodeV As Keys = Keys.Control Or Keys.V
+        Const CtrlV As Keys = Keys.Control Or Keys.V
 
-        If KeyData = keyCodeV Then
+        If KeyData = CtrlV Then
             If Clipboard.ContainsText(TextDataFormat.Text) Then
                 PasteFromClipboard()
             End If
