@@ -230,12 +230,12 @@ Public Class GlassScrollBar
             ' The thumb length is proportional to LargeChange over the range, but never under 24
             ' pixels unless the lane itself is shorter. Length 200, Span 101, LargeChange 10 gives
             ' 20, which is raised to 24.
-            Dim Slider As Integer = Math.Max(Math.Min(Length, 24), CInt(Length * Math.Min(1.0, CDbl(_LargeChange) / Span)))
-            Dim Travel As Integer = Math.Max(0, Length - Slider)
+            Dim ThumbLength As Integer = Math.Max(Math.Min(Length, 24), CInt(Length * Math.Min(1.0, CDbl(_LargeChange) / Span)))
+            Dim Travel As Integer = Math.Max(0, Length - ThumbLength)
             ' The guard avoids dividing by zero when the range has no travel. With Travel 176 and
             ' Value 91 of Most 91, Offset is 176.
             Dim Offset As Integer = If(Most > _Minimum, CInt(Travel * (_Value - _Minimum) / (Most - _Minimum)), 0)
-            Return If(Vertical, New Rectangle(Corridor.Left + 3, Corridor.Top + Offset, Math.Max(2, Corridor.Width - 6), Slider), New Rectangle(Corridor.Left + Offset, Corridor.Top + 3, Slider, Math.Max(2, Corridor.Height - 6)))
+            Return If(Vertical, New Rectangle(Corridor.Left + 3, Corridor.Top + Offset, Math.Max(2, Corridor.Width - 6), ThumbLength), New Rectangle(Corridor.Left + Offset, Corridor.Top + 3, ThumbLength, Math.Max(2, Corridor.Height - 6)))
         End Get
     End Property
 
@@ -301,10 +301,10 @@ Public Class GlassScrollBar
         Dim Corridor As Rectangle = Lane
         Dim Slider As Rectangle = Thumb
         Dim Length As Integer = If(Vertical, Corridor.Height, Corridor.Width)
-        Dim Slide As Integer = If(Vertical, Slider.Height, Slider.Width)
+        Dim ThumbLength As Integer = If(Vertical, Slider.Height, Slider.Width)
         ' This mirrors the offset math in Thumb. The minimum of 1 avoids a zero divisor. With
         ' Travel 176, an edge 88 pixels in and Most 91, the result is CInt(45.5), which is 46.
-        Dim Travel As Integer = Math.Max(1, Length - Slide)
+        Dim Travel As Integer = Math.Max(1, Length - ThumbLength)
         Dim Start As Integer = If(Vertical, Corridor.Top, Corridor.Left)
         Return _Minimum + CInt((Edge - Start) / Travel * (Most - _Minimum))
     End Function
