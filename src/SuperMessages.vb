@@ -14,8 +14,7 @@ Public Module SuperMessages
         ' Button1 is Yes, so Enter answers Yes.
         Dim UserChoice As DialogResult = MessageBox.Show(Text, Title, MessageBoxButtons.YesNo, IconChoice, MessageBoxDefaultButton.Button1)
         ' Any result other than Yes counts as No.
-        Dim AskBoxReturn = If(UserChoice = DialogResult.Yes, True, False)
-        Return AskBoxReturn
+        Return UserChoice = DialogResult.Yes
     End Function
 
     Public Sub MsgBox(Text As String, Optional Title As String = "", Optional Buttons As MessageBoxButtons = MessageBoxButtons.OK, Optional IconChoice As MessageBoxIcon = MessageBoxIcon.Information)
@@ -23,11 +22,9 @@ Public Module SuperMessages
     End Sub
 
     Public Function InputBox(Text As String, Optional Title As String = "", Optional Buttons As MessageBoxButtons = MessageBoxButtons.OKCancel, Optional DefaultResponse As String = "") As String
-        Dim InputBoxReturn As String
         ' Fully qualified, since a bare InputBox here would call this function itself. A
         ' cancelled prompt returns an empty string, the same as an empty answer.
-        InputBoxReturn = Microsoft.VisualBasic.InputBox(Text, Title, DefaultResponse)
-        Return InputBoxReturn
+        Return Microsoft.VisualBasic.InputBox(Text, Title, DefaultResponse)
     End Function
 
     ''' <summary>
