@@ -58,17 +58,14 @@ Public Class FontListbox
 
     Private Sub lst_Fonts_MouseMove(sender As Object, e As MouseEventArgs) Handles lst_Fonts.MouseMove
         If e.Button <> MouseButtons.Left OrElse DragFrom.Contains(e.Location) Then Exit Sub
-        ' 1. Identify what was clicked
         Dim index As Integer = lst_Fonts.SelectedIndex
 
 
         ' SelectedIndex is -1 when nothing is selected. A drag starts only from a selected entry.
         If index >= 0 Then
-            ' 2. Get the underlying data object
             Dim itemDto As FontFileInfo = CType(lst_Fonts.Items(index), FontFileInfo)
 
 
-            ' 4. Initiate and complete the drag
             ' We pass the DTO object itself as the data payload
             Me.DoDragDrop(itemDto, DragDropEffects.Copy)
         End If
