@@ -80,7 +80,7 @@ Partial Class ListBuilder
         'cmd_MoveRight  (transfers selected items Available -> Chosen)
         '
         Dim xR As Integer = colArrowX                 'x of right arrow (">")
-        Dim xL As Integer = colArrowX + btnW + 2      'x of left arrow ("<")
+        Dim xL As Integer = colArrowX + btnW + arrowGap 'x of left arrow ("<")
         Dim yArrowRow As Integer = listY + 14         'y of transfer arrow row
         Me.cmd_MoveRight.Location = New System.Drawing.Point(xR, yArrowRow)
         Me.cmd_MoveRight.Size = New System.Drawing.Size(btnW, btnSmH)
