@@ -249,9 +249,9 @@ Public Class ListBuilder
     ' Returns the zero-based index of the first item in Lst whose text matches Text (case-insensitive),
     ' or -1 if not found.
     Private Function FindItem(Lst As ListBox, Text As String) As Integer
-        For Count As Integer = 0 To Lst.Items.Count - 1
-            If Lst.Items(Count).ToString().Equals(Text, StringComparison.OrdinalIgnoreCase) Then
-                Return Count
+        For Idx As Integer = 0 To Lst.Items.Count - 1
+            If Lst.Items(Idx).ToString().Equals(Text, StringComparison.OrdinalIgnoreCase) Then
+                Return Idx
             End If
         Next
         Return -1
