@@ -88,16 +88,16 @@ Public Class FolderTreeView
     ByVal parentDir As IO.DirectoryInfo)
 
         Dim subDir As IO.DirectoryInfo
-        Dim subDirNode As TreeNode
+        Dim childNode As TreeNode
 
         ' The whole tree loads eagerly and depth-first, subfolders before files. Dictionary.Add
         ' throws if two entries produce the same relative key.
         For Each subDir In parentDir.GetDirectories
             _items.Add(SuperFiles.RelativePath(subDir, StartFolderPath), New FolderTreeItem(subDir))
-            subDirNode = New TreeNode(subDir.Name) With {.Tag = subDir}
-            parentNode.Nodes.Add(subDirNode)
+            childNode = New TreeNode(subDir.Name) With {.Tag = subDir}
+            parentNode.Nodes.Add(childNode)
             Try
-                LoadSubDirectoriesAndFiles(subDirNode, subDir)
+                LoadSubDirectoriesAndFiles(childNode, subDir)
             Catch ex As UnauthorizedAccessException
                 ' A subfolder the user may not read is listed with no contents.
             End Try
@@ -105,8 +105,8 @@ Public Class FolderTreeView
 
         For Each aFile In parentDir.GetFiles()
             _items.Add(SuperFiles.RelativePath(aFile, StartFolderPath), New FolderTreeItem(aFile))
-            subDirNode = New TreeNode(aFile.Name) With {.Tag = aFile}
-            parentNode.Nodes.Add(subDirNode)
+            childNode = New TreeNode(aFile.Name) With {.Tag = aFile}
+            parentNode.Nodes.Add(childNode)
         Next
 
     End Sub
