@@ -66,7 +66,7 @@ Public Class FolderTreeItem
     Public ReadOnly Property Extension() As String
         Get
             ' Includes the dot, for example ".txt"; folders give "".
-            Return If(TypeOf (Info) Is IO.FileInfo, CType(Info, IO.FileInfo).Extension, "")
+            Return If(TypeOf (Info) Is IO.FileInfo, Info.Extension, "")
         End Get
     End Property
 
