@@ -75,11 +75,11 @@ Public NotInheritable Class Busy : Implements IDisposable
 
     Private Sub Noted()
         Try
-            Dim Was = Began.ElapsedMilliseconds
+            Dim Elapsed = Began.ElapsedMilliseconds
             ' At 1000, a 999 ms block is not noted and a 1000 ms one is.
-            If Was < Patience Then Return
+            If Elapsed < Patience Then Return
             Directory.CreateDirectory(Path.GetDirectoryName(Log))
-            File.AppendAllText(Log, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & Was & " ms  " & Asker & Environment.NewLine)
+            File.AppendAllText(Log, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & "  " & Elapsed & " ms  " & Asker & Environment.NewLine)
         Catch ex As Exception
         End Try
     End Sub
