@@ -83,8 +83,8 @@ Partial Public Class AboutBox
             Function() Process.GetCurrentProcess().MainModule.FileName,
             Function() Reflection.Assembly.GetEntryAssembly()?.Location}
             Try
-                Dim Files As String = Pick.Invoke()
-                If Not String.IsNullOrWhiteSpace(Files) AndAlso IO.File.Exists(Files) Then Return Files
+                Dim Candidate As String = Pick.Invoke()
+                If Not String.IsNullOrWhiteSpace(Candidate) AndAlso IO.File.Exists(Candidate) Then Return Candidate
             Catch ex As Exception
             End Try
         Next
