@@ -346,8 +346,8 @@ Public Class InitializationBox
         ' At least 1 ms, so the division below never divides by zero.
         Dim Spanned As Double = Math.Max(1, (Ends - Began).TotalMilliseconds)
         While DateTime.Now < Ends
-            Dim Heat As Double = Math.Min(1.0, (DateTime.Now - Began).TotalMilliseconds / Spanned)
-            Show_(Start + CInt((Bar.Maximum - Start) * Heat))
+            Dim Fraction As Double = Math.Min(1.0, (DateTime.Now - Began).TotalMilliseconds / Spanned)
+            Show_(Start + CInt((Bar.Maximum - Start) * Fraction))
             ' This loop runs inside Invoke on the box thread, so without DoEvents nothing would
             ' paint; queued status changes may also run here.
             Application.DoEvents()
