@@ -119,12 +119,12 @@ Public Class ColorWheel
     Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
         MyBase.OnPaint(e)
 
-        ' The wheel is centred in a square of the smaller side. For 600x400 that gives dim 400, x
+        ' The wheel is centred in a square of the smaller side. For 600x400 that gives wheelSize 400, x
         ' 100, y 0. HitTestMarker, DrawMarkers and GetHSFromMouse use the same offset, so all four
         ' must change together.
-        Dim [dim] = Math.Min(Width, Height)
-        Dim x = (Width - [dim]) \ 2
-        Dim y = (Height - [dim]) \ 2
+        Dim wheelSize = Math.Min(Width, Height)
+        Dim x = (Width - wheelSize) \ 2
+        Dim y = (Height - wheelSize) \ 2
 
         ' Draw color wheel
         If wheelBitmap IsNot Nothing Then
@@ -188,9 +188,9 @@ Public Class ColorWheel
     End Sub
 
     Private Function HitTestMarker(ByVal pt As Point) As ColorMarker
-        Dim [dim] = Math.Min(Width, Height)
-        Dim x = (Width - [dim]) \ 2
-        Dim y = (Height - [dim]) \ 2
+        Dim wheelSize = Math.Min(Width, Height)
+        Dim x = (Width - wheelSize) \ 2
+        Dim y = (Height - wheelSize) \ 2
 
         For Each m In markers
             Dim p = MarkerToPoint(m)
@@ -242,9 +242,9 @@ Public Class ColorWheel
     End Sub
 
     Private Sub DrawMarkers(ByVal g As Graphics)
-        Dim [dim] = Math.Min(Width, Height)
-        Dim x = (Width - [dim]) \ 2
-        Dim y = (Height - [dim]) \ 2
+        Dim wheelSize = Math.Min(Width, Height)
+        Dim x = (Width - wheelSize) \ 2
+        Dim y = (Height - wheelSize) \ 2
 
         ' Increase smoothing on the iteration draw
         g.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias
@@ -481,12 +481,12 @@ Public Class ColorWheel
             If wheelRadius <= 0 Then Return Tuple.Create(0.0, 0.0)
         End If
 
-        Dim [dim] = Math.Min(Width, Height)
-        Dim x = (Width - [dim]) \ 2
-        Dim y = (Height - [dim]) \ 2
+        Dim wheelSize = Math.Min(Width, Height)
+        Dim x = (Width - wheelSize) \ 2
+        Dim y = (Height - wheelSize) \ 2
 
-        Dim cx = [dim] / 2.0
-        Dim cy = [dim] / 2.0
+        Dim cx = wheelSize / 2.0
+        Dim cy = wheelSize / 2.0
 
         Dim mx = pt.X - x
         Dim my = pt.Y - y
@@ -524,9 +524,9 @@ Public Class ColorWheel
     ' Convert a marker to a set of "drawable" coordinates
     Private Function MarkerToPoint(ByVal m As ColorMarker) As PointF
         ' Coordinates are relative to the wheel square. Callers add the centring offset.
-        Dim [dim] = Math.Min(Width, Height)
-        Dim cx = CSng([dim] / 2.0)
-        Dim cy = CSng([dim] / 2.0)
+        Dim wheelSize = Math.Min(Width, Height)
+        Dim cx = CSng(wheelSize / 2.0)
+        Dim cy = CSng(wheelSize / 2.0)
 
         Dim rad = m.Hue * Math.PI / 180.0
         Dim dist = m.Saturation * wheelRadius
