@@ -284,7 +284,7 @@ Public Module SuperColors
         If hex Is Nothing Then Throw New ArgumentNullException(NameOf(hex))
         Dim s = hex.Trim()
         ' Whitespace is trimmed first, then only one leading '#' is removed.
-        If s.StartsWith(CChar("#")) Then s = s.Substring(1)
+        If s.StartsWith("#") Then s = s.Substring(1)
 
         ' The 3- and 6-digit forms are always opaque. A non-hex digit makes the parse calls
         ' throw FormatException.
