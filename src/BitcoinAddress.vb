@@ -2,7 +2,7 @@ Imports System.Numerics
 Imports System.Security.Cryptography
 Imports System.Text.RegularExpressions
 
-''' <summary>Bitcoin receive-address detection + checksum validation (1.3.26e).
+''' <summary>Bitcoin receive-address detection + checksum validation.
 ''' Base58Check (legacy 1.../3... addresses) is verified by double-SHA256; Bech32
 ''' (bc1... addresses) by the BIP-350 polymod. A string that merely LOOKS like an
 ''' address but fails its checksum is rejected as a false positive.</summary>

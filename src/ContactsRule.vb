@@ -1,4 +1,4 @@
-''' <summary>A ham vote for mail from a known contact (1.3.26e): the sender's exact
+''' <summary>A ham vote for mail from a known contact: the sender's exact
 ''' address is looked up in the contact list. A forger can borrow a contact's address,
 ''' so when the host's sender authentication says the message is forged the contact
 ''' gets no ham reward, only an explanatory reason. Stateless and fail-open like every
