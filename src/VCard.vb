@@ -19,7 +19,7 @@ Public Module VCard
 
         Dim lines = Unfolded(text)
         Dim current As Contact = Nothing
-        Dim revTime As String = ""
+        Dim version As String = ""
 
         For i = 0 To lines.Count - 1
             Dim line = lines(i)
@@ -34,18 +34,18 @@ Public Module VCard
                 Case "BEGIN"
                     If val.Trim.Equals("VCARD", StringComparison.OrdinalIgnoreCase) Then
                         current = New Contact
-                        revTime = ""
+                        version = ""
                     End If
                     Continue For
                 Case "END"
                     If current IsNot Nothing AndAlso val.Trim.Equals("VCARD", StringComparison.OrdinalIgnoreCase) Then
-                        current.ReadFrom = revTime
+                        current.ReadFrom = version
                         result.Add(current)
                         current = Nothing
                     End If
                     Continue For
                 Case "VERSION"
-                    revTime = val.Trim
+                    version = val.Trim
                     Continue For
                 Case Else
                     ' Properties outside BEGIN/END are ignored. A card with no END is never added,
@@ -68,7 +68,7 @@ Public Module VCard
                     ' An exception from one property is swallowed so the rest of the card still
                     ' loads.
                     Try
-                        Taken(current, name, paramsCombined, fieldData, val, revTime)
+                        Taken(current, name, paramsCombined, fieldData, val, version)
                     Catch ex As Exception
                     End Try
             End Select
