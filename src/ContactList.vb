@@ -114,9 +114,9 @@ Public Class ContactList
     Public Shared Function Ready(ByVal ListPath As String) As String
         Try
             If String.IsNullOrEmpty(ListPath) Then Return ""
-            Dim TheyMust As String = IO.Path.GetDirectoryName(ListPath)
-            If TheyMust <> "" AndAlso Not IO.Directory.Exists(TheyMust) Then
-                IO.Directory.CreateDirectory(TheyMust)
+            Dim Folder As String = IO.Path.GetDirectoryName(ListPath)
+            If Folder <> "" AndAlso Not IO.Directory.Exists(Folder) Then
+                IO.Directory.CreateDirectory(Folder)
             End If
             ' an empty file is a valid, empty list
             If Not IO.File.Exists(ListPath) Then _
@@ -145,16 +145,16 @@ Public Class ContactList
         ' Every card gets a uid, embedded pictures move into the Images folder
         ' beside the .vcf, and what we do not keep is cleared. If anything
         ' changed, the file is saved again.
-        Dim Relaxed As Integer = 0
+        Dim Repaired As Integer = 0
         For Each Card As Contact In _Contacts
             If Card.Uid = "" Then
                 Card.Uid = Contact.NewUid()
-                Relaxed += 1
+                Repaired += 1
             End If
-            If HousePhoto(Card) Then Relaxed += 1
-            If Tidied(Card) Then Relaxed += 1
+            If HousePhoto(Card) Then Repaired += 1
+            If Tidied(Card) Then Repaired += 1
         Next
-        If Relaxed > 0 Then Save()
+        If Repaired > 0 Then Save()
     End Sub
 
     ''' <summary>Clears the system categories from a card, and the
@@ -505,10 +505,10 @@ Public Class ContactList
         ByVal Had As List(Of T), ByVal Offered As List(Of T),
         ByVal Same As Func(Of T, T, Boolean)) As Boolean
         Dim Changed As Boolean = False
-        For Each New_Thing As T In Offered
-            If New_Thing.Value.Trim() = "" Then Continue For
-            If Not Had.Any(Function(H) Same(H, New_Thing)) Then
-                Had.Add(New_Thing) : Changed = True
+        For Each Field As T In Offered
+            If Field.Value.Trim() = "" Then Continue For
+            If Not Had.Any(Function(H) Same(H, Field)) Then
+                Had.Add(Field) : Changed = True
             End If
         Next
         Return Changed
@@ -600,9 +600,9 @@ Public Class ContactList
             Dim Folder As String = ImagesFolder
             If Not IO.Directory.Exists(Folder) Then IO.Directory.CreateDirectory(Folder)
             If Card.Uid = "" Then Card.Uid = Contact.NewUid()
-            Dim Bare As String = SafeName(Card.Uid) & "." & File_Ext
-            IO.File.WriteAllBytes(IO.Path.Combine(Folder, Bare), Card.PhotoBytes)
-            Card.Photo = ImagesFolderName & "/" & Bare
+            Dim PhotoName As String = SafeName(Card.Uid) & "." & File_Ext
+            IO.File.WriteAllBytes(IO.Path.Combine(Folder, PhotoName), Card.PhotoBytes)
+            Card.Photo = ImagesFolderName & "/" & PhotoName
             Card.PhotoBytes = Nothing : Card.PhotoType = ""
             Return True
         Catch ex As Exception
