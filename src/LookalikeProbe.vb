@@ -236,20 +236,20 @@ Public NotInheritable Class LookalikeProbe
         Once.Learn("someone@muller.de", KnownFrom.Book)
         ' Each guard uses a small vocabulary of its own, so nothing in Pretend can affect its
         ' result.
-        Dim s1 = New LookalikeRule(Once).Evaluate(New MailSummary With {.FromAddress = "x@mu11er.de"}).Score
-        Lines.Add(If(Math.Abs(s1 - 4.5) < 0.001, _
+        Dim OnceScore = New LookalikeRule(Once).Evaluate(New MailSummary With {.FromAddress = "x@mu11er.de"}).Score
+        Lines.Add(If(Math.Abs(OnceScore - 4.5) < 0.001, _
             "ok    mu11er.de against one muller.de  ->  accused, as it should be", _
-            "FAIL  mu11er.de against one muller.de: wanted " & 4.5.ToString() & ", got " & s1.ToString()))
+            "FAIL  mu11er.de against one muller.de: wanted " & 4.5.ToString() & ", got " & OnceScore.ToString()))
 
         Dim Twice As New LookalikeVocabulary()
         Twice.Learn("someone@muller.de", KnownFrom.Book)
         ' With both spellings known, the forged domain matches two real domains at once, and the
         ' rule must stay silent rather than pick one.
         Twice.Learn("someone@m" & UDiaeresis & "ller.de", KnownFrom.Book)
-        Dim s2 = New LookalikeRule(Twice).Evaluate(New MailSummary With {.FromAddress = "x@mu11er.de"}).Score
-        Lines.Add(If(Math.Abs(s2) < 0.001, _
+        Dim TwiceScore = New LookalikeRule(Twice).Evaluate(New MailSummary With {.FromAddress = "x@mu11er.de"}).Score
+        Lines.Add(If(Math.Abs(TwiceScore) < 0.001, _
             "ok    mu11er.de once muller.de and its accented twin are both known  ->  silence, not a guess", _
-            "FAIL  the clash guard did not silence a skeleton two real domains share: got " & s2.ToString()))
+            "FAIL  the clash guard did not silence a skeleton two real domains share: got " & TwiceScore.ToString()))
 
         ' --- a reply to the lookalike does not make it known ---
         Dim Written As New LookalikeVocabulary()
@@ -257,22 +257,22 @@ Public NotInheritable Class LookalikeProbe
         ' A Written entry sits alongside the brand, and the score must still be the full 4.5, so
         ' the Written entry must not count as knowing the domain.
         Written.Learn("help@c0stc0.com", KnownFrom.Written)
-        Dim s3 = New LookalikeRule(Written).Evaluate(New MailSummary With {.FromAddress = "billing@c0stc0.com"}).Score
-        Lines.Add(If(Math.Abs(s3 - 4.5) < 0.001, _
+        Dim WrittenScore = New LookalikeRule(Written).Evaluate(New MailSummary With {.FromAddress = "billing@c0stc0.com"}).Score
+        Lines.Add(If(Math.Abs(WrittenScore - 4.5) < 0.001, _
             "ok    c0stc0.com after he once replied to it  ->  still accused; writing to somebody is not knowing them", _
-            "FAIL  a single reply switched the rule off for the domain replied to: got " & s3.ToString()))
+            "FAIL  a single reply switched the rule off for the domain replied to: got " & WrittenScore.ToString()))
 
         ' --- punycode, fed raw, to prove the rule decodes what it is given ---
         Dim Raw As New LookalikeRule(Pretend())
         ' This calls the rule directly, skipping MailAddresses.Only, so the rule receives the
         ' ASCII-encoded form untouched.
-        Dim s4 = Raw.Evaluate(New MailSummary With {.FromAddress = "service@" & Punycoded(FalsePaypal)})
-        If Math.Abs(s4.Score - 4.5) > 0.001 Then
-            Lines.Add("FAIL  raw punycode: wanted " & 4.5.ToString() & ", got " & s4.Score.ToString())
-        ElseIf Not s4.Reason.Contains("punycode") Then
-            Lines.Add("FAIL  raw punycode was caught but the reason never mentions how it was written: """ & s4.Reason & """")
+        Dim RawVerdict = Raw.Evaluate(New MailSummary With {.FromAddress = "service@" & Punycoded(FalsePaypal)})
+        If Math.Abs(RawVerdict.Score - 4.5) > 0.001 Then
+            Lines.Add("FAIL  raw punycode: wanted " & 4.5.ToString() & ", got " & RawVerdict.Score.ToString())
+        ElseIf Not RawVerdict.Reason.Contains("punycode") Then
+            Lines.Add("FAIL  raw punycode was caught but the reason never mentions how it was written: """ & RawVerdict.Reason & """")
         Else
-            Lines.Add("ok    raw punycode, never parsed by MimeKit  ->  """ & s4.Reason & """")
+            Lines.Add("ok    raw punycode, never parsed by MimeKit  ->  """ & RawVerdict.Reason & """")
         End If
 
         ' --- the risk contract, asserted rather than remembered ---
