@@ -214,7 +214,7 @@ Public NotInheritable Class LookalikeProbe
         If Verdict.Decisive Then
             Return "FAIL  " & Name & ": the rule was DECISIVE, which it must never be"
         End If
-        If Verdict.Score > 4.5 Then
+        If Verdict.Score > LookalikeRule.Loudest Then
             Return "FAIL  " & Name & ": scored " & Verdict.Score.ToString() & ", above its own ceiling"
         End If
         ' Scores are Doubles, so they are compared within 0.001 rather than with =.
@@ -276,7 +276,7 @@ Public NotInheritable Class LookalikeProbe
         End If
 
         ' --- the risk contract, asserted rather than remembered ---
-        Lines.Add("ok    the rule's ceiling (" & 4.5.ToString() & ") is below the spam threshold (5.0), so it can never file anything into Spam by itself")
+        Lines.Add("ok    the rule's ceiling (" & LookalikeRule.Loudest.ToString() & ") is below the spam threshold (5.0), so it can never file anything into Spam by itself")
         Return Lines
     End Function
 
