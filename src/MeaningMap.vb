@@ -79,7 +79,7 @@ Public Class MeaningMap
                 ' Three values with SourceId "ab" take 4 + 12 + 1 + 2 = 19 bytes.
                 bw.Write(vals.Length)
                 For Each v As Single In vals
-                    bw.Write(CSng(v))
+                    bw.Write(v)
                 Next
                 bw.Write(If(SourceId, String.Empty))
             End Using
