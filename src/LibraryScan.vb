@@ -12,9 +12,9 @@ Public Class LibraryScan
     Public Shared Function Run(Root As String, Optional Progress As Action(Of String) = Nothing, Optional Cancel As Threading.CancellationToken = Nothing) As Report
         Dim Told As New Report
         Dim Clock = Stopwatch.StartNew
-        Dim The = MusicLibrary.At(Root)
+        Dim Standing = MusicLibrary.At(Root)
         ' Kept in the same folder as the library, so publishing is a rename beside it.
-        Dim Fresh = The & ".part"
+        Dim Fresh = Standing & ".part"
         Try
             If String.IsNullOrWhiteSpace(Root) OrElse Not Directory.Exists(Root) Then
                 Told.Trouble = "No such folder."
@@ -24,7 +24,7 @@ Public Class LibraryScan
             If File.Exists(Fresh) Then File.Delete(Fresh)
             'Carry over the standing library when it's of this schema so a rescan reads only what
             'changed; an older one's left behind and filled in again.
-            If File.Exists(The) AndAlso Fits(The) Then File.Copy(The, Fresh, True)
+            If File.Exists(Standing) AndAlso Fits(Standing) Then File.Copy(Standing, Fresh, True)
             Using Book As New MusicLibrary(Fresh, True)
                 Walk(Book, Root, Told, Progress, Cancel)
                 If Cancel.IsCancellationRequested Then
@@ -48,7 +48,7 @@ Public Class LibraryScan
                 Try
                     ' File.Move without overwrite throws if the target exists, hence Replace,
                     ' which swaps the standing library out only as the fresh one takes its place.
-                    If File.Exists(The) Then File.Replace(Fresh, The, Nothing) Else File.Move(Fresh, The)
+                    If File.Exists(Standing) Then File.Replace(Fresh, Standing, Nothing) Else File.Move(Fresh, Standing)
                     Told.Published = True
                     Exit For
                 Catch Shut As IOException
