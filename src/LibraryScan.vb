@@ -254,37 +254,37 @@ Public Class LibraryScan
 
     'One track's tag and properties, then a row and its words under the album and artist ids.
     Private Shared Sub ReadTrack(Book As MusicLibrary, ArtistId As Long, ArtistName As String, AlbumId As Long, AlbumTitle As String, Track As FileInfo)
-        Dim JustOneName = ""
-        Dim Serial = 0, DiscNo = 0
-        Dim Kind = ""
+        Dim Title = ""
+        Dim Number = 0, DiscNo = 0
+        Dim Genre = ""
         Dim Runtime As Double = 0
-        Dim Pace = 0
-        Dim Form = Track.Extension.TrimStart("."c).ToUpperInvariant
+        Dim Bitrate = 0
+        Dim Codec = Track.Extension.TrimStart("."c).ToUpperInvariant
         Dim HasArt = False
         Try
             ' An unreadable tag leaves the defaults, and the track is still recorded with the name
             ' and number taken from its file.
             Using What = TagLib.File.Create(Track.FullName)
-                JustOneName = If(What.Tag.Title, "").Trim
-                Serial = CInt(What.Tag.Track)
+                Title = If(What.Tag.Title, "").Trim
+                Number = CInt(What.Tag.Track)
                 DiscNo = CInt(What.Tag.Disc)
-                Kind = If(What.Tag.FirstGenre, "").Trim
+                Genre = If(What.Tag.FirstGenre, "").Trim
                 HasArt = What.Tag.Pictures IsNot Nothing AndAlso What.Tag.Pictures.Length > 0
                 If What.Properties IsNot Nothing Then
                     Runtime = What.Properties.Duration.TotalSeconds
-                    Pace = What.Properties.AudioBitrate
+                    Bitrate = What.Properties.AudioBitrate
                 End If
             End Using
         Catch Trouble As Exception
         End Try
-        If JustOneName = "" Then JustOneName = PlaylistBox.Tidied(Track.FullName)
-        If Serial = 0 Then Serial = Numbered(Track.Name)
+        If Title = "" Then Title = PlaylistBox.Tidied(Track.FullName)
+        If Number = 0 Then Number = Numbered(Track.Name)
         Book.Run("INSERT INTO Tracks (AlbumId, ArtistId, Path, Title, Number, Disc, Genre, Seconds, Bitrate, Codec, Size, Modified, HasCover) VALUES (@0, @1, @2, @3, @4, @5, @6, @7, @8, @9, @10, @11, @12)",
-                 New Object() {AlbumId, ArtistId, Track.FullName, JustOneName, Serial, DiscNo, Kind, Runtime, Pace, Form, Track.Length, Track.LastWriteTimeUtc.Ticks, If(HasArt, 1, 0)})
+                 New Object() {AlbumId, ArtistId, Track.FullName, Title, Number, DiscNo, Genre, Runtime, Bitrate, Codec, Track.Length, Track.LastWriteTimeUtc.Ticks, If(HasArt, 1, 0)})
         ' Read on the same connection right after the insert, this is the new track's id, which
         ' becomes the Words rowid that pairs the two.
         Dim TrackId = CLng(Book.Scalar("SELECT last_insert_rowid()"))
-        Book.Run("INSERT INTO Words (rowid, Title, Album, Artist, Genre) VALUES (@0, @1, @2, @3, @4)", New Object() {TrackId, JustOneName, AlbumTitle, ArtistName, Kind})
+        Book.Run("INSERT INTO Words (rowid, Title, Album, Artist, Genre) VALUES (@0, @1, @2, @3, @4)", New Object() {TrackId, Title, AlbumTitle, ArtistName, Genre})
     End Sub
 
     'The leading 1-3-digit track number on a file name, zero if there's no such.
