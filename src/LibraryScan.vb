@@ -291,10 +291,10 @@ Public Class LibraryScan
     Private Shared Function Numbered(FileName As String) As Integer
         ' "07 - Song.mp3" gives 7 and "[12] Song.flac" gives 12; "1999 Song.mp3" gives 0, since
         ' the digits must end within three and be followed by a space, dot, dash or underscore.
-        Dim Now = Leading.Match(FileName)
-        If Not Now.Success Then Return 0
+        Dim Found = Leading.Match(FileName)
+        If Not Found.Success Then Return 0
         Dim Pick As Integer
-        Return If(Integer.TryParse(Now.Groups(1).Value, Pick), Pick, 0)
+        Return If(Integer.TryParse(Found.Groups(1).Value, Pick), Pick, 0)
     End Function
 
     ''' <summary>
