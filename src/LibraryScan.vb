@@ -34,7 +34,7 @@ Public Class LibraryScan
                 Book.SetSetting("Root", Root)
                 Book.SetSetting("ScannedAt", DateTime.UtcNow.ToString("o"))
                 ' Must match the value Fits checks, or the next rescan starts from nothing.
-                Book.SetSetting("SchemaVersion", 1.ToString)
+                Book.SetSetting("SchemaVersion", MusicLibrary.SchemaVersion.ToString)
                 ' SQLite can't VACUUM inside a transaction; every batch in Walk has committed by
                 ' now. It also shrinks the file after the sweep's deletes.
                 Book.Run("VACUUM")
@@ -77,7 +77,7 @@ Public Class LibraryScan
     Private Shared Function Fits(DbPath As String) As Boolean
         Try
             Using Book As New MusicLibrary(DbPath, False)
-                Return Book.Setting("SchemaVersion") = 1.ToString
+                Return Book.Setting("SchemaVersion") = MusicLibrary.SchemaVersion.ToString
             End Using
         Catch
             Return False
