@@ -51,9 +51,9 @@ Partial Public Class MusicLibrary
     Friend Shared Function IsArtist(Folder As String) As Boolean
         ' An unreadable folder counts as not an artist.
         Try
-            For Each Sub1 In Directory.EnumerateDirectories(Folder)
-                If Overlooked(Sub1) Then Continue For
-                If AlbumArt.HoldsMusic(Sub1) Then Return True
+            For Each Under In Directory.EnumerateDirectories(Folder)
+                If Overlooked(Under) Then Continue For
+                If AlbumArt.HoldsMusic(Under) Then Return True
             Next
         Catch Ex As Exception
         End Try
