@@ -278,7 +278,7 @@ Public NotInheritable Class MidiRender
         Return If(Perform(FullPath, FinalPath, "wav"), FinalPath, "")
     End Function
 
-    Public Shared Function Normalized(Source As String, Target As String, Optional PeakDb As Double = -1.0) As Boolean
+    Public Shared Function Normalized(Source As String, Target As String, Optional PeakDb As Double = NormalPeakDb) As Boolean
         Try
             Dim Peak As Single = 0
             Using Reader As New WaveFileReader(Source)
