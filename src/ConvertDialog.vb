@@ -6,7 +6,7 @@ Public Class ConvertDialog : Inherits Form
     Private ReadOnly Source As String
 
     Private ReadOnly Kinds As New ComboBox() With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 200}
-    Private ReadOnly Quality As New NumericUpDown() With {.Minimum = 10, .Maximum = 100, .Value = 90, .Width = 70}
+    Private ReadOnly Quality As New NumericUpDown() With {.Minimum = 10, .Maximum = 100, .Value = PictureConvert.DefaultQuality, .Width = 70}
     Private ReadOnly QualityNote As New Label() With {.AutoSize = True, .ForeColor = SystemColors.GrayText}
     Private ReadOnly Stripped As New CheckBox With {.Text = "Drop the metadata (camera, date, location)", .AutoSize = True}
     Private ReadOnly Where As New TextBox() With {.Width = 360}
