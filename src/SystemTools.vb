@@ -96,12 +96,12 @@ Partial Public Module SystemTools
 	Private Const NameDisplay As Integer = 3
 
 	Public Sub TurnOffDisplay()
-		SendMessage(New IntPtr(65535), 274, 61808, 2)
+		SendMessage(New IntPtr(65535), WM_SYSCOMMAND, SC_MONITORPOWER, 2)
 	End Sub
 
 	Public Sub AlwaysOnTop(ByVal form As Form)
 		If form IsNot Nothing Then
-			SetWindowPos(form.Handle, HWND_TOPMOST, 0, 0, 0, 0, 3UI)
+			SetWindowPos(form.Handle, HWND_TOPMOST, 0, 0, 0, 0, SWP_NOMOVE Or SWP_NOSIZE)
 		End If
 	End Sub
 
@@ -110,9 +110,9 @@ Partial Public Module SystemTools
 	End Function
 
 	Public Function SignOutUser(Optional ByVal Force As Boolean = False) As Boolean
-		Dim flags As UInteger = 0
+		Dim flags As UInteger = EWX_LOGOFF
 		If Force Then
-			flags = flags Or 4UI
+			flags = flags Or EWX_FORCE
 		Else
 			flags = flags Or EWX_FORCEIFHUNG
 		End If
@@ -121,9 +121,9 @@ Partial Public Module SystemTools
 
 	Public Function RestartComputer(Optional ByVal Force As Boolean = False) As Boolean
 		EnableShutdownPrivilege()
-		Dim flags As UInteger = 2
+		Dim flags As UInteger = EWX_REBOOT
 		If Force Then
-			flags = flags Or 4UI
+			flags = flags Or EWX_FORCE
 		Else
 			flags = flags Or EWX_FORCEIFHUNG
 		End If
@@ -132,9 +132,9 @@ Partial Public Module SystemTools
 
 	Public Function ShutDownComputer(Optional ByVal Force As Boolean = False) As Boolean
 		EnableShutdownPrivilege()
-		Dim flags As UInteger = 9
+		Dim flags As UInteger = EWX_SHUTDOWN Or EWX_POWEROFF
 		If Force Then
-			flags = flags Or 4UI
+			flags = flags Or EWX_FORCE
 		Else
 			flags = flags Or EWX_FORCEIFHUNG
 		End If
@@ -170,12 +170,12 @@ Partial Public Module SystemTools
 		Try
 			Dim Capacity As Integer = 256
 			Dim Name As StringBuilder = New StringBuilder(Capacity)
-			If GetUserNameEx(3, Name, Capacity) Then
+			If GetUserNameEx(NameDisplay, Name, Capacity) Then
 				Return Name.ToString().Trim()
 			End If
 			If Capacity > 256 Then
 				Name = New StringBuilder(Capacity)
-				If GetUserNameEx(3, Name, Capacity) Then
+				If GetUserNameEx(NameDisplay, Name, Capacity) Then
 					Return Name.ToString().Trim()
 				End If
 			End If
