@@ -309,9 +309,9 @@ Public Class QualityTally
                     ' The resource name is case-sensitive and returns Nothing when absent. A
                     ' failed load leaves _Shimmer as Nothing, so the load is tried again on the
                     ' next access.
-                    Using IsManifest = GetType(QualityTally).Assembly.GetManifestResourceStream("FenreVel.Shimmer.jpg")
-                        If IsManifest IsNot Nothing Then
-                            Using Jpg = Image.FromStream(IsManifest)
+                    Using Resource = GetType(QualityTally).Assembly.GetManifestResourceStream("FenreVel.Shimmer.jpg")
+                        If Resource IsNot Nothing Then
+                            Using Jpg = Image.FromStream(Resource)
                                 ' The copy outlives the resource stream disposed just after.
                                 _Shimmer = New Bitmap(Jpg)
                             End Using
