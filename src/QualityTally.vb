@@ -61,15 +61,15 @@ Public Class QualityTally
         ' without it.
         Try
             Using Recording = TagLib.File.Create(File.FullName)
-                Dim Bps As Integer = File.BitrateOf(Recording.Properties)
-                If Bps <= 0 Then Return
+                Dim Kbps As Integer = File.BitrateOf(Recording.Properties)
+                If Kbps <= 0 Then Return
                 Dim SampleHz As Integer = 0, BitDepth As Integer = 0
                 ' When Properties is Nothing, sample rate and bit depth stay 0 for the grading.
                 If Recording.Properties IsNot Nothing Then
                     SampleHz = Recording.Properties.AudioSampleRate
                     BitDepth = Recording.Properties.BitsPerSample
                 End If
-                Add(Bps.QualityOf(File.LosslessKind(Recording.Properties), SampleHz, BitDepth))
+                Add(Kbps.QualityOf(File.LosslessKind(Recording.Properties), SampleHz, BitDepth))
             End Using
         Catch ex As Exception
         End Try
