@@ -231,20 +231,20 @@ Public Class QualityTally
     Private Shared Function CoverFrame(Cover As Image, Edge As Integer) As Bitmap
         Dim I As New Bitmap(CInt(Edge), CInt(Edge), PixelFormat.Format32bppArgb)
         I.SetResolution(96, 96)
-        Using Implement As Graphics = Graphics.FromImage(I)
-            Implement.InterpolationMode = InterpolationMode.HighQualityBicubic
-            Implement.PixelOffsetMode = PixelOffsetMode.HighQuality
-            Implement.CompositingQuality = CompositingQuality.HighQuality
+        Using Canvas As Graphics = Graphics.FromImage(I)
+            Canvas.InterpolationMode = InterpolationMode.HighQualityBicubic
+            Canvas.PixelOffsetMode = PixelOffsetMode.HighQuality
+            Canvas.CompositingQuality = CompositingQuality.HighQuality
             ' For example, a 600×400 cover crops its centred 400×400 square, starting at x 100 and
             ' y 0.
             Dim SourceEdge As Integer = Math.Min(Cover.Width, Cover.Height)
-            Implement.DrawImage(Cover,
-                                New Rectangle(0, 0, Edge, Edge),
-                                (Cover.Width - SourceEdge) \ 2,
-                                (Cover.Height - SourceEdge) \ 2,
-                                SourceEdge,
-                                SourceEdge,
-                                GraphicsUnit.Pixel)
+            Canvas.DrawImage(Cover,
+                             New Rectangle(0, 0, Edge, Edge),
+                             (Cover.Width - SourceEdge) \ 2,
+                             (Cover.Height - SourceEdge) \ 2,
+                             SourceEdge,
+                             SourceEdge,
+                             GraphicsUnit.Pixel)
         End Using : Return I
     End Function
     ''' <param name="Folder">Directory containing a cover image</param>
