@@ -229,7 +229,7 @@ Public Class QualityTally
     ''' <param name="Edge">Pixel length of a side of the square frame to return</param>
     ''' <returns>Image of the largest centered square that fits in the cover, scaled to the provided edge length</returns>
     Private Shared Function CoverFrame(Cover As Image, Edge As Integer) As Bitmap
-        Dim I As New Bitmap(CInt(Edge), CInt(Edge), PixelFormat.Format32bppArgb)
+        Dim I As New Bitmap(Edge, Edge, PixelFormat.Format32bppArgb)
         I.SetResolution(96, 96)
         Using Canvas As Graphics = Graphics.FromImage(I)
             Canvas.InterpolationMode = InterpolationMode.HighQualityBicubic

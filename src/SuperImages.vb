@@ -45,12 +45,12 @@ Public Module SuperImages
 	End Function
 
 	Public Function Crop(ByVal anImage As Image, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-		Dim DesiredRect As New Rectangle(0, 0, CInt(DesiredWidth), CInt(DesiredHeight))
+		Dim DesiredRect As New Rectangle(0, 0, DesiredWidth, DesiredHeight)
 		Return Crop(anImage, DesiredRect)
 	End Function
 
 	Public Function Crop(ByVal anImage As Image, ByVal FromX As Short, ByVal FromY As Short, ByVal DesiredHeight As Short, ByVal DesiredWidth As Short) As Image
-		Dim DesiredRect As New Rectangle(CInt(FromX), CInt(FromY), CInt(DesiredWidth), CInt(DesiredHeight))
+		Dim DesiredRect As New Rectangle(FromX, FromY, DesiredWidth, DesiredHeight)
 		Return Crop(anImage, DesiredRect)
 	End Function
 

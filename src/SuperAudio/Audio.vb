@@ -264,7 +264,7 @@ Namespace SuperAudio
                         End If
                         ' The 13-bit frame length is spread over bytes 3 to 5 and counts the
                         ' header itself, so adding it to pos lands on the next header.
-                        Dim length As Integer = CInt(((h(3) And &H3) << 11) Or (CInt(h(4)) << 3) Or ((CInt(h(5)) >> 5) And &H7))
+                        Dim length As Integer = ((h(3) And &H3) << 11) Or (CInt(h(4)) << 3) Or ((CInt(h(5)) >> 5) And &H7)
                         ' A length below 7 could not hold its own header, and a length of 0 would
                         ' leave pos unchanged and loop forever.
                         If length < h.Length Then Exit Do                    ' header truncado
