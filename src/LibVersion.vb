@@ -8,8 +8,7 @@ Public Module LibVersion
         Try
             Dim AssemblyFile As String = Reflection.Assembly.GetExecutingAssembly().Location
             Dim Info As New IO.FileInfo(AssemblyFile)
-            Dim Resp As String = Info.LastWriteTime.ToString("yyyy.MM.dd")
-            Return Resp
+            Return Info.LastWriteTime.ToString("yyyy.MM.dd")
         Catch
             Return ""
         End Try

@@ -99,8 +99,7 @@ Public Class SystemRegistry : Implements IDisposable
             Dim FontConverter As New Drawing.FontConverter
             ' The invariant form matches SetValue(Font), so a stored font reads back the same
             ' whatever the current culture.
-            Dim Resp As Object = FontConverter.ConvertFromInvariantString(SVal)
-            Return DirectCast(Resp, Drawing.Font)
+            Return DirectCast(FontConverter.ConvertFromInvariantString(SVal), Drawing.Font)
         Catch ex As Exception
             Return DefaultValue
         End Try
