@@ -158,8 +158,8 @@ Public Class MailScanTests
             Assert.Equal({2, 1, 1}, {Report.Found, Report.Stored, Report.Refused})
             Assert.Contains("1 could not be collected and is still on the server", MailScan.Summed(Report))
             Assert.Empty(Stored(Box, MailBasket.Inbox))
-            Dim Next1 As ScanReport = Scanner(Box).Check()
-            Assert.Equal({0, 0}, {Next1.Found, Next1.Refused})
+            Dim NextCheck As ScanReport = Scanner(Box).Check()
+            Assert.Equal({0, 0}, {NextCheck.Found, NextCheck.Refused})
         End Using
     End Sub
 
