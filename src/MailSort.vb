@@ -30,7 +30,7 @@ Public NotInheritable Class MailSort
                 For Each M In Box.Index.Rows(MailBasket.Unknown, "")
                     If M.FromAddress = "" Then Continue For
                     If Only <> "" AndAlso Not String.Equals(M.FromAddress, Only, StringComparison.OrdinalIgnoreCase) Then Continue For
-                    If (M.Flags And 128) <> 0 Then Continue For
+                    If (M.Flags And MailMark.Cleared) <> 0 Then Continue For
 
                     Dim FromMe As Boolean = (Judged.Account IsNot Nothing AndAlso Judged.Account.Mine(M.FromAddress))
                     ' Cheap check before the file is read: senders not vouched for are skipped,
@@ -92,7 +92,7 @@ Public NotInheritable Class MailSort
                         ' judged.
                         If Prints IsNot Nothing AndAlso Not Prints.Contains(M.Print) Then Continue For
                         If Not M.Present OrElse M.Path = "" Then Continue For
-                        If (M.Flags And 128) <> 0 Then Continue For
+                        If (M.Flags And MailMark.Cleared) <> 0 Then Continue For
 
                         Dim Full As String = System.IO.Path.Combine(Box.Root, M.Path)
                         Dim Heads As MailSummary = MailStore.HeadsOf(Full, Mine)
@@ -137,7 +137,7 @@ Public NotInheritable Class MailSort
 
         If Heads.Basket = MailBasket.Inbox Then Return MailBasket.Inbox
 
-        If Current <> 0 AndAlso Judged.KnowsSender(Heads.FromAddress) AndAlso MailAuth.Forged(Heads.Verdict) Then
+        If Current <> MailBasket.Inbox AndAlso Judged.KnowsSender(Heads.FromAddress) AndAlso MailAuth.Forged(Heads.Verdict) Then
             Report.Doubtful += 1
         End If
 
