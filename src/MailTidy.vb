@@ -77,8 +77,8 @@ Public NotInheritable Class MailTidy
 
     ''' <summary>The host gave up on this message.</summary>
     Private Shared Function HostLetGo(Row As MailRow) As Boolean
-        ' Only a ServerState of 2 counts; every other value keeps the message.
-        Return Row.ServerState = 2
+        ' Only a ServerState of Gone counts; every other value keeps the message.
+        Return Row.ServerState = HostState.Gone
     End Function
 
     ''' <summary>True only on a message loose at the top of its folder, not one tucked into a subfolder.</summary>
