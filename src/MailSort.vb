@@ -38,11 +38,11 @@ Public NotInheritable Class MailSort
                     If Not FromMe AndAlso Judged.Vouched(M.FromAddress, "") = "" Then Continue For
                     If Not M.Present OrElse M.Path = "" Then Continue For
 
-                    Dim R1 As String = System.IO.Path.Combine(Box.Root, M.Path)
+                    Dim Full As String = System.IO.Path.Combine(Box.Root, M.Path)
 
                     ' Vouched is asked again, this time with the verdict from the stored headers,
                     ' so a wanted address alone is not enough.
-                    Dim ByHeaders As String = Judged.Vouched(M.FromAddress, MailStore.VerdictOf(R1, Mine))
+                    Dim ByHeaders As String = Judged.Vouched(M.FromAddress, MailStore.VerdictOf(Full, Mine))
 
                     If ByHeaders = "" Then
                         ' Doubtful counts wanted senders whose headers fail that second check; the
