@@ -143,7 +143,7 @@ Public Class MailScan
                     MailSweep.Confirm(Box, Live, Report.Sweep)
                     Dim Read As List(Of MailSummary) = Port.Summaries(Owed)
                     Report.Unreadable = Port.Unreadable
-                    Dim Betrayed As New List(Of MailSummary)()
+                    Dim Fresh As New List(Of MailSummary)()
                     Dim Pending As New HashSet(Of String)(StringComparer.Ordinal)
                     For Each One As MailSummary In Read
                         If Stopping.IsCancellationRequested Then
@@ -166,20 +166,20 @@ Public Class MailScan
                         ElseIf Not Pending.Add(One.Print) Then
                             Report.Twins += 1
                         Else
-                            Betrayed.Add(One)
+                            Fresh.Add(One)
                         End If
                     Next One
                     ' Found counts only distinct new messages; Already and Twins are not part
                     ' of it.
-                    Report.Found = Betrayed.Count
-                    If Betrayed.Count = 0 Then
+                    Report.Found = Fresh.Count
+                    If Fresh.Count = 0 Then
                         Told(Saying, Leader(Report))
                     Else
-                        Me.Gathered(Betrayed, Report, Saying, Stopping)
+                        Me.Gathered(Fresh, Report, Saying, Stopping)
                         If Not IsNothing(Judgment) Then
                             ' Only this check's new prints are judged here; older mail was
                             ' judged before the session.
-                            Report.Sorted.Absorb(MailSort.Rejudge(Box, Judgment, (From O In Betrayed Select O.Print).ToList()))
+                            Report.Sorted.Absorb(MailSort.Rejudge(Box, Judgment, (From O In Fresh Select O.Print).ToList()))
                         End If
                     End If
                     Select Case Sweeping
@@ -189,7 +189,7 @@ Public Class MailScan
                             ' Gathered sets Trouble after repeated refusals, so a check that
                             ' gave up never deletes from the host.
                             If Report.Ok AndAlso Not Stopping.IsCancellationRequested Then
-                                MailSweep.Run(Box, Port, Sweeping, Held, Live, Report.Sweep, Saying, Stopping, (From O In Betrayed Select O.Print).ToList())
+                                MailSweep.Run(Box, Port, Sweeping, Held, Live, Report.Sweep, Saying, Stopping, (From O In Fresh Select O.Print).ToList())
                             ElseIf Report.Sweep.Note = "" AndAlso Not Box.Account.LeaveOnServer Then
                                 Report.Sweep.Note = "Nothing was taken off the host: this check did not go cleanly."
                             End If
