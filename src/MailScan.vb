@@ -347,13 +347,13 @@ Public Class MailScan
     ''' last look.
     ''' </summary>
     Private Sub Judging(Report As ScanReport, Saying As Action(Of String))
-        Dim Mark As MailAccount = Judgment.Account
+        Dim Account As MailAccount = Judgment.Account
         ' An account that turns age questions off gets a budget of 0; with no account the full
         ' AgeQuestions applies.
-        Judgment.Ages.Budget = If(Not IsNothing(Mark) AndAlso Not Mark.SpamAge, 0, AgeQuestions)
+        Judgment.Ages.Budget = If(Not IsNothing(Account) AndAlso Not Account.SpamAge, 0, AgeQuestions)
         Report.Sorted = MailSort.Promote(Box, Judgment)
-        Dim Tie As String
-        If Not IsNothing(Mark) AndAlso Mark.SpamFeeds Then
+        Dim Revision As String
+        If Not IsNothing(Account) AndAlso Account.SpamFeeds Then
             ' A failed feed refresh is ignored, and the judging goes on with what it already
             ' has.
             Try
@@ -361,15 +361,15 @@ Public Class MailScan
             Catch Ignored As Exception
             End Try
         End If
-        Tie = Judgment.Revision()
-        If Box.Index.Setting(WatchKey) <> Tie Then
+        Revision = Judgment.Revision()
+        If Box.Index.Setting(WatchKey) <> Revision Then
             Told(Saying, "Looking through the mail already here for scams and newsletters...")
             Dim Rethink As SortReport = MailSort.Rejudge(Box, Judgment)
             Report.Sorted.Absorb(Rethink)
             ' The revision is stored only when the rethink was not busy, so a busy pass is
             ' retried at the next check.
             If Not Rethink.Busy Then
-                Box.Index.SetSetting(WatchKey, Tie)
+                Box.Index.SetSetting(WatchKey, Revision)
             End If
         End If
     End Sub
