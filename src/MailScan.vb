@@ -114,8 +114,8 @@ Public Class MailScan
         Try
             ' Tidy runs before the lock is taken.
             MailStore.Tidy(Box.Root)
-            Using Mail As MailLock = Box.Locked()
-                If Not Mail.Granted Then
+            Using Lock As MailLock = Box.Locked()
+                If Not Lock.Granted Then
                     Report.Trouble = "Another check of this mailbox is still running."
                     Return Report
                 End If
