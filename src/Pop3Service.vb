@@ -65,18 +65,18 @@ Public Class Pop3Service
     Private Sub Release()
         ' Held is cleared before disconnecting, so a failing disconnect still leaves no held
         ' client.
-        Dim Valve As Pop3Client = Held
+        Dim Client As Pop3Client = Held
         Held = Nothing
         HeldUids = Nothing
-        If Valve Is Nothing Then Return
+        If Client Is Nothing Then Return
         Try
             ' Disconnect(True) sends QUIT, which commits any deletion marks.
-            If Valve.IsConnected Then Valve.Disconnect(True)
+            If Client.IsConnected Then Client.Disconnect(True)
         Catch ex As Exception
             ' A client that fails to disconnect is left to itself.
         End Try
         Try
-            Valve.Dispose()
+            Client.Dispose()
         Catch ex As Exception
             ' A client that fails to dispose is left to itself.
         End Try
