@@ -377,13 +377,13 @@ Public Class Pop3Service
         Dim Moved As Long = 0
         Using Source As System.IO.Stream = Client.GetStream(Where)
             ' Move the bytes from one stream to the other.
-            Dim Shove(81919) As Byte
+            Dim Buffer(81919) As Byte
             ' Read returns 0 only at the end of the stream, which ends the loop.
-            Dim Bucket As Integer = Source.Read(Shove, 0, Shove.Length)
-            Do While Bucket > 0
-                Into.Write(Shove, 0, Bucket)
-                Moved += Bucket
-                Bucket = Source.Read(Shove, 0, Shove.Length)
+            Dim Chunk As Integer = Source.Read(Buffer, 0, Buffer.Length)
+            Do While Chunk > 0
+                Into.Write(Buffer, 0, Chunk)
+                Moved += Chunk
+                Chunk = Source.Read(Buffer, 0, Buffer.Length)
             Loop
         End Using
         Return Moved
