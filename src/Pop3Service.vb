@@ -146,8 +146,8 @@ Public Class Pop3Service
         If Held IsNot Nothing Then Reopen()
         ' Only a connection opened here is disconnected and disposed here; the held one stays
         ' open.
-        Dim [Private] As Boolean = Held Is Nothing
-        Dim Client As Pop3Client = If([Private], Connected(), Held)
+        Dim OpenedHere As Boolean = Held Is Nothing
+        Dim Client As Pop3Client = If(OpenedHere, Connected(), Held)
         Try
             Dim Uids As IList(Of String) = Nothing
             ' A fresh listing is taken even on the held connection.
@@ -182,9 +182,9 @@ Public Class Pop3Service
                 End Try
             Next
             ' QUIT is sent only when the loop finishes; Finally disposes either way.
-            If [Private] Then Client.Disconnect(True)
+            If OpenedHere Then Client.Disconnect(True)
         Finally
-            If [Private] Then Client.Dispose()
+            If OpenedHere Then Client.Dispose()
         End Try
         Return Summaries
     End Function
