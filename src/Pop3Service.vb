@@ -168,13 +168,13 @@ Public Class Pop3Service
                     Strikes += 1
                     If Strikes >= GivingUp Then
                         ' Check that the server still answers for a message; otherwise give up.
-                        Dim [Next] As Integer = If(TrustedAt >= 0, TrustedAt, ReadableAt(Uids, Known))
-                        If [Next] < 0 AndAlso Client.Count - 1 > I Then [Next] = Client.Count - 1
-                        If [Next] >= 0 AndAlso Answers(Client, [Next]) Then
+                        Dim Probe As Integer = If(TrustedAt >= 0, TrustedAt, ReadableAt(Uids, Known))
+                        If Probe < 0 AndAlso Client.Count - 1 > I Then Probe = Client.Count - 1
+                        If Probe >= 0 AndAlso Answers(Client, Probe) Then
                             ' A good probe resets the count, allowing another five failures
                             ' before the next probe.
                             Strikes = 0
-                            TrustedAt = [Next]
+                            TrustedAt = Probe
                         Else
                             Throw New InvalidOperationException("The host would not give the headers of " & GivingUp.ToString & " messages in a row (" & Trimmed(ex.Message) & "). Nothing is lost; check again in a little while.", ex)
                         End If
