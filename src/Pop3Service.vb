@@ -107,10 +107,10 @@ Public Class Pop3Service
         If Held IsNot Nothing Then
             Reopen()
             ' HeldUids is the listing taken when the session opened or last reopened.
-            Return Setted(HeldUids)
+            Return AsSet(HeldUids)
         Else
             Using Client As Pop3Client = Connected()
-                Dim Now As HashSet(Of String) = Setted(ListedUids(Client))
+                Dim Now As HashSet(Of String) = AsSet(ListedUids(Client))
                 Client.Disconnect(True)
                 Return Now
             End Using
@@ -118,7 +118,7 @@ Public Class Pop3Service
     End Function
 
     ''' <summary>A list of UIDs as a set; Nothing when the server names none.</summary>
-    Private Shared Function Setted(Uids As IList(Of String)) As HashSet(Of String)
+    Private Shared Function AsSet(Uids As IList(Of String)) As HashSet(Of String)
         If Uids Is Nothing Then Return Nothing
         ' Empty UIDs are left out.
         Return New HashSet(Of String)((From U In Uids Where U <> ""), StringComparer.Ordinal)
