@@ -20,9 +20,9 @@ Public Class SweepReport
 
     ''' <summary>How many messages were kept for a reason.</summary>
     Public Function KeptFor(Reason As String) As Integer
-        Dim outResult As Integer = 0
+        Dim Count As Integer = 0
         ' An unknown reason gives 0. Reasons match without regard to case.
-        Return If(Me.Kept.TryGetValue(Reason, outResult), outResult, 0)
+        Return If(Me.Kept.TryGetValue(Reason, Count), Count, 0)
     End Function
 
     ''' <summary>
