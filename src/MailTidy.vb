@@ -100,12 +100,12 @@ Public NotInheritable Class MailTidy
         Dim Replaced As Integer = 0
         ' The candidates are listed before any deletion: present, with a path and a sender,
         ' loose, with a file on disk, and not transactional.
-        Dim Castoff As List(Of MailRow) = (From R In Box.Index.Rows(MailBasket.Newsletters, "")
-                                           Where R.Present AndAlso R.Path <> "" AndAlso R.FromAddress <> "" AndAlso
-                                                 Loose(R) AndAlso File.Exists(Path.Combine(Box.Root, R.Path)) AndAlso
-                                                 Not MailKind.Transactional(R.Subject)).ToList()
+        Dim Candidates As List(Of MailRow) = (From R In Box.Index.Rows(MailBasket.Newsletters, "")
+                                              Where R.Present AndAlso R.Path <> "" AndAlso R.FromAddress <> "" AndAlso
+                                                    Loose(R) AndAlso File.Exists(Path.Combine(Box.Root, R.Path)) AndAlso
+                                                    Not MailKind.Transactional(R.Subject)).ToList()
         ' The most recent day of every sender and every name.
-        For Each Edition In Castoff.GroupBy(Function(R) R.FromAddress.ToLowerInvariant() & "|" & R.FromName.Trim().ToLowerInvariant())
+        For Each Edition In Candidates.GroupBy(Function(R) R.FromAddress.ToLowerInvariant() & "|" & R.FromName.Trim().ToLowerInvariant())
             ' Sender address and trimmed name are matched without regard to case.
             Dim Latest As Date = Edition.Max(Function(R) DayOf(R))
             ' Remove the older editions.
